@@ -1,0 +1,479 @@
+Option Strict Off
+Imports System.Threading
+Imports Google.Apis.Auth.OAuth2
+Imports Google.Apis.Calendar.v3
+Imports Google.Apis.Calendar.v3.Data
+Imports Google.Apis.Services
+Imports Google.Apis.Util.Store
+Imports Google.Apis.Requests
+Imports Microsoft.Win32
+Imports MySql.Data
+Imports MySql.Data.MySqlClient
+Partial Public Class GoogleCalendar
+    Inherits System.Windows.Forms.Form
+
+
+    ''' <summary>
+    ''' Pushes the stored series exceptions of one appointment to its online instances. Deleted rows
+    ''' cancel the instance at the stored slot, and other rows move the instance from the old slot
+    ''' to the new one. Each match writes its instance ID back by ExID.
+    ''' </summary>
+    Private Sub PN2Google_WriteInstances_MySQL(KalID As Integer, EventID As String)
+        Dim dsInstances As DataSet = GetException_FromPN_MySQL(KalID)
+        ' Nothing means either no exception rows or a failed lookup; in both cases no online call
+        ' is made.
+        If dsInstances Is Nothing Then
+            Exit Sub
+        End If
+        Dim InstancesRequest As EventsResource.InstancesRequest
+        InstancesRequest = service.Events.Instances(Cal_ID, EventID)
+        ' Instances already cancelled online are returned too, so a deleted exception still finds
+        ' its instance on a later run.
+        InstancesRequest.ShowDeleted = True
+        ' Only this first page of results is read.
+        InstancesRequest.MaxResults = 2500
+        ' Instances starting more than three days ago are not fetched, so exception rows for older
+        ' occurrences find nothing to update.
+        InstancesRequest.TimeMin = System.DateTime.Now.AddDays(-3)
+        Dim GoogleCalEventInstanceCollection As Events
+        GoogleCalEventInstanceCollection = InstancesRequest.Execute()
+        Dim GoogleCalEventInstance As List(Of [Event]) = GoogleCalEventInstanceCollection.Items
+        For Each InstanceRow As DataRow In dsInstances.Tables(0).Rows
+            If InstanceRow.Item("Deleted") = True Then
+                For Each GoogleInstance As [Event] In GoogleCalEventInstance
+                    Dim OC_Date As Date
+                    Dim OC_Time As Date
+                    Dim StartDateTimeGitter As Date
+                    OC_Date = InstanceRow.Item("StartDate")
+                    OC_Time = InstanceRow.Item("StartTime")
+                    ' Date and time live in separate columns and are joined here. For example,
+                    ' StartDate 2021-03-05 and StartTime 1899-12-30 09:30 give 2021-03-05 09:30.
+                    StartDateTimeGitter = New Date(OC_Date.Year, OC_Date.Month, OC_Date.Day, OC_Time.Hour, OC_Time.Minute, OC_Time.Second)
+                    OC_Date = InstanceRow.Item("EndDate")
+                    OC_Time = InstanceRow.Item("EndTime")
+                    Dim EndDateTimeGitter As Date
+                    EndDateTimeGitter = New Date(OC_Date.Year, OC_Date.Month, OC_Date.Day, OC_Time.Hour, OC_Time.Minute, OC_Time.Second)
+                    ' Start.DateTime is Nothing for all-day instances, so the comparison gives
+                    ' Nothing. An If on Nothing takes the False branch, so all-day instances are
+                    ' never matched here.
+                    Dim CompareStartDate As Boolean? = (GoogleInstance.Start.DateTime = StartDateTimeGitter)
+                    Dim CompareEndDate As Boolean? = (GoogleInstance.End.DateTime = EndDateTimeGitter)
+                    CompareEndDate = CompareStartDate AndAlso CompareEndDate
+                    If CompareEndDate Then
+                        GoogleInstance.Status = "cancelled"
+                        GoogleInstance.Updated = InstanceRow.Item("LastUpdated")
+                        Dim InstanceResult As [Event]
+                        InstanceResult = service.Events.Update(GoogleInstance, Cal_ID, GoogleInstance.Id).Execute()
+                        ' Storing the instance ID lets the change check find this exception row by
+                        ' GoogleInstanceID later.
+                        Google2PN_WriteInstanceGoogleID_MySQL(InstanceRow.Item("ExID"), GoogleInstance.Id)
+                    End If
+                Next
+            Else
+                'Bei Geänderten Instances Fall = True bei Google. Bei der Wiederholung Status = confirmed. Daten immer im GMT Format ablegen
+                For Each GoogleInstance As [Event] In GoogleCalEventInstance
+
+                    Dim OldStartdatetime As Date
+                    Dim OldEndDateTime As Date
+                    OldStartdatetime = InstanceRow.Item("OldStartDateTime")
+                    OldEndDateTime = InstanceRow.Item("OldEndDateTime")
+
+                    Dim OC_Date As Date
+                    Dim OC_Time As Date
+                    Dim StartDateTimeGitter As Date
+                    OC_Date = InstanceRow.Item("StartDate")
+                    OC_Time = InstanceRow.Item("StartTime")
+                    StartDateTimeGitter = New Date(OC_Date.Year, OC_Date.Month, OC_Date.Day, OC_Time.Hour, OC_Time.Minute, OC_Time.Second)
+                    OC_Date = InstanceRow.Item("EndDate")
+                    OC_Time = InstanceRow.Item("EndTime")
+                    Dim EndDateTimeGitter As Date
+                    EndDateTimeGitter = New Date(OC_Date.Year, OC_Date.Month, OC_Date.Day, OC_Time.Hour, OC_Time.Minute, OC_Time.Second)
+                    ' A moved instance still sits online at its original slot, so it is matched on
+                    ' OldStartDateTime/OldEndDateTime. StartDate/StartTime and EndDate/EndTime are
+                    ' the slot it is moved to.
+                    Dim CompareStartDate As Boolean? = (GoogleInstance.Start.DateTime = OldStartdatetime)
+                    Dim CompareEndDate As Boolean? = (GoogleInstance.End.DateTime = OldEndDateTime)
+                    CompareEndDate = CompareStartDate AndAlso CompareEndDate
+                    If CompareEndDate Then
+                        GoogleInstance.Start.DateTime = StartDateTimeGitter
+                        GoogleInstance.End.DateTime = EndDateTimeGitter
+                        GoogleInstance.Status = "confirmed"
+                        GoogleInstance.Updated = InstanceRow.Item("LastUpdated")
+                        Dim InstanceResult As [Event]
+                        InstanceResult = service.Events.Update(GoogleInstance, Cal_ID, GoogleInstance.Id).Execute()
+                        Google2PN_WriteInstanceGoogleID_MySQL(InstanceRow.Item("ExID"), GoogleInstance.Id)
+                    End If
+                Next
+            End If
+        Next
+    End Sub
+    ''' <summary>
+    ''' Deletes the appointments whose ParentRecurringGUID equals the value given. It returns True
+    ''' only when at least one row went, and 0 returns False without querying. Errors are logged and
+    ''' return False.
+    ''' </summary>
+    Private Function PN_Delete_KalenderSerie_Exception_MySQL(KalGUID As Integer) As Boolean
+        Try
+            Dim Welcher2 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            If KalGUID = 0 Then Return False
+            Dim MysqlConn2 As MySqlConnection = New MySqlConnection
+            Dim command As MySqlCommand
+            Dim Phrase As String
+            Phrase = "DELETE FROM kalendertermine WHERE ParentRecurringGUID = @ParentRecurringGUID"
+            Using (MysqlConn2)
+                MysqlConn2 = New MySqlConnection(Welcher2)
+                MysqlConn2.Open()
+                command = New MySqlCommand(Phrase, MysqlConn2)
+                command.Parameters.AddWithValue("@ParentRecurringGUID", CStr(KalGUID))
+                Dim j As Integer = command.ExecuteNonQuery()
+                MysqlConn2.Close()
+                If j > 0 Then
+                    Return True
+                Else
+                    Return False
+                End If
+
+
+            End Using
+
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            Return False
+        End Try
+    End Function
+    ''' <summary>
+    ''' Failures are only logged, so the caller never learns whether the instance ID was saved.
+    ''' </summary>
+    Private Sub Google2PN_WriteInstanceGoogleID_MySQL(ID As Integer, InstanceID As String)
+        'Datum : 13.01.2020
+        'Neu : wg. GUID aufnehmen
+        Try
+            Dim MysqlConn7 As MySqlConnection = Nothing
+
+            Dim Welcher7 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            MysqlConn7 = New MySqlConnection(Welcher7)
+            Dim command7 As MySqlCommand = New MySqlCommand
+            command7.Connection = MysqlConn7
+            command7.CommandText = "UPDATE kalendertermineserieexceptions SET GoogleInstanceID = @GoogleInstanceID WHERE ExID = @ExID "
+            command7.Parameters.AddWithValue("@GoogleInstanceID", CStr(InstanceID))
+            command7.Parameters.AddWithValue("@ExID", CInt(ID))
+            Try
+                MysqlConn7.Open()
+                command7.ExecuteNonQuery()
+                MysqlConn7.Close()
+            Catch ex As Exception
+                WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            End Try
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+        End Try
+
+    End Sub
+    ''' <summary>
+    ''' Returns Nothing both when no exception row exists and when the query fails.
+    ''' </summary>
+    Private Function GetException_FromPN_MySQL(KalID As Integer) As DataSet
+        Dim MysqlConn3 As MySqlConnection = Nothing
+        Try
+            Dim Instance_ds As New DataSet
+            Dim Welcher3 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            MysqlConn3 = New MySqlConnection(Welcher3)
+            MysqlConn3.Open()
+            Dim command3 As MySqlCommand = New MySqlCommand
+            Dim adapter3 As New MySqlDataAdapter
+            command3.Connection = MysqlConn3
+            command3.CommandText = "Select * From kalendertermineserieexceptions Where KalGUID = @KalGUID"
+            command3.Parameters.AddWithValue("@KalGUID", GetKalGUID_FromKalID_PN_MySQL(KalID))
+            adapter3.SelectCommand = command3
+            adapter3.Fill(Instance_ds)
+            If (Instance_ds.Tables(0).Rows.Count > 0) Then
+                Return Instance_ds
+            Else
+                Return Nothing
+            End If
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            Return Nothing
+        End Try
+    End Function
+    ''' <summary>
+    ''' Builds the RRULE text from the stored series rows. A daily series with interval 1 ending
+    ''' 2021-06-30 gives RRULE:FREQ=DAILY;UNTIL=20210630T040000Z;INTERVAL=1. The list holds at most
+    ''' one line and is empty when no part is produced.
+    ''' </summary>
+    Private Function GetRecurrenceList_MySQL(KalID As Integer) As List(Of String)
+        Dim Welcher4 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+        Dim MysqlConn4 As MySqlConnection = New MySqlConnection
+        Dim command4 As MySqlCommand = New MySqlCommand
+        Dim adapter4 As New MySqlDataAdapter
+        Dim ds4 As New DataSet
+        Dim RecurrenceList As List(Of String) = New List(Of String)
+        Dim RecurrenceLine As String = String.Empty
+        Using (MysqlConn4)
+            MysqlConn4 = New MySqlConnection(Welcher4)
+            MysqlConn4.Open()
+            command4.Connection = MysqlConn4
+            command4.CommandText = "SELECT * FROM kalendertermineserie WHERE KalID = @KalID"
+            command4.Parameters.AddWithValue("@KalID", KalID)
+            adapter4.SelectCommand = command4
+            adapter4.Fill(ds4)
+            MysqlConn4.Close()
+        End Using
+        For Each row4 As DataRow In ds4.Tables(0).Rows
+            'NEUE KONVERTIERUNG
+
+            Select Case row4.Item("RecurrenceType")
+                Case 0 'Täglich
+                    RecurrenceLine += "RRULE:FREQ=DAILY"
+                Case 1 'Wöchentlich
+                    RecurrenceLine += "RRULE:FREQ=WEEKLY"
+                Case 2 'Monatlich
+                    RecurrenceLine += "RRULE:FREQ=MONTHLY"
+                ' Relative monthly also uses MONTHLY; the ordinal from Instance is added to BYDAY
+                ' further down.
+                Case 3 'Relativ - Monatlich
+                    RecurrenceLine += "RRULE:FREQ=MONTHLY"
+                Case 5 'Jährlich
+                    RecurrenceLine += "RRULE:FREQ=YEARLY"
+                Case 6 'Relativ - Jährlich
+                    'Jahr      -  kann von Google Kalender nicht so dargestellt werden
+
+            End Select
+            Dim UntilDate As String = String.Empty
+            If row4.Item("NoEndDate") = False Then
+                UntilDate = Format(row4.Item("PatternEndDate"), "yyyyMMdd")
+                Dim Occurrences As String = row4.Item("Occurrences").ToString
+
+                ' EndOnOccurences chooses COUNT or UNTIL, never both, as RRULE requires. When
+                ' NoEndDate is True, neither is written and the series has no end.
+                If row4.Item("EndOnOccurences") = True Then
+                    ' Occurrences is empty when the column is null; then no COUNT is added.
+                    If Occurrences <> "" Then
+                        If RecurrenceLine <> "" Then
+                            RecurrenceLine += ";"
+                        End If
+
+                        RecurrenceLine += "COUNT=" & Occurrences
+                    End If
+
+                End If
+
+
+                If row4.Item("EndOnOccurences") = False Then
+                    If RecurrenceLine <> "" Then
+                        RecurrenceLine += ";"
+                    End If
+                    ' The end date is sent as a UTC time. For example, a PatternEndDate of
+                    ' 2021-06-30 gives UNTIL=20210630T040000Z.
+                    RecurrenceLine += "UNTIL=" & UntilDate & "T040000Z"
+                End If
+            End If
+            Dim Intervall As String = row4.Item("Interval").ToString
+
+            If Intervall <> "" Then
+                If RecurrenceLine <> "" Then
+                    RecurrenceLine += ";"
+                End If
+
+                RecurrenceLine += "INTERVAL=" & Intervall
+            End If
+
+            Dim ByDay As String = ConvertDayOfWeekMaskToByDAY(row4.Item("DayOfWeekMask"))
+            If row4.Item("RecurrenceType") = 3 Then
+                ' In RRULE BYDAY, the ordinal goes before the day code, for example 2TU for the
+                ' second Tuesday of the month.
+                ByDay = row4.Item("Instance") & ByDay
+            End If
+            If ByDay <> "" Then
+                If RecurrenceLine <> "" Then
+                    RecurrenceLine += ";"
+                End If
+                RecurrenceLine += "BYDAY=" & ByDay
+            End If
+        Next
+        If RecurrenceLine <> "" Then
+            RecurrenceList.Add(RecurrenceLine)
+        End If
+        Return RecurrenceList
+    End Function
+
+    ''' <summary>
+    ''' Records an online change to one instance of a recurring event as a series exception, then
+    ''' flags the parent appointment. An existing row with the same GoogleInstanceID is updated;
+    ''' otherwise a new row is inserted.
+    ''' </summary>
+    Private Sub Check_RecurringEventID_InKalenderTermineExceptions_MySQL(RecEventID As String, CalEvent As [Event], KalID As Integer)
+        ' In Visual Basic, Nothing = "" is True, so an event with no RecurringEventId also exits
+        ' here.
+        If CalEvent.RecurringEventId = "" Then
+            Exit Sub
+        End If
+        Dim KalGUID As String = GetKalGUID_FromGoogleUID_PN_MySQL(RecEventID)
+        ' An empty GUID means the parent event has no local appointment, so nothing is recorded.
+        If KalGUID = "" Then
+            Exit Sub
+        End If
+        Dim Welcher6 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+        Dim MysqlConn6 As MySqlConnection = New MySqlConnection
+        Dim command6 As MySqlCommand = New MySqlCommand
+        Dim ds6 As New DataSet
+        Dim adapter6 As New MySqlDataAdapter
+        Using (MysqlConn6)
+            MysqlConn6 = New MySqlConnection(Welcher6)
+            MysqlConn6.Open()
+            command6.Connection = MysqlConn6
+            command6.CommandText = "SELECT * FROM kalendertermineserieexceptions WHERE GoogleInstanceID = @GoogleInstanceID"
+            command6.Parameters.AddWithValue("@GoogleInstanceID", CalEvent.Id)
+            adapter6.SelectCommand = command6
+            adapter6.Fill(ds6)
+            MysqlConn6.Close()
+        End Using
+        Dim cb6 As New MySqlCommandBuilder(adapter6)
+        cb6.ConflictOption = ConflictOption.OverwriteChanges
+        cb6.RefreshSchema()
+        Dim command61 As MySqlCommand = New MySqlCommand
+        command61.Connection = MysqlConn6
+        ' Parameters are cleared on each pass, so when several rows share the instance ID, only
+        ' the last row's ExID is kept.
+        If ds6.Tables(0).Rows.Count = 0 Then
+            'Neu'
+            command61.CommandText = "INSERT INTO KalendertermineSerieExceptions (KalGUID, StartTime, EndTime, StartDate, EndDate, LastUpdated, Deleted, GoogleInstanceID, OldStartDateTime, OldEndDateTime)  VALUES (@KalGUID, @StartTime, @EndTime, @StartDate, @EndDate, @LastUpdated, @Deleted, @GoogleInstanceID, @OldStartDateTime, @OldEndDateTime); SELECT LAST_INSERT_ID();"
+        Else
+            'Update'
+            For Each row61 As DataRow In ds6.Tables(0).Rows
+                command61.CommandText = "UPDATE KalendertermineSerieExceptions SET KalGUID = @KalGUID, StartTime = @StartTime, EndTime = @EndTime, StartDate = @StartDate, EndDate = @EndDate, LastUpdated = @LastUpdated, Deleted = @Deleted, GoogleInstanceID = @GoogleInstanceID, OldStartDateTime = @OldStartDateTime, OldEndDateTime = @OldEndDateTime  WHERE ExID = @ExID; SELECT LAST_INSERT_ID();"
+                command61.Parameters.Clear()
+                command61.Parameters.AddWithValue("@ExID", row61.Item("ExID"))
+            Next
+        End If
+        ' Milliseconds are dropped. For example, 10:15:42.873 is stored as 10:15:42.
+        command61.Parameters.AddWithValue("@LastUpdated", New Date(CalEvent.Updated.Value.Year, CalEvent.Updated.Value.Month, CalEvent.Updated.Value.Day, CalEvent.Updated.Value.Hour, CalEvent.Updated.Value.Minute, CalEvent.Updated.Value.Second))
+        If CalEvent.Start.DateTime.HasValue Then
+            command61.Parameters.AddWithValue("@StartDate", New Date(CalEvent.Start.DateTime.Value.Year, CalEvent.Start.DateTime.Value.Month, CalEvent.Start.DateTime.Value.Day))
+            ' Only the time part of StartTime/EndTime counts, so it is stored on the base date
+            ' 1899-12-30. The instance sync reads back only Hour, Minute and Second from it.
+            Dim dTime As Date = New Date(1899, 12, 30, CalEvent.Start.DateTime.Value.Hour, CalEvent.Start.DateTime.Value.Minute, CalEvent.Start.DateTime.Value.Second)
+            command61.Parameters.AddWithValue("@StartTime", dTime)
+        Else
+            command61.Parameters.AddWithValue("@StartDate", CalEvent.Start.Date)
+            ' An all-day instance has no time of day, so its start is stored at 06:00.
+            Dim dTime As Date = New Date(1899, 12, 30, 6, 0, 0)
+            command61.Parameters.AddWithValue("@StartTime", dTime)
+        End If
+        If CalEvent.End.DateTime.HasValue Then
+            command61.Parameters.AddWithValue("@EndDate", New Date(CalEvent.End.DateTime.Value.Year, CalEvent.End.DateTime.Value.Month, CalEvent.End.DateTime.Value.Day))
+            Dim dTime As Date = New Date(1899, 12, 30, CalEvent.End.DateTime.Value.Hour, CalEvent.End.DateTime.Value.Minute, CalEvent.End.DateTime.Value.Second)
+            command61.Parameters.AddWithValue("@EndTime", dTime)
+        Else
+            ' Google stores an all-day end date as exclusive, so one day is taken off. For
+            ' example, an all-day instance on 2021-03-05 arrives with End.Date 2021-03-06 and is
+            ' stored as EndDate 2021-03-05, with EndTime fixed at 22:00.
+            Dim dDate As Date = DateAdd(DateInterval.Day, -1, CalEvent.End.Date)
+            command61.Parameters.AddWithValue("@EndDate", dDate)
+            Dim dTime As Date = New Date(1899, 12, 30, 22, 0, 0)
+            command61.Parameters.AddWithValue("@EndTime", dTime)
+        End If
+        'Alte starttime
+        If CalEvent.End.DateTime.HasValue Then
+            ' For a timed instance, OriginalStartTime is the slot before any move. The instance
+            ' sync matches on this value when it pushes a moved occurrence back.
+            command61.Parameters.AddWithValue("@OldStartDateTime", CalEvent.OriginalStartTime.DateTime.Value)
+        Else
+            command61.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
+        End If
+        command61.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
+        command61.Parameters.AddWithValue("@KalGUID", KalGUID)
+        ' Only the status "cancelled" sets Deleted. The instance sync then cancels, rather than
+        ' moves, the matching instance.
+        If CalEvent.Status = "cancelled" Then
+            command61.Parameters.AddWithValue("@Deleted", True)
+        Else
+            command61.Parameters.AddWithValue("@Deleted", False)
+        End If
+        command61.Parameters.AddWithValue("@GoogleInstanceID", CalEvent.Id)
+
+        Try
+            MysqlConn6.Open()
+            Dim i As Integer = Convert.ToInt32(command61.ExecuteScalar)
+            MysqlConn6.Close()
+        Catch ex As Exception
+            ' A failed write is only logged; the appointment is still flagged below.
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace & "AddNew Exception for KalID = " & KalID)
+        End Try
+        'Outlook KZ setzen'
+        Dim KalID5 As Integer = GetKalID_FromGoogleUID_PN_MySQL(RecEventID)
+        Set_KzOutlookNotSync(KalID5)
+    End Sub
+
+    ''' <summary>
+    ''' Flags an appointment and writes its own ID into ParentRecurringGUID. That is the column the
+    ''' exception delete removes rows by.
+    ''' </summary>
+    Private Sub Set_KzOutlookNotSync(ID As Integer)
+        Dim Welcher5 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+        Try
+            Dim MysqlConn5 As MySqlConnection = New MySqlConnection
+            Dim command5 As MySqlCommand = New MySqlCommand
+            Dim adapter5 As New MySqlDataAdapter
+            Dim ds5 As New DataSet
+            Using (MysqlConn5)
+                MysqlConn5 = New MySqlConnection(Welcher5)
+            End Using
+            Dim cb5 As New MySqlCommandBuilder(adapter5)
+            cb5.ConflictOption = ConflictOption.OverwriteChanges
+            cb5.RefreshSchema()
+            Dim command51 As MySqlCommand = New MySqlCommand
+            command51.Connection = MysqlConn5
+            command51.CommandText = "UPDATE Kalendertermine SET KzOutlookNotSync = @KzOutlookNotSync, ParentRecurringGUID = @ParentRecurringGUID  WHERE ID = @ID"
+            command51.Parameters.AddWithValue("@KzOutlookNotSync", True)
+            command51.Parameters.AddWithValue("@ParentRecurringGUID", ID)
+            command51.Parameters.AddWithValue("@ID", ID)
+            Try
+                MysqlConn5.Open()
+                Dim i As Integer = Convert.ToInt32(command51.ExecuteScalar)
+                MysqlConn5.Close()
+            Catch ex As Exception
+                WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            End Try
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Returns the GUID of the first appointment with this Google event ID, or "" when there is
+    ''' none.
+    ''' </summary>
+    Private Function GetKalGUID_FromGoogleUID_PN_MySQL(ID As String) As String
+
+        Dim Welcher3 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+        Dim MysqlConn3 As MySqlConnection = New MySqlConnection
+        Dim command3 As MySqlCommand = New MySqlCommand
+        Dim ds3 As New DataSet
+        Dim adapter3 As New MySqlDataAdapter
+        Dim KalGUID As String = String.Empty
+        Using (MysqlConn3)
+            MysqlConn3 = New MySqlConnection(Welcher3)
+            MysqlConn3.Open()
+            command3.Connection = MysqlConn3
+            command3.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
+            command3.Parameters.AddWithValue("@GoogleUID", ID)
+            adapter3.SelectCommand = command3
+            adapter3.Fill(ds3)
+            MysqlConn3.Close()
+        End Using
+        ' Callers treat "" as an unknown series.
+        If ds3.Tables(0).Rows.Count = 0 Then
+            Return ""
+        End If
+        For Each row3 As DataRow In ds3.Tables(0).Rows
+            KalGUID = row3.Item("GUID").ToString
+            KalGUID.Replace("{", "")
+            KalGUID.Replace("}", "")
+            KalGUID.Replace(" ", "")
+            Return KalGUID
+        Next
+        Return ""
+    End Function
+
+End Class

@@ -1,0 +1,320 @@
+Imports Google.Apis.Calendar.v3
+Imports Google.Apis.Calendar.v3.Data
+Imports Google.Apis.Auth.OAuth2
+Imports Google.Apis.Services
+Imports Google.Apis.Util.Store
+Imports MySql.Data.MySqlClient
+Imports System.Data.SqlClient
+Imports System.Data.OleDb
+
+Partial Public Class GoogleCalendar
+    Inherits System.Windows.Forms.Form
+
+#Region "Declares"
+
+#End Region
+    Private Sub Check_RecurringEventID_InKalenderTermineExceptions_Access_OLEDB(ByVal RecEventID As String, ByVal CalEvent As [Event])
+        'Googleeintrag nicht recuriing
+        'Fehlender/fehlerhafter Eintrag
+        'Angelegten records braucht keine Nachbearbeitung werden, da Google bereits OK
+        Try
+            If CalEvent.RecurringEventId = "" Then Exit Sub
+
+            Dim cmd As New OleDbCommand
+            Dim cmdBuilder As OleDbCommandBuilder
+            Dim dt As New OleDbDataAdapter
+            Dim ds As New DataSet
+            Dim TerminSerieID As Integer
+            TerminSerieID = GetKalID_FromGoogleUID_PN_Access(RecEventID)
+            If TerminSerieID = 0 Then Exit Sub
+
+            Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+
+            Dim Koni As New OleDbConnection
+
+            Using Koni
+                Koni = New OleDbConnection(AccessConnectionString)
+                Koni.Open()
+                cmd.Connection = Koni
+                cmd.CommandText = "SELECT * FROM KalenderTermineSerieExceptions WHERE GoogleInstanceID = @GoogleInstanceID"
+                cmd.Parameters.AddWithValue("@GoogleInstanceID", If(RecEventID, ""))
+                dt.SelectCommand = cmd
+                dt.Fill(ds)
+                Koni.Close()
+            End Using
+
+            'ds contains one table and we retrieve it with Tables(0)
+            cmdBuilder = New OleDbCommandBuilder(dt)
+            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
+            cmdBuilder.RefreshSchema()
+
+            If ds.Tables(0).Rows.Count = 0 Then
+                Dim NEWcmd As New OleDbCommand
+                NEWcmd.Connection = Koni
+
+                NEWcmd.CommandText = "INSERT INTO KalendertermineSerieExceptions ([LastUpdated], [StartTime], [EndTime], [StartDate], [EndDate], OldStartDateTime, OldEndDateTime, KalID, Deleted, GoogleInstanceID) " &
+                    " VALUES (@LastUpdated, @StartTime, @EndTime, @StartDate, @EndDate, @OldStartDateTime, @OldEndDateTime, @KalID, @Deleted, @GoogleInstanceID); "
+                NEWcmd.Parameters.AddWithValue("@LastUpdated", OleDbType.DBTimeStamp).Value = New DateTime(CalEvent.Updated.Value.Year, CalEvent.Updated.Value.Month, CalEvent.Updated.Value.Day, CalEvent.Updated.Value.Hour, CalEvent.Updated.Value.Minute, CalEvent.Updated.Value.Second)
+
+
+                If CalEvent.Start.DateTime IsNot Nothing Then
+                    Dim datenswert As New DateTime(CalEvent.Start.DateTime.Value.Year, CalEvent.Start.DateTime.Value.Month, CalEvent.Start.DateTime.Value.Day)
+                    NEWcmd.Parameters.AddWithValue("@StartDate", OleDbType.Double).Value = datenswert.ToOADate
+                    Dim datenSTD = New DateTime(1899, 12, 30, CalEvent.Start.DateTime.Value.Hour, CalEvent.Start.DateTime.Value.Minute, CalEvent.Start.DateTime.Value.Second)
+                    NEWcmd.Parameters.AddWithValue("@StartTime", OleDbType.Double).Value = datenSTD.ToOADate
+                Else
+                    NEWcmd.Parameters.AddWithValue("@StartDate", OleDbType.Double).Value = New DateTime(CLng(CalEvent.Start.Date)).ToOADate
+                    Dim myTime As DateTime = New DateTime(1899, 12, 30, 6, 0, 0)
+                    NEWcmd.Parameters.AddWithValue("@StartTime", OleDbType.Double).Value = myTime.ToOADate
+                End If
+
+                If CalEvent.End.DateTime IsNot Nothing Then
+                    Dim datenswert As New DateTime(CalEvent.End.DateTime.Value.Year, CalEvent.End.DateTime.Value.Month, CalEvent.End.DateTime.Value.Day)
+                    NEWcmd.Parameters.AddWithValue("@EndDate", OleDbType.Double).Value = datenswert.ToOADate
+                    Dim datenswert1 As New DateTime(1899, 12, 30, CalEvent.End.DateTime.Value.Hour, CalEvent.End.DateTime.Value.Minute, CalEvent.End.DateTime.Value.Second)
+                    NEWcmd.Parameters.AddWithValue("@EndTime", OleDbType.Double).Value = datenswert1.ToOADate
+                Else
+                    NEWcmd.Parameters.AddWithValue("@EndDate", OleDbType.Double).Value = New DateTime(CLng(CalEvent.End.Date)).ToOADate
+                    Dim myTime As DateTime = New DateTime(1899, 12, 30, 22, 0, 0)
+                    NEWcmd.Parameters.AddWithValue("@EndTime", OleDbType.Double).Value = myTime.ToOADate
+                End If
+
+                NEWcmd.Parameters.AddWithValue("@OldStartDateTime", OleDbType.Double).Value = CalEvent.OriginalStartTime.DateTime.Value
+
+                NEWcmd.Parameters.AddWithValue("@OldEndDateTime", OleDbType.Double).Value = CalEvent.End.DateTime.Value.ToOADate
+                NEWcmd.Parameters.AddWithValue("@KalID", TerminSerieID)
+
+
+                If CalEvent.Status = "cancelled" Then
+                    NEWcmd.Parameters.AddWithValue("@Deleted", True)
+                Else
+                    NEWcmd.Parameters.AddWithValue("@Deleted", False)
+                End If
+                NEWcmd.Parameters.AddWithValue("@GoogleInstanceID", CalEvent.Id)
+                Try
+                    Koni.Open()
+                    NEWcmd.ExecuteNonQuery()
+                    Koni.Close()
+                Catch ex As Exception
+                    WriteErrorLog(ex.Message & "_" & ex.StackTrace & "AddNew Exception for KalID = " & TerminSerieID)
+                End Try
+
+            End If
+
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+        End Try
+    End Sub
+    Private Function GetValueFromTable_Access(ByVal Table As String, ByVal Field As String, ByVal Filter As String, ByVal DB As String) As String
+        Try
+            Dim AccessDB As String
+            AccessDB = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessData & DB
+
+            Dim KalID As String
+            Dim cmd As New OleDbCommand
+            Dim dt As New OleDbDataAdapter
+            Dim ds As New DataTable
+            Dim Term As New OleDbConnection
+            Using Term
+                Term = New OleDbConnection(AccessDB)
+
+                Term.Open()
+                cmd.Connection = Term
+                cmd.CommandText = "SELECT " & Field & " FROM " & Table & " WHERE " & Filter
+                dt.SelectCommand = cmd
+                dt.Fill(ds)
+                Term.Close()
+            End Using
+            If ds.Rows.Count > 0 Then
+                For Each row As DataRow In ds.Rows
+                    Field = Field.Replace("`", "") 'Behandlung von Felder mit Leerzeichen :  Kopfdaten.`Datum Von`
+                    KalID = row(Field).ToString
+                    Return KalID
+                Next
+            Else
+                Return ""
+            End If
+
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & " " & ex.StackTrace)
+            Return ""
+        End Try
+
+    End Function
+
+    Private Function GetChildGoogleUID_FromKalID_PN_Access(ByVal GUID As String, ByVal StartDateTime As DateTime, ByVal EndDateTime As DateTime) As String
+
+        'Liefert die UniqueID des der Veranstaltung aus der GoogleCalendar-Cloud aus der KalenderTermine-Tabelle
+        Try
+            Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+
+            Dim Koni As New OleDbConnection
+
+            Dim ODBC As New OleDbCommand
+            Dim dt As New OleDbDataAdapter
+            Dim ds As New DataSet
+            Dim googleID As String = String.Empty
+            Dim googleIDChild As String = String.Empty
+            Using Koni
+                Koni = New OleDbConnection(AccessConnectionString)
+                Koni.Open()
+                ODBC.Connection = Koni
+                ODBC.CommandText = "SELECT * FROM KalenderTermine WHERE GUID = @GUID"
+                ODBC.Parameters.AddWithValue("@GUID", If(GUID, ""))
+                dt.SelectCommand = ODBC
+                dt.Fill(ds)
+                Koni.Close()
+            End Using
+            If Not ds.Tables(0).Rows.Count = 0 Then
+
+                For Each row As DataRow In ds.Tables(0).Rows
+                    googleID = (row("GoogleUID"))
+                Next
+
+            End If
+
+
+            Dim lookupRequest = service.Events.Instances(Cal_ID, googleID)
+            lookupRequest.ShowDeleted = True 'wird benötigt um die deleted-Schlüssel zu erhalten!
+            lookupRequest.MaxResults = 2500
+            lookupRequest.TimeMin = Now.AddDays(-3)
+
+            Dim lookupResult As Events = lookupRequest.Execute()
+            Dim events As List(Of [Event]) = lookupResult.Items
+
+            For Each evt As [Event] In events
+                If evt.Start.DateTime = StartDateTime AndAlso evt.End.DateTime = EndDateTime Then
+                    googleIDChild = evt.Id
+                End If
+
+            Next
+
+            Return googleIDChild
+
+
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            Return ""
+
+        End Try
+
+    End Function
+
+    Private Function GetKalGUID_FromGoogleUID_PN_Access(ByVal ID As String) As String
+
+        Try
+
+            Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+
+            Dim Koni As New OleDbConnection
+
+            Dim ODBC As New OleDbCommand
+            Dim dt As New OleDbDataAdapter
+            Dim ds As New DataSet
+            Dim GUID As String = String.Empty
+            Using Koni
+                Koni = New OleDbConnection(AccessConnectionString)
+                Koni.Open()
+                ODBC.Connection = Koni
+                ODBC.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
+                ODBC.Parameters.AddWithValue("@GoogleUID", If(ID, ""))
+                dt.SelectCommand = ODBC
+                dt.Fill(ds)
+                Koni.Close()
+            End Using
+            If Not ds.Tables(0).Rows.Count = 0 Then
+                For Each row As DataRow In ds.Tables(0).Rows
+                    GUID = (row("GUID").ToString)
+                    GUID.Replace("{", "") 'Klammern und Leerzeichen würden bei der KalenderGUID-Erstellung als FileName benötigt
+                    GUID.Replace("}", "")
+                    GUID.Replace(" ", "")
+                    Return GUID
+                Next
+            End If
+            Return ""
+
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            Return ""
+
+        End Try
+
+    End Function
+    Private Function GetKalGUID_FromKalID_PN_Access(ByVal ID As Integer) As String
+
+        Try
+
+            Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+
+            Dim Koni As New OleDbConnection
+
+            Dim ODBC As New OleDbCommand
+            Dim dt As New OleDbDataAdapter
+            Dim ds As New DataSet
+            Dim GUID As String = String.Empty
+            Using Koni
+                Koni = New OleDbConnection(AccessConnectionString)
+                Koni.Open()
+                ODBC.Connection = Koni
+                ODBC.CommandText = "SELECT * FROM KalenderTermine WHERE ID = " & ID
+                dt.SelectCommand = ODBC
+                dt.Fill(ds)
+                Koni.Close()
+            End Using
+            If Not ds.Tables(0).Rows.Count = 0 Then
+                For Each row As DataRow In ds.Tables(0).Rows
+                    GUID = (row("GUID").ToString)
+                    GUID.Replace("{", "") 'Klammern und Leerzeichen würden bei der KalenderGUID-Erstellung als FileName benötigt
+                    GUID.Replace("}", "")
+                    GUID.Replace(" ", "")
+                    Return GUID
+                Next
+            End If
+            Return ""
+
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            Return ""
+
+        End Try
+
+    End Function
+
+    Private Function GetKalID_FromGoogleUID_PN_Access(ByVal ID As String) As Integer
+
+        Try
+
+            Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+
+            Dim Koni As New OleDbConnection
+
+            Dim ODBC As New OleDbCommand
+            Dim dt As New OleDbDataAdapter
+            Dim ds As New DataSet
+            Dim GUID As String = String.Empty
+            Using Koni
+                Koni = New OleDbConnection(AccessConnectionString)
+                Koni.Open()
+                ODBC.Connection = Koni
+                ODBC.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
+                ODBC.Parameters.AddWithValue("@GoogleUID", If(ID, ""))
+                dt.SelectCommand = ODBC
+                dt.Fill(ds)
+                Koni.Close()
+            End Using
+            If Not ds.Tables(0).Rows.Count = 0 Then
+                For Each row As DataRow In ds.Tables(0).Rows
+                    GUID = (row("ID"))
+                    Return GUID
+                Next
+            End If
+            Return 0
+
+        Catch ex As Exception
+            WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            Return 0
+
+        End Try
+
+    End Function
+End Class
