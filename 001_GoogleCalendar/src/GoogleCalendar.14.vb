@@ -104,7 +104,7 @@ Partial Public Class GoogleCalendar
                             ' subtracted to store the last day it covers. An all-day event on the
                             ' 5th arrives with End.Date on the 6th and is stored with EndDate on
                             ' the 5th.
-                            Dim dtmEndDate As Date = DateAdd(DateInterval.Day, -1, Item.End.Date)
+                            Dim dtmEndDate As Date = DateAdd(DateInterval.Day, -1, CDate(Item.End.Date))
                             command.Parameters.AddWithValue("@EndDate", OleDbType.DBTimeStamp).Value = dtmEndDate
                             Dim dtmEnd As Date = New DateTime(1899, 12, 30, 22, 0, 0)
                             command.Parameters.AddWithValue("@EndTime", OleDbType.DBTimeStamp).Value = dtmEnd
@@ -186,7 +186,7 @@ Partial Public Class GoogleCalendar
                             command.Parameters.AddWithValue("@EndTime", OleDbType.DBTimeStamp).Value = dtmEnd
 
                         Else
-                            Dim dtmEndDate As Date = DateAdd(DateInterval.Day, -1, Item.End.Date)
+                            Dim dtmEndDate As Date = DateAdd(DateInterval.Day, -1, CDate(Item.End.Date))
                             command.Parameters.AddWithValue("@EndDate", OleDbType.DBTimeStamp).Value = dtmEndDate
                             Dim dtmEnd As Date = New DateTime(1899, 12, 30, 22, 0, 0)
                             command.Parameters.AddWithValue("@EndTime", OleDbType.DBTimeStamp).Value = dtmEnd
@@ -275,7 +275,7 @@ Partial Public Class GoogleCalendar
                                     row("EndTime") = dtmEnd
 
                                 Else
-                                    Dim dtmEndDate As Date = DateAdd(DateInterval.Day, -1, Item.End.Date)
+                                    Dim dtmEndDate As Date = DateAdd(DateInterval.Day, -1, CDate(Item.End.Date))
                                     row("EndDate") = dtmEndDate
                                     Dim dtmEnd As Date = New DateTime(1899, 12, 30, 22, 0, 0)
                                     row("EndTime") = dtmEnd

@@ -150,7 +150,7 @@ Partial Public Class GoogleCalendar
                                     ' The all-day end date from Google is the day after the last
                                     ' day. One day is subtracted, so an event on day N with end
                                     ' N+1 is stored ending on day N at 22:00.
-                                    bisdate = DateAdd(DateInterval.Day, -1, ev.End.Date)
+                                    bisdate = DateAdd(DateInterval.Day, -1, CDate(ev.End.Date))
                                     comm.Parameters.AddWithValue("@bisDatum", bisdate)
                                     Dim biszeit As New DateTime
                                     biszeit = New DateTime(1899, 12, 30, 22, 0, 0)
@@ -317,7 +317,7 @@ Partial Public Class GoogleCalendar
                                             r("bisZeit") = biszeit
                                         Else
                                             Dim bisdate As DateTime
-                                            bisdate = DateAdd(DateInterval.Day, -1, ev.End.Date)
+                                            bisdate = DateAdd(DateInterval.Day, -1, CDate(ev.End.Date))
                                             r("bisDatum") = bisdate
                                             Dim biszeit As New DateTime
                                             biszeit = New DateTime(1899, 12, 30, 22, 0, 0)

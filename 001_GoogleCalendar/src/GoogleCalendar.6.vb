@@ -258,7 +258,7 @@ Partial Public Class GoogleCalendar
                             ' For all-day events Google's end date is exclusive, so one day is
                             ' taken off. A one-day event whose end date is the day after its start
                             ' is stored with EndDate equal to StartDate.
-                            Dim mEndDate = DateAdd(DateInterval.Day, -1, entry.End.Date)
+                            Dim mEndDate = DateAdd(DateInterval.Day, -1, CDate(entry.End.Date))
                             cmd2.Parameters.AddWithValue("@EndDate", mEndDate)
                             Dim eTime = New DateTime(1899, 12, 30, 22, 0, 0)
                             cmd2.Parameters.AddWithValue("@EndTime", eTime)
@@ -353,7 +353,7 @@ Partial Public Class GoogleCalendar
                             Dim eTime = New DateTime(1899, 12, 30, entry.End.DateTime.Value.Hour, entry.End.DateTime.Value.Minute, entry.End.DateTime.Value.Second)
                             cmd2.Parameters.AddWithValue("@EndTime", eTime)
                         Else
-                            Dim mEndDate = DateAdd(DateInterval.Day, -1, entry.End.Date)
+                            Dim mEndDate = DateAdd(DateInterval.Day, -1, CDate(entry.End.Date))
                             cmd2.Parameters.AddWithValue("@EndDate", mEndDate)
                             Dim eTime = New DateTime(1899, 12, 30, 22, 0, 0)
                             cmd2.Parameters.AddWithValue("@EndTime", eTime)
@@ -432,7 +432,7 @@ Partial Public Class GoogleCalendar
                                     Dim eTime = New DateTime(1899, 12, 30, entry.End.DateTime.Value.Hour, entry.End.DateTime.Value.Minute, entry.End.DateTime.Value.Second)
                                     drRow.Item("EndTime") = eTime
                                 Else
-                                    Dim mEndDate = DateAdd(DateInterval.Day, -1, entry.End.Date)
+                                    Dim mEndDate = DateAdd(DateInterval.Day, -1, CDate(entry.End.Date))
                                     drRow.Item("EndDate") = mEndDate
                                     Dim eTime = New DateTime(1899, 12, 30, 22, 0, 0)
                                     drRow.Item("EndTime") = eTime

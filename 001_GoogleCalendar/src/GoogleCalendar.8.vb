@@ -51,7 +51,7 @@ Partial Public Class GoogleCalendar
                 Else
                     ' For all-day events the end date is exclusive, so one day is subtracted. An
                     ' event on 3 to 4 May arrives with end date 5 May and is stored as 4 May.
-                    Dim NewDate As Date = DateAdd(DateInterval.Day, -1, calendarEvent.End.Date)
+                    Dim NewDate As Date = DateAdd(DateInterval.Day, -1, CDate(calendarEvent.End.Date))
                     PNTableAppend.Fields("bisDatum").Value = NewDate
                     Dim TimeValue As DateTime = New DateTime(1899, 12, 30, 22, 0, 0)
                     PNTableAppend.Fields("bisZeit").Value = TimeValue

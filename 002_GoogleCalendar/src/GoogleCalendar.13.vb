@@ -80,7 +80,7 @@ Partial Public Class GoogleCalendar
                             ' The calendar API gives all-day events an exclusive end date. An
                             ' event covering one day, whose End.Date is the following day, is
                             ' stored with EndDate on that same day, and EndTime is fixed at 22:00.
-                            recsetz.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, item.End.Date)
+                            recsetz.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(item.End.Date))
                             recsetz.Fields("EndTime").Value = New DateTime(1899, 12, 30, 22, 0, 0)
 
                         End If
@@ -137,7 +137,7 @@ Partial Public Class GoogleCalendar
                                 recset.Fields("EndTime").Value = New DateTime(1899, 12, 30, item.End.DateTime.Value.Hour, item.End.DateTime.Value.Minute, item.End.DateTime.Value.Second)
 
                             Else
-                                recset.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, item.End.Date)
+                                recset.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(item.End.Date))
                                 recset.Fields("EndTime").Value = New DateTime(1899, 12, 30, 22, 0, 0)
 
                             End If
@@ -225,7 +225,7 @@ Partial Public Class GoogleCalendar
                                         recset.Fields("EndTime").Value = New DateTime(1899, 12, 30, item.End.DateTime.Value.Hour, item.End.DateTime.Value.Minute, item.End.DateTime.Value.Second)
 
                                     Else
-                                        recset.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, item.End.Date)
+                                        recset.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(item.End.Date))
                                         recset.Fields("EndTime").Value = New DateTime(1899, 12, 30, 22, 0, 0)
 
                                     End If

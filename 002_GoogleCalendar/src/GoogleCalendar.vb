@@ -188,45 +188,6 @@ Partial Public Class GoogleCalendar
         Environment.Exit(0)
     End Sub
 
-    Private Async Function GetGredentials() As System.Threading.Tasks.Task
-
-        Select Case MonthsToSync
-            Case 1
-                scopes.Add(CalendarService.Scope.Calendar)
-
-            Case 2
-                scopes.Add(CalendarService.Scope.Calendar)
-
-            Case 3
-                scopes.Add(CalendarService.Scope.Calendar)
-
-            Case Else
-                scopes.Add(CalendarService.Scope.Calendar)
-
-        End Select
-
-        Dim Scop() As String = scopes.ToArray
-
-        Try
-            Using watcher As FileSystemWatcher = New FileSystemWatcher()
-
-                watcher.Path = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\Google.Apis.Auth"
-
-                watcher.Filter = "Google*"
-                ' With SynchronizingObject set, watcher events are raised on the form's UI thread.
-                watcher.SynchronizingObject = Me
-
-                Await Task.Factory.StartNew(Sub()
-                                            End Sub)
-
-            End Using
-
-        Catch ex As Exception
-
-        End Try
-
-    End Function
-
     Private Sub Form1_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
 
         Dim ArgNr As Integer

@@ -5,6 +5,19 @@ Imports System.Reflection
 Namespace Global.DAO
 
 #Region "Collections"
+    <ComImport, _
+    Guid("000000A0-0000-0010-8000-00AA006D2EA4"), _
+    TypeIdentifier()> _
+    Public Interface _Collection
+    End Interface
+
+    <ComImport, _
+    Guid("000000A2-0000-0010-8000-00AA006D2EA4"), _
+    TypeIdentifier()> _
+    Public Interface _DynaCollection
+        Inherits _Collection
+    End Interface
+
     ''' <summary>
     ''' Embedded COM types: GUIDs and DispIds must match the DAO type library, and only the members
     ''' declared here are callable.
@@ -43,6 +56,65 @@ Namespace Global.DAO
 #End Region
 
 #Region "Objects"
+    <ComImport, _
+    Guid("0000000A-0000-0010-8000-00AA006D2EA4"), _
+    TypeIdentifier()> _
+    Public Interface _DAO
+    End Interface
+
+    <ComImport, _
+    Guid("00000021-0000-0010-8000-00AA006D2EA4"), _
+    TypeIdentifier()> _
+    Public Interface _DBEngine
+        Inherits _DAO
+        Function OpenDatabase( _
+           <[In]()> <MarshalAs(UnmanagedType.BStr)> ByVal Name As String, _
+           <[In](), MarshalAs(UnmanagedType.Struct)> Optional ByVal Options As Object = Nothing, _
+           <[In](), MarshalAs(UnmanagedType.Struct)> Optional ByVal [ReadOnly] As Object = Nothing, _
+           <[In](), MarshalAs(UnmanagedType.Struct)> Optional ByVal Connect As Object = Nothing) As Database
+    End Interface
+
+    ''' <summary>
+    ''' New DBEngine creates the COM class DBEngineClass, which the Access database engine
+    ''' registers.
+    ''' </summary>
+    <ComImport, _
+    Guid("00000021-0000-0010-8000-00AA006D2EA4"), _
+    CoClass(GetType(DBEngineClass)), _
+    TypeIdentifier()> _
+    Public Interface DBEngine
+        Inherits _DBEngine
+    End Interface
+
+    <ComImport, _
+    Guid("00000100-0000-0010-8000-00AA006D2EA4"), _
+    ClassInterface(ClassInterfaceType.None)> _
+    Public Class DBEngineClass
+    End Class
+
+    <ComImport, _
+    Guid("00000049-0000-0010-8000-00AA006D2EA4"), _
+    TypeIdentifier()> _
+    Public Interface TableDef
+        Inherits _DAO
+    End Interface
+
+    <ComImport, _
+    Guid("00000051-0000-0010-8000-00AA006D2EA4"), _
+    DefaultMember("Value"), _
+    TypeIdentifier()> _
+    Public Interface Field
+        Inherits _DAO
+        <DispId(0)> _
+        Property Value() As <MarshalAs(UnmanagedType.Struct)> Object
+    End Interface
+
+    Public Enum UpdateTypeEnum
+        dbUpdateRegular = 1
+        dbUpdateCurrentRecord = 2
+        dbUpdateBatch = 4
+    End Enum
+
     ''' <summary>
     ''' Shadows hides the same-named members of the base interface so these declarations are used.
     ''' </summary>
@@ -59,9 +131,9 @@ Namespace Global.DAO
         <DispId(1610809383)> _
         Shadows Function OpenRecordset( _
            <[In]()> <MarshalAs(UnmanagedType.BStr)> ByVal Name As String, _
-           <[In](), [Optional](), MarshalAs(UnmanagedType.Struct)> ByVal Type As Object, _
-           <[In](), [Optional](), MarshalAs(UnmanagedType.Struct)> ByVal Options As Object, _
-           <[In](), [Optional](), MarshalAs(UnmanagedType.Struct)> ByVal LockEdit As Object) As Recordset
+           <[In](), MarshalAs(UnmanagedType.Struct)> Optional ByVal Type As Object = Nothing, _
+           <[In](), MarshalAs(UnmanagedType.Struct)> Optional ByVal Options As Object = Nothing, _
+           <[In](), MarshalAs(UnmanagedType.Struct)> Optional ByVal LockEdit As Object = Nothing) As Recordset
     End Interface
 
     <ComImport, _
