@@ -22,6 +22,6 @@ fi
 export PATH="$root/stubs:$PATH" MONO_IOMAP=all MONO_MANAGED_WATCHER=1
 cd "$host/Handwerk/GoogleCalendar$part"
 if [ -z "$DISPLAY" ]; then
-  exec xvfb-run -a -s "-screen 0 1024x768x24" mono GoogleCalendar.exe "$@"
+  exec xvfb-run -a -s "-screen 0 1024x768x24 -noreset" mono GoogleCalendar.exe "$@"
 fi
 exec mono GoogleCalendar.exe "$@"

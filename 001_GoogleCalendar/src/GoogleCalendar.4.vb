@@ -30,9 +30,8 @@ Partial Public Class GoogleCalendar
 
             Dim PNConn As MySql.Data.MySqlClient.MySqlConnection = Nothing
             Dim ds As New DataSet
-            ' The lookup result is converted with CInt. A non-numeric result throws, and the outer
-            ' Catch logs it without updating anything.
-            Dim KalGuid As Integer = CInt(GetKalGUID_FromGoogleUID_PN_MySQL(GoogleUID))
+            ' With no row for the event the ID is 0, and the update changes nothing.
+            Dim KalGuid As Integer = GetKalID_FromGoogleUID_PN_MySQL(GoogleUID)
 
             Dim strConn As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
             PNConn = New MySql.Data.MySqlClient.MySqlConnection(strConn)
@@ -105,6 +104,9 @@ Partial Public Class GoogleCalendar
             Dim CounterEvents As Integer = 0
 
             PN_adapter.Fill(ds)
+            ' Closed here, because the series exception updates below open the connection
+            ' themselves; the adapters open and close it as they need it.
+            PNConn.Close()
             If ds.Tables(0).Rows.Count > 0 Then
                 Dim row As DataRow
                 For Each row In ds.Tables(0).Rows

@@ -115,9 +115,9 @@ Partial Public Class GoogleCalendar
                 cmd.Connection = oConn
 
                 cmd.CommandText = "INSERT INTO KalendertermineSerieExceptions " & _
-                                "(KalID, StartTime, EndTime, StartDate, EndDate, LastUpdated, Deleted, GoogleInstanceID, OldStartDateTime, OldEndDateTime) " & _
+                                "(KalID, KalGUID, StartTime, EndTime, StartDate, EndDate, LastUpdated, Deleted, GoogleInstanceID, OldStartDateTime, OldEndDateTime) " & _
                                 " VALUES " & _
-                                "(@KalID, @StartTime, @EndTime, @StartDate, @EndDate, @LastUpdated, @Deleted, @GoogleInstanceID, @OldStartDateTime, @OldEndDateTime); " & _
+                                "(@KalID, @KalGUID, @StartTime, @EndTime, @StartDate, @EndDate, @LastUpdated, @Deleted, @GoogleInstanceID, @OldStartDateTime, @OldEndDateTime); " & _
                                 "SELECT LAST_INSERT_ID();"
 
                 ' Milliseconds are dropped here, so an update at 10:15:30.750 is stored as
@@ -160,6 +160,7 @@ Partial Public Class GoogleCalendar
 
 
                 Dim KalGUID As String = GetKalGUID_FromKalID_PN_MySQL(ID)
+                cmd.Parameters.AddWithValue("@KalID", ID)
                 cmd.Parameters.AddWithValue("@KalGUID", KalGUID)
 
                 ' A cancelled occurrence is written as a row flagged Deleted rather than left out,

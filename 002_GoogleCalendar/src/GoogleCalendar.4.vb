@@ -28,8 +28,8 @@ Partial Public Class GoogleCalendar
                 Dim KalGUID As String
                 Dim cmd As New MySqlCommand
                 cmd.Connection = oConn
-                cmd.CommandText = "INSERT INTO KalendertermineSerieExceptions (KalID, StartTime, EndTime, StartDate, EndDate, LastUpdated, Deleted, GoogleInstanceID, OldStartDateTime, OldEndDateTime) " _
-                                  & " VALUES (@KalID, @StartTime, @EndTime, @StartDate, @EndDate, @LastUpdated, @Deleted, @GoogleInstanceID, @OldStartDateTime, @OldEndDateTime); SELECT LAST_INSERT_ID();"
+                cmd.CommandText = "INSERT INTO KalendertermineSerieExceptions (KalID, KalGUID, StartTime, EndTime, StartDate, EndDate, LastUpdated, Deleted, GoogleInstanceID, OldStartDateTime, OldEndDateTime) " _
+                                  & " VALUES (@KalID, @KalGUID, @StartTime, @EndTime, @StartDate, @EndDate, @LastUpdated, @Deleted, @GoogleInstanceID, @OldStartDateTime, @OldEndDateTime); SELECT LAST_INSERT_ID();"
                 ' Rebuilding the date drops milliseconds, so 10:15:30.250 is stored as 10:15:30.
                 cmd.Parameters.AddWithValue("@LastUpdated", New Date(CalEventException.Updated.Value.Year, CalEventException.Updated.Value.Month, CalEventException.Updated.Value.Day, CalEventException.Updated.Value.Hour, CalEventException.Updated.Value.Minute, CalEventException.Updated.Value.Second))
                 If CalEventException.Start.DateTime IsNot Nothing Then
@@ -64,6 +64,7 @@ Partial Public Class GoogleCalendar
 
                 KalGUID = GetKalGUID_FromKalID_PN_MySQL(ID)
 
+                cmd.Parameters.AddWithValue("@KalID", ID)
                 cmd.Parameters.AddWithValue("@KalGUID", KalGUID)
                 If CalEventException.Status = "cancelled" Then
                     cmd.Parameters.AddWithValue("@Deleted", CBool(True))

@@ -86,6 +86,7 @@ Public Class SyncTests
             Assert.Equal(t.AddHours(15.25).ToString("yyyy-MM-dd'T'HH:mm:ss"), ev("end")("dateTime").ToString())
             Assert.Equal("Europe/Berlin", ev("start")("timeZone").ToString())
             Assert.Equal("PN", CStr(host.Execute("SELECT GoogleSyncMaster FROM kalendertermine")))
+            Assert.Equal("", host.ErrorLog(part))
         End Using
     End Sub
 
@@ -109,6 +110,7 @@ Public Class SyncTests
             Assert.Equal(events(0)("id").ToString(), CStr(r("GoogleUID")))
             Assert.Equal("PN", CStr(r("GoogleSyncMaster")))
             Assert.False(IsDBNull(r("GoogleSyncTime")))
+            Assert.Equal("", host.ErrorLog(part))
         End Using
     End Sub
 
