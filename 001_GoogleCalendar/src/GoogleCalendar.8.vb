@@ -91,6 +91,7 @@ Partial Public Class GoogleCalendar
                     ' up by the master's Google ID.
                     Dim MasterGUID_PN As String = GetKalGUID_FromGoogleUID_PN_Access(calendarEvent.RecurringEventId)
                     PNTableAppend.Fields("ParentRecurringGUID").Value = MasterGUID_PN
+                    SetLastUpdated_KalTermin_Serie_Access_DAO(calendarEvent.RecurringEventId, calendarEvent.Updated.Value)
                 Else
                     PNTableAppend.Fields("ParentRecurringGUID").Value = ""
                 End If

@@ -363,6 +363,7 @@ Partial Public Class GoogleCalendar
                                         oRow("KzOutlookNotSync") = True
                                         Dim kalGuid As String = GetKalGUID_FromGoogleUID_PN_Access(Item.RecurringEventId)
                                         oRow("ParentRecurringGUID") = kalGuid
+                                        SetLastUpdated_KalTermin_Serie_Access_DAO(Item.RecurringEventId, Item.Updated.Value)
                                         'Serienterminausnahmen sichern
                                         'Wenn dieser Update-Termin eine Serienterminausnahme-Datensatz ist:
                                         Check_RecurringEventID_InKalenderTermineExceptions_Access_DAO(Item.RecurringEventId, Item, oRow("ID"))

@@ -240,6 +240,7 @@ Partial Public Class GoogleCalendar
                     ' imported for that series.
                     Dim RecurringEventId As String = GetKalGUID_FromGoogleUID_PN_Access(calendarEvent.RecurringEventId)
                     dao_rs.Fields("ParentRecurringGUID").Value = RecurringEventId
+                    SetLastUpdated_KalTermin_Serie_Access_DAO(calendarEvent.RecurringEventId, calendarEvent.Updated.Value)
 
                 Else
                     dao_rs.Fields("ParentRecurringGUID").Value = ""

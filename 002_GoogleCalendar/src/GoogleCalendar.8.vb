@@ -366,6 +366,7 @@ Partial Public Class GoogleCalendar
 
                                 Dim MasterKalGUID As String = GetKalGUID_FromGoogleUID_PN_Access(calendarEvent.RecurringEventId)
                                 row.Item("ParentRecurringGUID") = MasterKalGUID
+                                SetLastUpdated_KalTermin_Serie_Access_DAO(calendarEvent.RecurringEventId, calendarEvent.Updated.Value)
 
                                 '' ID aus der KalenderRecurrence anhand des Recurrence-Ids aufsuchen und als Exception in KalenderTermineException eintragen
                                 Check_RecurringEventID_InKalenderTermineExceptions_Access_DAO(calendarEvent.RecurringEventId, calendarEvent, CInt(row.Item("ID")))
