@@ -29,8 +29,8 @@ Public Class TokenTests
         Try
             Dim authFolder = Path.Combine(host.Home, ".config", "Google.Apis.Auth")
             Dim tokenFile = Path.Combine(authFolder, "Google.Apis.Auth.OAuth2.Responses.TokenResponse-alice@example.com")
-            Assert.True(SpinWait.SpinUntil(Function() Directory.Exists(authFolder), 60000), "no sign-in started")
-            Thread.Sleep(2000)
+            Assert.True(SpinWait.SpinUntil(Function() File.Exists(Path.Combine(host.Home, "google-signin-url.txt")), 60000), "no sign-in page opened")
+            Thread.Sleep(1000)
             Dim info As New ProcessStartInfo(Path.Combine(Host.Root, "stubs", "google-signin"), "alice@example.com") With {.RedirectStandardOutput = True}
             info.Environment("HOME") = host.Home
             info.Environment.Remove("XDG_CONFIG_HOME")
