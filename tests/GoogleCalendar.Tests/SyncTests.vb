@@ -181,7 +181,9 @@ Public Class SyncTests
             host.WriteIni("PWD=" & If(pwd = "", "", Convert.ToBase64String(Encoding.UTF8.GetBytes(xored))) & vbLf & "PASSWORD=" & password)
             host.Calendar(Alice) = New JArray(Host.GoogleEvent("ev1", Alice, host.Tomorrow.AddHours(9), host.Tomorrow.AddHours(10), "Termin", Date.Now))
 
-            host.Start(1).WaitForExit(20000)
+            ' A refused sign-in to MySQL shows a message and waits; the rows tell the result.
+            Dim program = host.Start(1)
+            If Not program.WaitForExit(15000) Then program.Kill(True)
 
             Assert.Equal(If(synced, 1L, 0L), CLng(host.Execute("SELECT COUNT(*) FROM kalendertermine")))
         End Using
