@@ -44,8 +44,7 @@ Partial Public Class GoogleCalendar
     Dim Cal_ID As String = String.Empty
     Dim Msg As String = String.Empty
     ''' <summary>
-    ''' MonthsToSync defaults to 12. Every branch of the scope Select adds the same calendar scope
-    ''' whatever the value.
+    ''' MonthsToSync defaults to 12: the sync reads Google events up to that many months ahead.
     ''' </summary>
     Dim MonthsToSync As Int32 = 12
     Dim skipGoogleAccount As Boolean = False
