@@ -118,12 +118,7 @@ Namespace Google.Apis.Calendar.v3
 
             Public Function Execute() As [Event]
                 Dim events As List(Of [Event]) = CalendarStore.Load(calendarId)
-                Dim stored As [Event] = events.Find(Function(e) e.Id = eventId)
-                If stored Is Nothing Then
-                    ' A not yet stored instance of a series becomes an exception of that series.
-                    stored = CalendarStore.NewInstance(events, eventId)
-                    events.Add(stored)
-                End If
+                Dim stored As [Event] = CalendarStore.Stored(events, eventId)
                 If Not SameTime(stored.Start, body.Start) OrElse Not SameTime(stored.End, body.End) Then
                     stored.Sequence = stored.Sequence.GetValueOrDefault() + 1
                 End If
@@ -157,11 +152,7 @@ Namespace Google.Apis.Calendar.v3
 
             Public Function Execute() As String
                 Dim events As List(Of [Event]) = CalendarStore.Load(calendarId)
-                Dim stored As [Event] = events.Find(Function(e) e.Id = eventId)
-                If stored Is Nothing Then
-                    stored = CalendarStore.NewInstance(events, eventId)
-                    events.Add(stored)
-                End If
+                Dim stored As [Event] = CalendarStore.Stored(events, eventId)
                 stored.Status = "cancelled"
                 stored.Updated = DateTime.Now
                 CalendarStore.Save(calendarId, events)
@@ -247,14 +238,21 @@ Namespace Google.Apis.Calendar.v3
             Return ev
         End Function
 
-        ''' <summary>A new exception for an instance id (master id, "_", start in UTC); 404 for any other id.</summary>
-        Function NewInstance(events As List(Of [Event]), eventId As String) As [Event]
+        ''' <summary>
+        ''' The stored event with this id. A not yet stored instance id (master id, "_", start in UTC)
+        ''' is stored as a new exception of its series; any other id gives 404.
+        ''' </summary>
+        Function Stored(events As List(Of [Event]), eventId As String) As [Event]
+            Dim ev As [Event] = events.Find(Function(e) e.Id = eventId)
+            If ev IsNot Nothing Then Return ev
             Dim cut As Integer = eventId.LastIndexOf("_"c)
             Dim start As DateTime
             If cut < 0 OrElse Not DateTime.TryParseExact(eventId.Substring(cut + 1), "yyyyMMdd'T'HHmmss'Z'", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeUniversal, start) Then
                 Return Find(events, eventId)
             End If
-            Return Occurrence(Find(events, eventId.Substring(0, cut)), start)
+            ev = Occurrence(Find(events, eventId.Substring(0, cut)), start)
+            events.Add(ev)
+            Return ev
         End Function
 
         Function Overlaps(ev As [Event], timeMin As DateTime?, timeMax As DateTime?) As Boolean
