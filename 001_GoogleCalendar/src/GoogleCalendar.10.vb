@@ -269,7 +269,7 @@ Partial Public Class GoogleCalendar
 
 
     ''' <summary>
-    ''' Linked appointments after yesterday whose GoogleSyncTime is older than SyncTime were not
+    ''' Linked appointments after yesterday whose GoogleSyncTime is older than SyncTime's day were not
     ''' confirmed in this run. They are unlinked locally and set to PN as master, without any delete
     ''' online.
     ''' </summary>
@@ -291,7 +291,8 @@ Partial Public Class GoogleCalendar
             ' Positional binding: MitArbNr, vonDatum, GoogleSyncTime, in the placeholder order.
             da.SelectCommand.Parameters.Add("@MitArbNr", OleDb.OleDbType.Integer).Value = MitArbNr
             da.SelectCommand.Parameters.Add("@vonDatum", OleDb.OleDbType.Date).Value = TageGlobalMinStart
-            da.SelectCommand.Parameters.Add("@GoogleSyncTime", OleDb.OleDbType.Date).Value = SyncTime
+            ' The date only, as in the MySQL twin: imported rows carry SyncTime cut to seconds.
+            da.SelectCommand.Parameters.Add("@GoogleSyncTime", OleDb.OleDbType.Date).Value = SyncTime.Date
             da.Fill(dsPN)
 
             If dsPN.Tables(0).Rows.Count > 0 Then

@@ -337,7 +337,7 @@ naechsterKalTermin:
 
     ''' <summary>
     ''' Clears the Google link of appointments starting from one day ago onward whose GoogleSyncTime
-    ''' is older than this run's SyncTime, meaning entries not confirmed in this run. Any step that
+    ''' is older than the day of this run's SyncTime, meaning entries not confirmed in this run. Any step that
     ''' confirms an entry must stamp SyncTime before this runs, or the entry is unlinked.
     ''' </summary>
     Private Sub DeleteLonleyPN_Calendar_Access(MitArbNr As Long, Cal_ID As String, SyncTime As Date)
@@ -364,7 +364,8 @@ naechsterKalTermin:
             VA_Da.SelectCommand = VA_Com
             VA_Da.SelectCommand.Parameters.Add("@MitArbNr", OleDb.OleDbType.Integer).Value = MitArbNr
             VA_Da.SelectCommand.Parameters.Add("@vonDatum", OleDb.OleDbType.Date).Value = SyncTageAb
-            VA_Da.SelectCommand.Parameters.Add("@GoogleSyncTime", OleDb.OleDbType.Date).Value = SyncTime
+            ' The date only, as in the MySQL twin: imported rows carry SyncTime cut to seconds.
+            VA_Da.SelectCommand.Parameters.Add("@GoogleSyncTime", OleDb.OleDbType.Date).Value = SyncTime.Date
             VA_Da.Fill(DS_VA)
 
             If DS_VA.Tables(0).Rows.Count > 0 Then
