@@ -183,7 +183,7 @@ Partial Public Class GoogleCalendar
                                         ' number found by email.
                                         If Not EventAttendee.Email = Cal_ID Then
                                             ''prüfen ob organizer > dann OCMaster=true und damit Mitarbeiter überspringen
-                                            If Not EventAttendee.Organizer Then
+                                            If Not EventAttendee.Organizer.HasValue Then
                                                 Dim EventAttendeeMitarbNr As Long = GetMitarbeiterNrFromEmail_Access(EventAttendee.Email)
 
                                                 Add_KalenderTermineMitarbeiter_Access(EventAttendeeMitarbNr, EventID)
@@ -263,7 +263,7 @@ Partial Public Class GoogleCalendar
                                     For Each EventAttendee As EventAttendee In calendarEvent.Attendees
                                         If Not EventAttendee.Email = Cal_ID Then
                                             ''prüfen ob organizer > dann OCMaster=true und damit Mitarbeiter überspringen
-                                            If Not EventAttendee.Organizer Then
+                                            If Not EventAttendee.Organizer.HasValue Then
                                                 Dim EventAttendeeMitarbNr As Long = GetMitarbeiterNrFromEmail_Access(EventAttendee.Email)
                                                 Dim EventID As Long = 0
                                                 Long.TryParse(row.Item("ID").ToString, EventID)
