@@ -428,7 +428,10 @@ Partial Public Class GoogleCalendar
                 ' Eintrag anlegen
                 neuRecordset.AddNew()
             Else
-                ' Eintrag updaten
+                ' Eintrag updaten: the table is walked to the row with this Google instance ID.
+                Do Until Convert.ToString(neuRecordset.Fields.Item("GoogleInstanceID").Value) = CalEvent.Id
+                    neuRecordset.MoveNext()
+                Loop
                 neuRecordset.Edit()
             End If
 
