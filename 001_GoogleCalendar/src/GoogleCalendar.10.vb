@@ -355,7 +355,7 @@ Partial Public Class GoogleCalendar
                     For Each row As DataRow In ds.Tables(0).Rows
                         ' The object address is used when present, otherwise the main address.
                         If Not IsDBNull(row("ObjStraße")) Then
-                            If row("ObjStrasse").ToString <> "" Then
+                            If row("ObjStraße").ToString <> "" Then
                                 Return row("objStraße") & ", " & row("objS-PLZ") & " " & row("objS-Ort")
                             Else
                                 Return row("Straße") & ", " & row("S-PLZ") & " " & row("S-Ort")

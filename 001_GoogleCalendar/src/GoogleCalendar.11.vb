@@ -292,8 +292,8 @@ Partial Public Class GoogleCalendar
                     End If
                     If dr("EndOnOccurences") = False Then
                         If StrRecurrence <> "" Then StrRecurrence &= ";"
-                        ' The UNTIL value is PatternEndDate as yyyyMMdd plus a fixed UTC time.
-                        StrRecurrence &= "UNTIL=" & strUntil & "T040000Z"
+                        ' The UNTIL value is the end of PatternEndDate's local day in UTC.
+                        StrRecurrence &= "UNTIL=" & Format(CDate(dr("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
                     End If
                 End If
                 '-----
@@ -312,7 +312,9 @@ Partial Public Class GoogleCalendar
                 If dr("RecurrenceType") = 3 Then    'monthly type 2
                     ' Instance goes in front of the converted days, so Instance 2 before days X
                     ' gives 2X, the second such weekday of the month.
-                    strByday = dr("Instance") & strByday
+                    ' Instance 5 is the last such weekday, -1 in RRULE. Each day gets the ordinal.
+                    Dim Ordinal As String = If(dr("Instance") = 5, "-1", dr("Instance").ToString)
+                    strByday = Ordinal & strByday.Replace(",", "," & Ordinal)
                 End If
                 If strByday = "" Then
                 Else
@@ -323,7 +325,8 @@ Partial Public Class GoogleCalendar
             Next
             ' Example: type 0 with an end date, Interval 3 and a mask that converts to empty gives
             ' "RRULE:FREQ=DAILY;INTERVAL=3".
-            If StrRecurrence = "" Then
+            ' A relative yearly series has no FREQ that Google shows, so it gets no rule at all.
+            If Not StrRecurrence.StartsWith("RRULE") Then
             Else
                 ListRecurrence.Add(StrRecurrence)
             End If
@@ -401,7 +404,7 @@ Partial Public Class GoogleCalendar
                 ObjRecordset.Fields("StartTime").Value = dblStartTime
             Else
                 ' All-day instances get the fixed times 06:00 to 22:00.
-                ObjRecordset.Fields("StartDate").Value = New Date(CLng(CalEvent.Start.Date))
+                ObjRecordset.Fields("StartDate").Value = CDate(CalEvent.Start.Date)
                 Dim dblStartTime As Date = New Date(1899, 12, 30, 6, 0, 0)
                 ObjRecordset.Fields("StartTime").Value = dblStartTime
             End If
@@ -410,19 +413,21 @@ Partial Public Class GoogleCalendar
                 Dim dblStartTime As Date = New Date(1899, 12, 30, CalEvent.End.DateTime.Value.Hour, CalEvent.End.DateTime.Value.Minute, CalEvent.End.DateTime.Value.Second)
                 ObjRecordset.Fields("EndTime").Value = dblStartTime
             Else
-                ObjRecordset.Fields("EndDate").Value = New Date(CLng(CalEvent.End.Date))
+                ' Google's all-day end date is exclusive, so one day is taken off, as in the MySQL twin.
+                ObjRecordset.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(CalEvent.End.Date))
                 Dim dblStartTime As Date = New Date(1899, 12, 30, 22, 0, 0)
                 ObjRecordset.Fields("EndTime").Value = dblStartTime
             End If
             If CalEvent.OriginalStartTime IsNot Nothing Then
                 ' The original start is kept as OldStartDateTime. PN2Google_WriteInstances_Access
                 ' later uses it to find this instance again.
-                ObjRecordset.Fields("OldStartDateTime").Value = CalEvent.OriginalStartTime.DateTime.Value
+                ObjRecordset.Fields("OldStartDateTime").Value = CalEvent.OriginalStartTime.DateTime
             Else
                 ObjRecordset.Fields("OldStartDateTime").Value = CalEvent.Start.DateTime
             End If
 
-            ObjRecordset.Fields("OldEndDateTime").Value = CalEvent.End.DateTime.Value
+            ' The original end is the original start plus the instance's duration.
+            ObjRecordset.Fields("OldEndDateTime").Value = CalEvent.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
 
             ObjRecordset.Fields("KalGUID").Value = KalGUID
 

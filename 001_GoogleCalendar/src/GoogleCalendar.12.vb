@@ -34,7 +34,7 @@ Partial Public Class GoogleCalendar
                 oCmd.Connection = oConn
                 oCmd.CommandText = "SELECT * FROM KalenderTermineSerieExceptions WHERE GoogleInstanceID = ?"
                 ' OleDb binds ? placeholders by position. The parameter name is only a label.
-                oCmd.Parameters.AddWithValue("@GoogleInstanceID", If(RecEventID, String.Empty))
+                oCmd.Parameters.AddWithValue("@GoogleInstanceID", CalEvent.Id)
                 oAdapter.SelectCommand = oCmd
                 oAdapter.Fill(oDS)
                 oConn.Close()
@@ -78,13 +78,16 @@ Partial Public Class GoogleCalendar
                     oCmd2.Parameters.AddWithValue("@EndTime", OleDb.OleDbType.Double).Value = datum.ToOADate
                 Else
 
-                    oCmd2.Parameters.AddWithValue("@EndDate", OleDb.OleDbType.Double).Value = CDate(CalEvent.End.Date).ToOADate
+                    ' Google's all-day end date is exclusive, so one day is taken off.
+                    oCmd2.Parameters.AddWithValue("@EndDate", OleDb.OleDbType.Double).Value = DateAdd(DateInterval.Day, -1, CDate(CalEvent.End.Date)).ToOADate
                     Dim datum As New Date(1899, 12, 30, 22, 0, 0)
                     oCmd2.Parameters.AddWithValue("@EndTime", OleDb.OleDbType.Double).Value = datum.ToOADate
                 End If
 
-                oCmd2.Parameters.AddWithValue("@OldStartDateTime", OleDb.OleDbType.Double).Value = CalEvent.OriginalStartTime.DateTime.Value
-                oCmd2.Parameters.AddWithValue("@OldEndDateTime", OleDb.OleDbType.Double).Value = CalEvent.End.DateTime.Value.ToOADate
+                ' An all-day instance has no date-time, so its old start and end are stored as Null.
+                ' The original end is the original start plus the instance's duration.
+                oCmd2.Parameters.AddWithValue("@OldStartDateTime", OleDb.OleDbType.Double).Value = If(CType(CalEvent.OriginalStartTime.DateTime, Object), DBNull.Value)
+                oCmd2.Parameters.AddWithValue("@OldEndDateTime", OleDb.OleDbType.Double).Value = If(CType(CalEvent.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
 
                 oCmd2.Parameters.AddWithValue("@KalID", KalID)
                 ' The status string from the calendar API is compared exactly and in lowercase.
@@ -366,7 +369,8 @@ Partial Public Class GoogleCalendar
                         Dim datum As New DateTime(1899, 12, 30, ev.End.DateTime.Value.Hour, ev.End.DateTime.Value.Minute, ev.End.DateTime.Value.Second)
                         rst.Fields("EndTime").Value = datum
                     Else
-                        rst.Fields("EndDate").Value = CDate(ev.End.Date)
+                        ' Google's all-day end date is exclusive, so one day is taken off.
+                        rst.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(ev.End.Date))
                         Dim datum As New DateTime(1899, 12, 30, 22, 0, 0)
                         rst.Fields("EndTime").Value = datum
                     End If
@@ -374,11 +378,12 @@ Partial Public Class GoogleCalendar
                     ' When there is no OriginalStartTime, the occurrence's current start is used
                     ' as the old start.
                     If ev.OriginalStartTime Is Nothing = False Then
-                        rst.Fields("OldStartDateTime").Value = ev.OriginalStartTime.DateTime.Value
+                        rst.Fields("OldStartDateTime").Value = ev.OriginalStartTime.DateTime
                     Else
                         rst.Fields("OldStartDateTime").Value = ev.Start.DateTime
                     End If
-                    rst.Fields("OldEndDateTime").Value = ev.End.DateTime
+                    ' The old end is the original start plus the series' duration.
+                    rst.Fields("OldEndDateTime").Value = ev.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
                     rst.Fields("KalGUID").Value = GetKalGUID_FromKalID_PN_Access(ID)
                     If ev.Status = "cancelled" Then
                         rst.Fields("Deleted").Value = True

@@ -62,12 +62,15 @@ Partial Public Class GoogleCalendar
                     oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndDate", OleDb.OleDbType.Double)).Value = CDate(New Date(CalInst.End.DateTime.Value.Year, CalInst.End.DateTime.Value.Month, CalInst.End.DateTime.Value.Day)).ToOADate
                     oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndTime", OleDb.OleDbType.Double)).Value = CDate(New Date(1899, 12, 30, CalInst.End.DateTime.Value.Hour, CalInst.End.DateTime.Value.Minute, CalInst.End.DateTime.Value.Second)).ToOADate
                 Else
-                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndDate", OleDb.OleDbType.Double)).Value = CDate(CalInst.End.Date).ToOADate
+                    ' Google's all-day end date is exclusive, so one day is taken off, as in the DAO path.
+                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndDate", OleDb.OleDbType.Double)).Value = DateAdd(DateInterval.Day, -1, CDate(CalInst.End.Date)).ToOADate
                     oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndTime", OleDb.OleDbType.Double)).Value = CDate(New Date(1899, 12, 30, 22, 0, 0)).ToOADate
                 End If
                 '4. [OldStartDateTime]  und 5. [OldEndDateTime]
-                oCmd.Parameters.AddWithValue("@OldStartDateTime", OleDb.OleDbType.DBTimeStamp).Value = CDate(CalEvent.OriginalStartTime.DateTime.Value)
-                oCmd.Parameters.AddWithValue("@OldEndDateTime", OleDb.OleDbType.DBTimeStamp).Value = CalEvent.End.DateTime
+                ' The instance's original slot: its original start, and that plus the series'
+                ' duration. An all-day instance has no date-time, so both are stored as Null.
+                oCmd.Parameters.AddWithValue("@OldStartDateTime", OleDb.OleDbType.DBTimeStamp).Value = If(CType(CalInst.OriginalStartTime.DateTime, Object), DBNull.Value)
+                oCmd.Parameters.AddWithValue("@OldEndDateTime", OleDb.OleDbType.DBTimeStamp).Value = If(CType(CalInst.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
                 '6. [KalID]
                 oCmd.Parameters.AddWithValue("@KalID", ID)
                 '7. [Deleted]
@@ -167,13 +170,12 @@ Partial Public Class GoogleCalendar
                         ' Without it the current start is used, which is empty for all-day
                         ' instances.
                         If Not CalInst.OriginalStartTime Is Nothing Then
-                            oRSet.Fields("OldStartDateTime").Value = CalInst.OriginalStartTime.DateTime.Value
+                            oRSet.Fields("OldStartDateTime").Value = CalInst.OriginalStartTime.DateTime
                         Else
                             oRSet.Fields("OldStartDateTime").Value = CalInst.Start.DateTime
                         End If
-                        ' The old end is taken from the series event CalEvent, not from the
-                        ' instance.
-                        oRSet.Fields("OldEndDateTime").Value = CalEvent.End.DateTime
+                        ' The old end is the instance's original start plus the series' duration.
+                        oRSet.Fields("OldEndDateTime").Value = CalInst.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
                         oRSet.Fields("KalGUID").Value = GUID
                         oRSet.Fields("Deleted").Value = True
                         oRSet.Fields("GoogleInstanceID").Value = CalInst.Id
@@ -222,11 +224,11 @@ Partial Public Class GoogleCalendar
                             oRSet.Fields("EndTime").Value = Termin3Ende
                         End If
                         If Not CalInst.OriginalStartTime Is Nothing Then
-                            oRSet.Fields("OldStartDateTime").Value = CalInst.OriginalStartTime.DateTime.Value
+                            oRSet.Fields("OldStartDateTime").Value = CalInst.OriginalStartTime.DateTime
                         Else
                             oRSet.Fields("OldStartDateTime").Value = CalInst.Start.DateTime
                         End If
-                        oRSet.Fields("OldEndDateTime").Value = CalEvent.End.DateTime
+                        oRSet.Fields("OldEndDateTime").Value = CalInst.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
                         oRSet.Fields("KalGUID").Value = GUID
                         oRSet.Fields("GoogleInstanceID").Value = CalInst.Id
                         oRSet.Fields("Deleted").Value = False

@@ -110,12 +110,11 @@ Partial Public Class GoogleCalendar
                             command.Parameters.AddWithValue("@EndTime", OleDbType.DBTimeStamp).Value = dtmEnd
                         End If
 
-                        ' Old start and end come from CalEvent, not from Item, so all rows written
-                        ' in one call share the same OldStartDateTime and OldEndDateTime.
-                        ' CalEvent.OriginalStartTime must carry a DateTime, or this throws and the
-                        ' outer Catch ends the whole loop.
-                        command.Parameters.AddWithValue("@OldStartDateTime", OleDbType.DBTimeStamp).Value = CalEvent.OriginalStartTime.DateTime.Value
-                        command.Parameters.AddWithValue("@OldEndDateTime", OleDbType.DBTimeStamp).Value = CalEvent.End.DateTime
+                        ' Old start and end are the instance's original slot: its original start,
+                        ' and that plus the series' duration. An all-day instance has no date-time,
+                        ' so both are stored as Null.
+                        command.Parameters.AddWithValue("@OldStartDateTime", OleDbType.DBTimeStamp).Value = If(CType(Item.OriginalStartTime.DateTime, Object), DBNull.Value)
+                        command.Parameters.AddWithValue("@OldEndDateTime", OleDbType.DBTimeStamp).Value = If(CType(Item.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
                         command.Parameters.AddWithValue("@KalID", ID)
                         command.Parameters.AddWithValue("@Deleted", True)
                         command.Parameters.AddWithValue("@GoogleInstanceID", Item.Id)
@@ -192,8 +191,8 @@ Partial Public Class GoogleCalendar
                             command.Parameters.AddWithValue("@EndTime", OleDbType.DBTimeStamp).Value = dtmEnd
                         End If
 
-                        command.Parameters.AddWithValue("@OldStartDateTime", OleDbType.DBTimeStamp).Value = CalEvent.OriginalStartTime.DateTime.Value
-                        command.Parameters.AddWithValue("@OldEndDateTime", OleDbType.DBTimeStamp).Value = CalEvent.End.DateTime
+                        command.Parameters.AddWithValue("@OldStartDateTime", OleDbType.DBTimeStamp).Value = If(CType(Item.OriginalStartTime.DateTime, Object), DBNull.Value)
+                        command.Parameters.AddWithValue("@OldEndDateTime", OleDbType.DBTimeStamp).Value = If(CType(Item.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
                         command.Parameters.AddWithValue("@KalID", ID)
 
                         command.Parameters.AddWithValue("@GoogleInstanceID", Item.Id)
@@ -357,13 +356,15 @@ Partial Public Class GoogleCalendar
             Else
                 Dim conn As New OleDbConnection()
                 ' Exception rows are matched by KalGUID, so the KalID is first mapped to its GUID.
+                ' Rows that the instance sync wrote with the KalID alone are matched by KalID.
                 Dim qstringGuid As String = GetKalGUID_FromKalID_PN_Access(ID)
-                Dim qstring As String = "DELETE FROM KalenderTermineSerieExceptions WHERE KalGUID = ?"
+                Dim qstring As String = "DELETE FROM KalenderTermineSerieExceptions WHERE KalGUID = ? OR KalID = ?"
                 Using conn
                     conn = New OleDbConnection(conString)
                     conn.Open()
                     Dim objCmd As New OleDbCommand(qstring, conn)
                     objCmd.Parameters.AddWithValue("@KalGUID", qstringGuid)
+                    objCmd.Parameters.AddWithValue("@KalID", ID)
                     Dim count = objCmd.ExecuteNonQuery()
                     conn.Close()
                     ' True only when at least one exception row was removed.
@@ -501,10 +502,9 @@ Partial Public Class GoogleCalendar
             Select Case RecurrenceType
                 Case 3 'Monthly with Instance and Weekday 3rd Sunday
                     command.Parameters.AddWithValue("@DayOfWeekMask", OleDbType.Integer).Value = ConvertByDayToDayOfWeekMask(ByDay, True)
-                    ' Instance is the first character of ByDay(0) read as a number, so "3SU" gives
-                    ' 3. ByDay must be non-empty and start with a single digit, or this throws and
-                    ' no row is inserted.
-                    command.Parameters.AddWithValue("@Instance", OleDbType.Integer).Value = CInt(ByDay(0).ToString.Substring(0, 1))
+                    ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                    ' instance 5, and an entry without an ordinal 0.
+                    command.Parameters.AddWithValue("@Instance", OleDbType.Integer).Value = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                 Case Else
                     command.Parameters.AddWithValue("@DayOfWeekMask", OleDbType.Integer).Value = ConvertByDayToDayOfWeekMask(ByDay, False)
                     command.Parameters.AddWithValue("@Instance", OleDbType.Integer).Value = 0
@@ -527,8 +527,8 @@ Partial Public Class GoogleCalendar
             End If
 
             command.Parameters.AddWithValue("@Occurrences", OleDbType.Integer).Value = Count
-            ' An event without Summary throws here, and no row is written.
-            command.Parameters.AddWithValue("@Serientext", evnt.Summary.ToString)
+            ' An event without a title gets an empty series text.
+            command.Parameters.AddWithValue("@Serientext", If(evnt.Summary, ""))
 
 
             ' EndOnOccurences follows Count alone; Count 0 means no occurrence limit.
@@ -538,7 +538,7 @@ Partial Public Class GoogleCalendar
                 command.Parameters.AddWithValue("@EndOnOccurences", False)
             End If
 
-            command.Parameters.AddWithValue("@EndOnDate", False)
+            command.Parameters.AddWithValue("@EndOnDate", Count = 0 And [Until] <> Nothing)
 
 
             ' Failures here go only to Debug.Print. Nothing reaches the error log, and the caller

@@ -121,10 +121,9 @@ Partial Public Class GoogleCalendar
             Select Case RecurrenceType
                 Case Is = 3
                     rst.Fields("DayOfWeekMask").Value = ConvertByDayToDayOfWeekMask(ByDay, True)
-                    ' Type 3 needs at least one ByDay entry whose first character is a digit. For
-                    ' example, "2MO" gives Instance 2. Any other first entry makes CInt or the
-                    ' index throw, and the outer Catch then drops the whole row.
-                    rst.Fields("Instance").Value = CInt(ByDay(0).ToString.Substring(0, 1))
+                    ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                    ' instance 5, and an entry without an ordinal 0.
+                    rst.Fields("Instance").Value = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                 Case Else
                     rst.Fields("DayOfWeekMask").Value = ConvertByDayToDayOfWeekMask(ByDay, False)
                     rst.Fields("Instance").Value = 0
@@ -146,18 +145,18 @@ Partial Public Class GoogleCalendar
 
             rst.Fields("Occurrences").Value = Count
 
-            ' Summary must not be Nothing, or ToString throws and the row is not added.
-            rst.Fields("Serientext").Value = evnt.Summary.ToString
+            ' An event without a title gets an empty series text.
+            rst.Fields("Serientext").Value = If(evnt.Summary, "")
 
-            ' EndOnOccurences follows Count alone. EndOnDate is written as False further down even
-            ' when Until is set.
+            ' EndOnOccurences follows Count alone. EndOnDate is set further down when Until ends
+            ' the series without a Count.
             If Count > 0 Then
                 rst.Fields("EndOnOccurences").Value = True
             Else
                 rst.Fields("EndOnOccurences").Value = False
             End If
 
-            rst.Fields("EndOnDate").Value = False
+            rst.Fields("EndOnDate").Value = (Count = 0 And [Until] <> Nothing)
 
             Try
                 ' A failed Update is only written to the debug output, and the outer Catch does
@@ -211,120 +210,123 @@ Partial Public Class GoogleCalendar
             For Each row As DataRow In dataset.Tables(0).Rows
                 command2.Connection = connection
 
-                command2.CommandText = "UPDATE KalendertermineSerie SET PatternStartDate = @PatternStartDate, PatternEndDate = @PatternEndDate, StartTime = @StartTime, " & _
-                    "EndTime = @EndTime, RecurrenceType = @RecurrenceType, Interval = @Interval, Duration = @Duration,  " & _
+                command2.CommandText = "UPDATE KalendertermineSerie SET RecurrenceType = @RecurrenceType, PatternStartDate = @PatternStartDate, PatternEndDate = @PatternEndDate, StartTime = @StartTime, " & _
+                    "EndTime = @EndTime, Interval = @Interval, Duration = @Duration,  " & _
                     "DayOfMonth = @DayOfMonth, DayOfWeekMask = @DayOfWeekMask, Instance = @Instance, MonthOfYear = @MonthOfYear, " & _
                     "NoEndDate = @NoEndDate, Occurrences = @Occurrences,  " & _
                     "Serientext = @Serientext, EndOnOccurences = @EndOnOccurences, EndOnDate = @EndOnDate" & _
                     "  WHERE KalID = " & KalID
 
-                command.Parameters.AddWithValue("@RecurrenceType", RecurrenceType)
+                command2.Parameters.AddWithValue("@RecurrenceType", RecurrenceType)
 
                 If evnt.Start.DateTime.HasValue Then
                     Dim PatternStartDate As New OleDb.OleDbParameter("@PatternStartDate", OleDb.OleDbType.DBTimeStamp)
                     PatternStartDate.Value = New Date(evnt.Start.DateTime.Value.Year, evnt.Start.DateTime.Value.Month, evnt.Start.DateTime.Value.Day)
-                    command.Parameters.Add(PatternStartDate)
+                    command2.Parameters.Add(PatternStartDate)
                 Else
                     Dim tmpDate As Date = CDate(evnt.Start.Date)
                     Dim PatternStartDate As New OleDb.OleDbParameter("@PatternStartDate", OleDb.OleDbType.DBTimeStamp)
                     PatternStartDate.Value = tmpDate
-                    command.Parameters.Add(PatternStartDate)
+                    command2.Parameters.Add(PatternStartDate)
                 End If
 
                 If Until = #12:00:00 AM# Then
                     If evnt.End.DateTime.HasValue Then
                         Dim PatternEndDate As New OleDb.OleDbParameter("@PatternEndDate", OleDb.OleDbType.DBTimeStamp)
                         PatternEndDate.Value = New Date(evnt.End.DateTime.Value.Year, evnt.End.DateTime.Value.Month, evnt.End.DateTime.Value.Day)
-                        command.Parameters.Add(PatternEndDate)
+                        command2.Parameters.Add(PatternEndDate)
                     Else
                         Dim tmpDate As Date = CDate(evnt.End.Date)
                         tmpDate = tmpDate.AddDays(-1)
                         Dim PatternEndDate As New OleDb.OleDbParameter("@PatternEndDate", OleDb.OleDbType.DBTimeStamp)
                         PatternEndDate.Value = tmpDate
-                        command.Parameters.Add(PatternEndDate)
+                        command2.Parameters.Add(PatternEndDate)
 
                     End If
                 Else
 
-                    command.Parameters.AddWithValue("@PatternEndDate", OleDb.OleDbType.DBDate).Value = Until
+                    command2.Parameters.AddWithValue("@PatternEndDate", OleDb.OleDbType.DBDate).Value = Until
                 End If
 
                 If evnt.Start.DateTime.HasValue Then
                     Dim StartTime As New OleDb.OleDbParameter("@StartTime", OleDb.OleDbType.DBTimeStamp)
                     StartTime.Value = New Date(1899, 12, 30, evnt.Start.DateTime.Value.Hour, evnt.Start.DateTime.Value.Minute, evnt.Start.DateTime.Value.Second)
-                    command.Parameters.Add(StartTime)
+                    command2.Parameters.Add(StartTime)
 
                 Else
                     Dim StartTime As New OleDb.OleDbParameter("@StartTime", OleDb.OleDbType.DBTimeStamp)
                     StartTime.Value = New Date(1899, 12, 30, 6, 0, 0)
-                    command.Parameters.Add(StartTime)
+                    command2.Parameters.Add(StartTime)
                 End If
 
                 If evnt.End.DateTime.HasValue Then
                     Dim EndTime As New OleDb.OleDbParameter("@EndTime", OleDb.OleDbType.DBTimeStamp)
                     EndTime.Value = New Date(1899, 12, 30, evnt.End.DateTime.Value.Hour, evnt.End.DateTime.Value.Minute, evnt.End.DateTime.Value.Second)
-                    command.Parameters.Add(EndTime)
+                    command2.Parameters.Add(EndTime)
 
                 Else
                     Dim EndTime As New OleDb.OleDbParameter("@EndTime", OleDb.OleDbType.DBTimeStamp)
                     EndTime.Value = New Date(1899, 12, 30, 22, 0, 0)
-                    command.Parameters.Add(EndTime)
+                    command2.Parameters.Add(EndTime)
                 End If
 
 
                 If Interval = 0 Then
-                    command.Parameters.AddWithValue("@Interval", OleDb.OleDbType.Integer).Value = 1
+                    command2.Parameters.AddWithValue("@Interval", OleDb.OleDbType.Integer).Value = 1
                 Else
-                    command.Parameters.AddWithValue("@Interval", OleDb.OleDbType.Integer).Value = Interval
+                    command2.Parameters.AddWithValue("@Interval", OleDb.OleDbType.Integer).Value = Interval
                 End If
 
 
                 If evnt.Start.DateTime.HasValue And evnt.End.DateTime.HasValue Then
-                    command.Parameters.AddWithValue("@Duration", CInt((evnt.End.DateTime.Value - evnt.Start.DateTime.Value).TotalMinutes))
+                    command2.Parameters.AddWithValue("@Duration", CInt((evnt.End.DateTime.Value - evnt.Start.DateTime.Value).TotalMinutes))
                 Else
-                    command.Parameters.AddWithValue("@Duration", CInt(960))
+                    command2.Parameters.AddWithValue("@Duration", CInt(960))
                 End If
 
                 If evnt.Start.DateTime.HasValue Then
-                    command.Parameters.AddWithValue("@DayOfMonth", evnt.Start.DateTime.Value.Day)
+                    command2.Parameters.AddWithValue("@DayOfMonth", evnt.Start.DateTime.Value.Day)
                 Else
                     Dim tmpDate As Date = CDate(evnt.Start.Date)
-                    command.Parameters.AddWithValue("@DayOfMonth", tmpDate.Day)
+                    command2.Parameters.AddWithValue("@DayOfMonth", tmpDate.Day)
                 End If
 
                 Select Case RecurrenceType
                     Case Is = 3
-                        command.Parameters.AddWithValue("@DayOfWeekMask", ConvertByDayToDayOfWeekMask(ByDay, True))
-                        command.Parameters.AddWithValue("@Instance", CInt(ByDay(0).ToString.Substring(0, 1)))
+                        command2.Parameters.AddWithValue("@DayOfWeekMask", ConvertByDayToDayOfWeekMask(ByDay, True))
+                        ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                        ' instance 5, and an entry without an ordinal 0.
+                        command2.Parameters.AddWithValue("@Instance", If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0)))))
                     Case Else
-                        command.Parameters.AddWithValue("@DayOfWeekMask", ConvertByDayToDayOfWeekMask(ByDay, False))
-                        command.Parameters.AddWithValue("@Instance", 0)
+                        command2.Parameters.AddWithValue("@DayOfWeekMask", ConvertByDayToDayOfWeekMask(ByDay, False))
+                        command2.Parameters.AddWithValue("@Instance", 0)
                 End Select
 
                 If evnt.Start.DateTime.HasValue Then
-                    command.Parameters.AddWithValue("@MonthOfYear", evnt.Start.DateTime.Value.Month)
+                    command2.Parameters.AddWithValue("@MonthOfYear", evnt.Start.DateTime.Value.Month)
                 Else
                     Dim tmpDate As Date = CDate(evnt.Start.Date)
-                    command.Parameters.AddWithValue("@MonthOfYear", tmpDate.Month)
+                    command2.Parameters.AddWithValue("@MonthOfYear", tmpDate.Month)
                 End If
 
                 If Count > 0 Or Until <> #12:00:00 AM# Then
-                    command.Parameters.AddWithValue("@NoEndDate", False)
+                    command2.Parameters.AddWithValue("@NoEndDate", False)
                 Else
-                    command.Parameters.AddWithValue("@NoEndDate", True)
+                    command2.Parameters.AddWithValue("@NoEndDate", True)
                 End If
 
-                command.Parameters.AddWithValue("@Occurrences", Count)
+                command2.Parameters.AddWithValue("@Occurrences", Count)
 
-                command.Parameters.AddWithValue("@Serientext", evnt.Summary.ToString)
+                ' An event without a title gets an empty series text.
+                command2.Parameters.AddWithValue("@Serientext", If(evnt.Summary, ""))
 
                 If Count > 0 Then
-                    command.Parameters.AddWithValue("@EndOnOccurences", True)
+                    command2.Parameters.AddWithValue("@EndOnOccurences", True)
                 Else
-                    command.Parameters.AddWithValue("@EndOnOccurences", False)
+                    command2.Parameters.AddWithValue("@EndOnOccurences", False)
                 End If
 
-                command.Parameters.AddWithValue("@EndOnDate", False)
+                command2.Parameters.AddWithValue("@EndOnDate", Count = 0 And [Until] <> Nothing)
             Next
 
             'updaten über datasets nicht möglich!!! sonst wird kontakttreffen kalID überschrieben
@@ -456,7 +458,9 @@ Partial Public Class GoogleCalendar
                         Select Case RecurrenceType
                             Case Is = 3
                                 .Fields("DayOfWeekMask").Value = ConvertByDayToDayOfWeekMask(ByDay, True)
-                                .Fields("Instance").Value = CInt(ByDay(0).ToString.Substring(0, 1))
+                                ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                                ' instance 5, and an entry without an ordinal 0.
+                                .Fields("Instance").Value = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                             Case Else
                                 .Fields("DayOfWeekMask").Value = ConvertByDayToDayOfWeekMask(ByDay, False)
                                 .Fields("Instance").Value = 0
@@ -477,7 +481,8 @@ Partial Public Class GoogleCalendar
 
                         .Fields("Occurrences").Value = Count
 
-                        .Fields("Serientext").Value = evnt.Summary.ToString
+                        ' An event without a title gets an empty series text.
+                        .Fields("Serientext").Value = If(evnt.Summary, "")
 
                         If Count > 0 Then
                             .Fields("EndOnOccurences").Value = True
@@ -485,7 +490,7 @@ Partial Public Class GoogleCalendar
                             .Fields("EndOnOccurences").Value = False
                         End If
 
-                        .Fields("EndOnDate").Value = False
+                        .Fields("EndOnDate").Value = (Count = 0 And [Until] <> Nothing)
 
                         Try
                             .Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)

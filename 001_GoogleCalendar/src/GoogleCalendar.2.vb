@@ -38,6 +38,7 @@ Partial Public Class GoogleCalendar
                 DayName = DayName.Replace("8", "")
                 DayName = DayName.Replace("9", "")
                 DayName = DayName.Replace("0", "")
+                DayName = DayName.Replace("-", "")
             Else
                 DayName = ByDay(tmp).ToString
             End If
@@ -72,7 +73,7 @@ Partial Public Class GoogleCalendar
         'Da Key auch noch weitere Zeichen enthält muss hier bis zum "=" gesucht werden und der Anfang von "Arr" mit Key also StartsWith geprüft werden
         Try
             Dim SplitChars() As String = {";"}
-            Dim tmpArray() As String = Arr(0).ToString.Split(SplitChars, StringSplitOptions.RemoveEmptyEntries)
+            Dim tmpArray() As String = Arr.Find(Function(line) line.StartsWith("RRULE")).ToString.Split(SplitChars, StringSplitOptions.RemoveEmptyEntries)
             For i As Integer = 0 To tmpArray.Length - 1
                 If tmpArray(i).ToString.StartsWith(Key) Then
                     Return i
@@ -86,7 +87,7 @@ Partial Public Class GoogleCalendar
     Private Function Recurrence_GetValue(Arr As List(Of String), index As Integer) As String
         ' Angabe als Liste von String (entstanden durch Split bei ";") und index des Key der gewünscht wird
         Dim SplitChars() As String = {";"}
-        Dim tmpArray() As String = Arr(0).ToString.Split(SplitChars, StringSplitOptions.RemoveEmptyEntries)
+        Dim tmpArray() As String = Arr.Find(Function(line) line.StartsWith("RRULE")).ToString.Split(SplitChars, StringSplitOptions.RemoveEmptyEntries)
         Return tmpArray(index).ToString.Substring(tmpArray(index).ToString.IndexOf("=") + 1)
     End Function
     Private Function getTempDirectory() As String ' G:\Testordner\Temp\Handwerk den 2x parent hoch 

@@ -49,16 +49,18 @@ Partial Public Class GoogleCalendar
 
             ' A full page may mean events were cut off. The window is shrunk by one month and the
             ' whole method runs again. MonthsToSync is not local, so the smaller window stays in
-            ' effect after this call returns.
-            If events.Count >= 2500 Then
+            ' effect after this call returns. At one month the window can shrink no further, so
+            ' that full page is synced as it is.
+            If events.Count >= 2500 And MonthsToSync > 1 Then
                 MonthsToSync -= 1
                 request = Nothing
                 GetEvents_MySql(MitarbNr, Cal_ID, SyncTime, StartTime)
             Else
                 For Each ev As [Event] In events
                     Dim startdate As DateTime?
-                    startdate = ev.Start.DateTime
-                    ' Events with no start time, i.e. all-day events, are skipped here.
+                    startdate = ev.Start?.DateTime
+                    ' Events with no start time, i.e. all-day events and cancelled instances that come
+                    ' without start data, are skipped here.
                     If startdate.HasValue = False Then
                     Else
                         ' kzOK starts False. An event with no organizer is skipped, and so is one
@@ -459,10 +461,10 @@ Partial Public Class GoogleCalendar
                                             ev.End.TimeZone = "Europe/Berlin"
 
                                             If Not ds3.Tables(0) Is Nothing Then
+                                                Dim att As New List(Of Google.Apis.Calendar.v3.Data.EventAttendee)
                                                 For Each r3 As DataRow In ds3.Tables(0).Rows
                                                     If Not IsDBNull(r3!GoogleCalEmail) Then
                                                         If r3!GoogleCalEmail.ToString <> "" Then
-                                                            Dim att As New List(Of Google.Apis.Calendar.v3.Data.EventAttendee)
                                                             Dim newAtt As New EventAttendee With {.Email = r3("GoogleCalEmail").ToString}
                                                             att.Add(newAtt)
                                                             ev.Attendees = att
@@ -507,7 +509,6 @@ Partial Public Class GoogleCalendar
                                 If listToGoogle.Count > 0 Then
                                     For i As Integer = 0 To listToGoogle.Count - 1 Step +1
                                         Google2PN_EditRecurrence(listToGoogle(i), ev)
-                                        i += 1
                                     Next
                                 End If
 

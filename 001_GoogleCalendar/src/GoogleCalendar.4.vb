@@ -405,8 +405,9 @@ Partial Public Class GoogleCalendar
         Dim PN_adapter As New MySql.Data.MySqlClient.MySqlDataAdapter
         Dim ds As New DataSet
         Dim strConn As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+        ' Made before Using, so that Using disposes this connection on every return.
+        PNConn = New MySql.Data.MySqlClient.MySqlConnection(strConn)
         Using PNConn
-            PNConn = New MySql.Data.MySqlClient.MySqlConnection(strConn)
             PNConn.Open()
 
             PN_command.Connection = PNConn
@@ -424,7 +425,7 @@ Partial Public Class GoogleCalendar
                         ' The object address is used when it is present. Otherwise the regular
                         ' street fields are used.
                         If (Not IsDBNull(rowT("ObjStraße"))) Then
-                            If rowT("ObjStrasse").ToString <> "" Then
+                            If rowT("ObjStraße").ToString <> "" Then
 
                                 Return rowT("objStraße") & ", " & rowT("objS-PLZ") & " " & rowT("objS-Ort")
 

@@ -186,6 +186,7 @@ Partial Public Class GoogleCalendar
             command3.Parameters.AddWithValue("@KalGUID", GetKalGUID_FromKalID_PN_MySQL(KalID))
             adapter3.SelectCommand = command3
             adapter3.Fill(Instance_ds)
+            MysqlConn3.Close()
             If (Instance_ds.Tables(0).Rows.Count > 0) Then
                 Return Instance_ds
             Else
@@ -193,13 +194,14 @@ Partial Public Class GoogleCalendar
             End If
         Catch ex As Exception
             WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            If MysqlConn3 IsNot Nothing Then MysqlConn3.Close()
             Return Nothing
         End Try
     End Function
     ''' <summary>
     ''' Builds the RRULE text from the stored series rows. A daily series with interval 1 ending
-    ''' 2021-06-30 gives RRULE:FREQ=DAILY;UNTIL=20210630T040000Z;INTERVAL=1. The list holds at most
-    ''' one line and is empty when no part is produced.
+    ''' 2021-06-30 gives RRULE:FREQ=DAILY;UNTIL=20210630T215959Z;INTERVAL=1 (in UTC+2). The list
+    ''' holds at most one line and is empty when no rule is produced.
     ''' </summary>
     Private Function GetRecurrenceList_MySQL(KalID As Integer) As List(Of String)
         Dim Welcher4 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
@@ -263,9 +265,10 @@ Partial Public Class GoogleCalendar
                     If RecurrenceLine <> "" Then
                         RecurrenceLine += ";"
                     End If
-                    ' The end date is sent as a UTC time. For example, a PatternEndDate of
-                    ' 2021-06-30 gives UNTIL=20210630T040000Z.
-                    RecurrenceLine += "UNTIL=" & UntilDate & "T040000Z"
+                    ' The end date is sent as the end of that local day in UTC, so its last
+                    ' occurrence stays in the series. For example, a PatternEndDate of 2021-06-30
+                    ' gives UNTIL=20210630T215959Z in UTC+2.
+                    RecurrenceLine += "UNTIL=" & Format(CDate(row4.Item("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
                 End If
             End If
             Dim Intervall As String = row4.Item("Interval").ToString
@@ -282,7 +285,9 @@ Partial Public Class GoogleCalendar
             If row4.Item("RecurrenceType") = 3 Then
                 ' In RRULE BYDAY, the ordinal goes before the day code, for example 2TU for the
                 ' second Tuesday of the month.
-                ByDay = row4.Item("Instance") & ByDay
+                ' Instance 5 is the last such weekday, -1 in RRULE. Each day gets the ordinal.
+                Dim Ordinal As String = If(row4.Item("Instance") = 5, "-1", row4.Item("Instance").ToString)
+                ByDay = Ordinal & ByDay.Replace(",", "," & Ordinal)
             End If
             If ByDay <> "" Then
                 If RecurrenceLine <> "" Then
@@ -291,7 +296,8 @@ Partial Public Class GoogleCalendar
                 RecurrenceLine += "BYDAY=" & ByDay
             End If
         Next
-        If RecurrenceLine <> "" Then
+        ' A relative yearly series has no FREQ that Google shows, so it gets no rule at all.
+        If RecurrenceLine.StartsWith("RRULE") Then
             RecurrenceList.Add(RecurrenceLine)
         End If
         Return RecurrenceList
@@ -360,9 +366,9 @@ Partial Public Class GoogleCalendar
         End If
         For Each row3 As DataRow In ds3.Tables(0).Rows
             KalGUID = row3.Item("GUID").ToString
-            KalGUID.Replace("{", "")
-            KalGUID.Replace("}", "")
-            KalGUID.Replace(" ", "")
+            KalGUID = KalGUID.Replace("{", "")
+            KalGUID = KalGUID.Replace("}", "")
+            KalGUID = KalGUID.Replace(" ", "")
             Return KalGUID
         Next
         Return ""

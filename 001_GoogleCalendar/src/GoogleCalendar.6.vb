@@ -142,21 +142,25 @@ Partial Public Class GoogleCalendar
                     Dim eTime = New DateTime(1899, 12, 30, entry.End.DateTime.Value.Hour, entry.End.DateTime.Value.Minute, entry.End.DateTime.Value.Second)
                     cmd.Parameters.AddWithValue("@EndTime", eTime)
                 Else
-                    cmd.Parameters.AddWithValue("@EndDate", entry.End.Date)
-                    ' All-day events are stored as ending at 22:00.
+                    ' Google's all-day end date is exclusive, so one day is taken off. All-day events
+                    ' are stored as ending at 22:00.
+                    cmd.Parameters.AddWithValue("@EndDate", DateAdd(DateInterval.Day, -1, CDate(entry.End.Date)))
                     Dim eTime = New DateTime(1899, 12, 30, 22, 0, 0)
                     cmd.Parameters.AddWithValue("@EndTime", eTime)
                 End If
 
                 ' OriginalStartTime names the occurrence this instance replaces. Without it, the
-                ' series start is stored instead. OldEndDateTime always takes the series end.
+                ' series start and end are stored instead.
                 If Not (entry.OriginalStartTime Is Nothing) Then
                     'happens all the time for exception to recurring events
-                    cmd.Parameters.AddWithValue("@OldStartDateTime", entry.OriginalStartTime.DateTime.Value)
+                    ' An all-day instance has no original date-time, so both stay empty. The original
+                    ' end is the original start plus the series' duration.
+                    cmd.Parameters.AddWithValue("@OldStartDateTime", entry.OriginalStartTime.DateTime)
+                    cmd.Parameters.AddWithValue("@OldEndDateTime", entry.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
                 Else
                     cmd.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
+                    cmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
                 End If
-                cmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
 
 
                 Dim KalGUID As String = GetKalGUID_FromKalID_PN_MySQL(ID)
@@ -206,7 +210,6 @@ Partial Public Class GoogleCalendar
                     Dim da As New MySqlDataAdapter
                     Dim ds As New DataSet
 
-                    Using oConn
                         oConn.Open()
                         cmd.Connection = oConn
                         cmd.CommandText = "Select * From KalendertermineSerieExceptions where KalID = @KalID AND GoogleInstanceID = @GoogleInstanceID"
@@ -215,7 +218,6 @@ Partial Public Class GoogleCalendar
                         da.SelectCommand = cmd
                         da.Fill(ds)
                         oConn.Close()
-                    End Using
 
                     ' The builder generates the UPDATE that da.Update runs from the select. With
                     ' OverwriteChanges its WHERE matches on the key only, so changes made since
@@ -267,11 +269,14 @@ Partial Public Class GoogleCalendar
 
                         If Not (entry.OriginalStartTime Is Nothing) Then
                             'happens all the time for exception to recurring events
-                            cmd2.Parameters.AddWithValue("@OldStartDateTime", entry.OriginalStartTime.DateTime.Value)
+                            ' An all-day instance has no original date-time, so both stay empty. The original
+                            ' end is the original start plus the series' duration.
+                            cmd2.Parameters.AddWithValue("@OldStartDateTime", entry.OriginalStartTime.DateTime)
+                            cmd2.Parameters.AddWithValue("@OldEndDateTime", entry.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
                         Else
                             cmd2.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
+                            cmd2.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
                         End If
-                        cmd2.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
 
                         '  update der Termine
                         cmd2.Parameters.AddWithValue("@KalID", ID)
@@ -306,7 +311,6 @@ Partial Public Class GoogleCalendar
                     Dim da As New MySqlDataAdapter
                     Dim ds As New DataSet
 
-                    Using oConn
                         oConn.Open()
                         cmd.Connection = oConn
                         cmd.CommandText = "Select * From KalendertermineSerieExceptions where KalID = @KalID AND GoogleInstanceID = @GoogleInstanceID"
@@ -315,7 +319,6 @@ Partial Public Class GoogleCalendar
                         da.SelectCommand = cmd
                         da.Fill(ds)
                         oConn.Close()
-                    End Using
 
                     Dim c2 = New MySqlCommandBuilder(da)
                     c2.ConflictOption = ConflictOption.OverwriteChanges
@@ -362,11 +365,14 @@ Partial Public Class GoogleCalendar
 
                         If Not (entry.OriginalStartTime Is Nothing) Then
                             'happens all the time for exception to recurring events
-                            cmd2.Parameters.AddWithValue("@OldStartDateTime", entry.OriginalStartTime.DateTime.Value)
+                            ' An all-day instance has no original date-time, so both stay empty. The original
+                            ' end is the original start plus the series' duration.
+                            cmd2.Parameters.AddWithValue("@OldStartDateTime", entry.OriginalStartTime.DateTime)
+                            cmd2.Parameters.AddWithValue("@OldEndDateTime", entry.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
                         Else
                             cmd2.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
+                            cmd2.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
                         End If
-                        cmd2.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
 
                         '  update der Termine
                         cmd2.Parameters.AddWithValue("@KalID", ID)
@@ -512,7 +518,8 @@ Partial Public Class GoogleCalendar
             ' Exceptions are found through the appointment's KalGUID, not the KalID. The GUID is
             ' read on its own connection before the delete runs.
             Dim StrGUID As String = GetKalGUID_FromKalID_PN_MySQL(ID)
-            Const sqlCommand = "DELETE FROM KalenderTermineSerieExceptions WHERE KalGUID = @KalGUID"
+            ' Rows that the instance sync wrote with the KalID alone are deleted too.
+            Const sqlCommand = "DELETE FROM KalenderTermineSerieExceptions WHERE KalGUID = @KalGUID OR KalID = @KalID"
 
             Using cn
                 cn = New MySqlConnection(mySqlConnectString)
@@ -520,6 +527,7 @@ Partial Public Class GoogleCalendar
 
                 Dim cmd As New MySqlCommand(sqlCommand, cn)
                 cmd.Parameters.AddWithValue("@KalGUID", StrGUID)
+                cmd.Parameters.AddWithValue("@KalID", ID)
                 Dim aRows As Integer = cmd.ExecuteNonQuery()
 
                 cn.Close()

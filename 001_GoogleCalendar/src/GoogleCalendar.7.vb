@@ -94,10 +94,9 @@ Partial Public Class GoogleCalendar
                 Case 3
                     'Monatlich (jeden ersten Montag im Monat etc.)
                     NewRow("DayOfWeekMask") = ConvertByDayToDayOfWeekMask(ByDay, True)
-                    ' Instance is the first character of the first BYDAY entry, so "2TU" gives 2.
-                    ' ByDay must hold at least one entry with a leading digit, otherwise CInt or
-                    ' the index throws and no row is stored.
-                    NewRow("Instance") = CInt(ByDay(0).ToString.Substring(0, 1))
+                    ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                    ' instance 5, and an entry without an ordinal 0.
+                    NewRow("Instance") = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                 Case Else
                     NewRow("DayOfWeekMask") = ConvertByDayToDayOfWeekMask(ByDay, False)
                     NewRow("Instance") = 0
@@ -141,14 +140,14 @@ Partial Public Class GoogleCalendar
                 NewRow("PatternStartDate") = tmp
             End If
 
-            ' An event without Summary throws here, and the outer Catch leaves the series unsaved.
-            NewRow("Serientext") = evnt.Summary.ToString
+            ' An event without a title gets an empty series text.
+            NewRow("Serientext") = If(evnt.Summary, "")
             If Count > 0 Then
                 NewRow("EndOnOccurences") = True
             Else
                 NewRow("EndOnOccurences") = False
             End If
-            NewRow("EndOnDate") = False
+            NewRow("EndOnDate") = (Count = 0 And [Until] <> Nothing)
             NewRow.EndEdit()
             DS.Tables(0).Rows.Add(NewRow)
             ' Errors here and in the outer Catch only go to the debug output, not to
@@ -232,7 +231,9 @@ Partial Public Class GoogleCalendar
                     Case 3
                         'Monatlich (jeden ersten Montag im Monat etc.)
                         NewRow("DayOfWeekMask") = ConvertByDayToDayOfWeekMask(ByDay, True)
-                        NewRow("Instance") = CInt(ByDay(0).ToString.Substring(0, 1))
+                        ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                        ' instance 5, and an entry without an ordinal 0.
+                        NewRow("Instance") = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                     Case Else
                         NewRow("DayOfWeekMask") = ConvertByDayToDayOfWeekMask(ByDay, False)
                         NewRow("Instance") = 0
@@ -270,13 +271,14 @@ Partial Public Class GoogleCalendar
                     NewRow("PatternStartDate") = tmp
                 End If
 
-                NewRow("Serientext") = evnt.Summary.ToString
+                ' An event without a title gets an empty series text.
+                NewRow("Serientext") = If(evnt.Summary, "")
                 If Count > 0 Then
                     NewRow("EndOnOccurences") = True
                 Else
                     NewRow("EndOnOccurences") = False
                 End If
-                NewRow("EndOnDate") = False
+                NewRow("EndOnDate") = (Count = 0 And [Until] <> Nothing)
                 NewRow.EndEdit()
             Next
             Try

@@ -54,7 +54,8 @@ Partial Public Class GoogleCalendar
             ' The list call reads a single page of at most 2500 events. A full page means events
             ' may be cut off, so the window is shortened by one month and the whole method starts
             ' over. MonthsToSync is a field, so the shorter window also applies to later calls.
-            If Temine.Count >= 2500 Then
+            ' At one month the window can shrink no further, so that full page is synced as it is.
+            If Temine.Count >= 2500 And MonthsToSync > 1 Then
                 MonthsToSync -= 1
                 request = Nothing
                 GetEvents_Access(MitarbNr, Cal_ID, SyncTime, StartTime)
@@ -65,7 +66,7 @@ Partial Public Class GoogleCalendar
 
                 ' Events whose start has no DateTime value, which Google uses for all-day events,
                 ' are not synced.
-                If Item.Start.DateTime Is Nothing Then
+                If Item.Start?.DateTime Is Nothing Then
                     'mit folgendem haben wir bei Serientermin festgestellt, dass Satr bzw. Enddatumwert nicht lasdbar war. Google-Startdatum sollte immer vorhanden sein
                 Else
 

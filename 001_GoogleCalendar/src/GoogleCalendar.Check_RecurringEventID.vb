@@ -95,7 +95,8 @@ Partial Public Class GoogleCalendar
         Else
             command61.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
         End If
-        command61.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
+        ' The original end is the original start plus the instance's duration.
+        command61.Parameters.AddWithValue("@OldEndDateTime", CalEvent.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
         command61.Parameters.AddWithValue("@KalGUID", KalGUID)
         ' Only the status "cancelled" sets Deleted. The instance sync then cancels, rather than
         ' moves, the matching instance.

@@ -160,6 +160,8 @@ Partial Public Class GoogleCalendar
                         Dim _dirMySqlProvider As New System.IO.DirectoryInfo(Application.StartupPath) ' \mysql-connector-net-6.8.3.msi
                         Process.Start(_dirMySqlProvider.FullName & "\mysql-connector-net-6.8.3.msi")
                         Me.Close()
+                        ' Nothing more starts without the provider.
+                        Exit Sub
 
                     End If
 
@@ -177,6 +179,8 @@ Partial Public Class GoogleCalendar
                             Dim _dirAccessDBEngine As New System.IO.DirectoryInfo(Application.StartupPath) ' \AccessDatabaseEngine.exe
                             Process.Start(_dirAccessDBEngine.FullName & "\AccessDatabaseEngine.exe")
                             Me.Close()
+                            ' Nothing more starts without the provider.
+                            Exit Sub
 
                         End If
 

@@ -316,9 +316,9 @@ Partial Public Class GoogleCalendar
 
                     If ro("EndOnOccurences") = False Then
                         If daystring <> "" Then daystring &= ";"
-                        ' The end date in yyyyMMdd form is followed by a fixed time of 04:00 UTC,
-                        ' for example "UNTIL=" & enddate & "T040000Z".
-                        daystring &= "UNTIL=" & enddate & "T040000Z"
+                        ' The end date is sent as the end of that local day in UTC, so the last
+                        ' occurrence stays in the series.
+                        daystring &= "UNTIL=" & Format(CDate(ro("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
                     End If
                 End If
 
@@ -335,7 +335,9 @@ Partial Public Class GoogleCalendar
                 If ro("RecurrenceType") = 3 Then
                     ' The instance number is placed in front of the weekday code. If Instance is 2
                     ' and byDay is "MO", the result is "2MO".
-                    byDay = ro("Instance") & byDay
+                    ' Instance 5 is the last such weekday, -1 in RRULE. Each day gets the ordinal.
+                    Dim Ordinal As String = If(ro("Instance") = 5, "-1", ro("Instance").ToString)
+                    byDay = Ordinal & byDay.Replace(",", "," & Ordinal)
                 End If
 
                 If byDay <> "" Then
@@ -346,7 +348,8 @@ Partial Public Class GoogleCalendar
 
             Next
 
-            If daystring <> "" Then RecurrenceList.Add(daystring)
+            ' A relative yearly series has no FREQ that Google shows, so it gets no rule at all.
+            If daystring.StartsWith("RRULE") Then RecurrenceList.Add(daystring)
 
             Return RecurrenceList
 
@@ -449,7 +452,7 @@ Partial Public Class GoogleCalendar
             Else
                 ' An all-day instance has only Start.Date. Its time defaults to 06:00 here and its
                 ' end time to 22:00 below.
-                neuRecordset.Fields.Item("StartDate").Value = New Date(CalEvent.Start.Date)
+                neuRecordset.Fields.Item("StartDate").Value = CDate(CalEvent.Start.Date)
 
                 ' Zeit leeren
                 Dim startTime As New Date(1899, 12, 30, 6, 0, 0)
@@ -464,7 +467,7 @@ Partial Public Class GoogleCalendar
                 Dim endTime As New Date(1899, 12, 30, CalEvent.End.DateTime.Value.Hour, CalEvent.End.DateTime.Value.Minute, CalEvent.End.DateTime.Value.Second)
                 neuRecordset.Fields.Item("EndTime").Value = endTime
             Else
-                neuRecordset.Fields.Item("EndDate").Value = New Date(CalEvent.End.Date)
+                neuRecordset.Fields.Item("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(CalEvent.End.Date))
 
                 ' Zeit leeren
                 Dim endTime As New Date(1899, 12, 30, 22, 0, 0)
@@ -475,12 +478,13 @@ Partial Public Class GoogleCalendar
             If Not CalEvent.OriginalStartTime Is Nothing Then
                 ' The original start keeps the slot of the instance within the series after it has
                 ' been moved. The Access-to-Google direction matches on this value.
-                neuRecordset.Fields.Item("OldStartDateTime").Value = CalEvent.OriginalStartTime.DateTime.Value
+                neuRecordset.Fields.Item("OldStartDateTime").Value = CalEvent.OriginalStartTime.DateTime
             Else
                 neuRecordset.Fields.Item("OldStartDateTime").Value = CalEvent.Start.DateTime
             End If
 
-            neuRecordset.Fields.Item("OldEndDateTime").Value = CalEvent.End.DateTime.Value
+            ' The original end is the original start plus the instance's duration.
+            neuRecordset.Fields.Item("OldEndDateTime").Value = CalEvent.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
             neuRecordset.Fields.Item("KalGUID").Value = KalGUID
 
 

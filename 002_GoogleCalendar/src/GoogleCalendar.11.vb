@@ -37,7 +37,7 @@ Partial Public Class GoogleCalendar
                 Koni.Open()
                 cmd.Connection = Koni
                 cmd.CommandText = "SELECT * FROM KalenderTermineSerieExceptions WHERE GoogleInstanceID = @GoogleInstanceID"
-                cmd.Parameters.AddWithValue("@GoogleInstanceID", If(RecEventID, ""))
+                cmd.Parameters.AddWithValue("@GoogleInstanceID", CalEvent.Id)
                 dt.SelectCommand = cmd
                 dt.Fill(ds)
                 Koni.Close()
@@ -52,8 +52,10 @@ Partial Public Class GoogleCalendar
                 Dim NEWcmd As New OleDbCommand
                 NEWcmd.Connection = Koni
 
-                NEWcmd.CommandText = "INSERT INTO KalendertermineSerieExceptions ([LastUpdated], [StartTime], [EndTime], [StartDate], [EndDate], OldStartDateTime, OldEndDateTime, KalID, Deleted, GoogleInstanceID) " &
-                    " VALUES (@LastUpdated, @StartTime, @EndTime, @StartDate, @EndDate, @OldStartDateTime, @OldEndDateTime, @KalID, @Deleted, @GoogleInstanceID); "
+                ' OLE DB binds by position, so the columns follow the order in which the parameters
+                ' are added below.
+                NEWcmd.CommandText = "INSERT INTO KalendertermineSerieExceptions ([LastUpdated], [StartDate], [StartTime], [EndDate], [EndTime], OldStartDateTime, OldEndDateTime, KalID, Deleted, GoogleInstanceID) " &
+                    " VALUES (@LastUpdated, @StartDate, @StartTime, @EndDate, @EndTime, @OldStartDateTime, @OldEndDateTime, @KalID, @Deleted, @GoogleInstanceID); "
                 NEWcmd.Parameters.AddWithValue("@LastUpdated", OleDbType.DBTimeStamp).Value = New DateTime(CalEvent.Updated.Value.Year, CalEvent.Updated.Value.Month, CalEvent.Updated.Value.Day, CalEvent.Updated.Value.Hour, CalEvent.Updated.Value.Minute, CalEvent.Updated.Value.Second)
 
 
@@ -63,7 +65,7 @@ Partial Public Class GoogleCalendar
                     Dim datenSTD = New DateTime(1899, 12, 30, CalEvent.Start.DateTime.Value.Hour, CalEvent.Start.DateTime.Value.Minute, CalEvent.Start.DateTime.Value.Second)
                     NEWcmd.Parameters.AddWithValue("@StartTime", OleDbType.Double).Value = datenSTD.ToOADate
                 Else
-                    NEWcmd.Parameters.AddWithValue("@StartDate", OleDbType.Double).Value = New DateTime(CLng(CalEvent.Start.Date)).ToOADate
+                    NEWcmd.Parameters.AddWithValue("@StartDate", OleDbType.Double).Value = CDate(CalEvent.Start.Date).ToOADate
                     Dim myTime As DateTime = New DateTime(1899, 12, 30, 6, 0, 0)
                     NEWcmd.Parameters.AddWithValue("@StartTime", OleDbType.Double).Value = myTime.ToOADate
                 End If
@@ -74,14 +76,15 @@ Partial Public Class GoogleCalendar
                     Dim datenswert1 As New DateTime(1899, 12, 30, CalEvent.End.DateTime.Value.Hour, CalEvent.End.DateTime.Value.Minute, CalEvent.End.DateTime.Value.Second)
                     NEWcmd.Parameters.AddWithValue("@EndTime", OleDbType.Double).Value = datenswert1.ToOADate
                 Else
-                    NEWcmd.Parameters.AddWithValue("@EndDate", OleDbType.Double).Value = New DateTime(CLng(CalEvent.End.Date)).ToOADate
+                    NEWcmd.Parameters.AddWithValue("@EndDate", OleDbType.Double).Value = DateAdd(DateInterval.Day, -1, CDate(CalEvent.End.Date)).ToOADate
                     Dim myTime As DateTime = New DateTime(1899, 12, 30, 22, 0, 0)
                     NEWcmd.Parameters.AddWithValue("@EndTime", OleDbType.Double).Value = myTime.ToOADate
                 End If
 
-                NEWcmd.Parameters.AddWithValue("@OldStartDateTime", OleDbType.Double).Value = CalEvent.OriginalStartTime.DateTime.Value
+                NEWcmd.Parameters.AddWithValue("@OldStartDateTime", OleDbType.Double).Value = If(CType(CalEvent.OriginalStartTime.DateTime, Object), DBNull.Value)
 
-                NEWcmd.Parameters.AddWithValue("@OldEndDateTime", OleDbType.Double).Value = CalEvent.End.DateTime.Value.ToOADate
+                ' The original end is the original start plus the instance's duration.
+                NEWcmd.Parameters.AddWithValue("@OldEndDateTime", OleDbType.Double).Value = If(CType(CalEvent.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
                 NEWcmd.Parameters.AddWithValue("@KalID", TerminSerieID)
 
 

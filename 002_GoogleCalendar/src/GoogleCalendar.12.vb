@@ -43,7 +43,7 @@ Partial Public Class GoogleCalendar
                         Dim Start_Time As Date = New Date(1899, 12, 30, eventItem.Start.DateTime.Value.Hour, eventItem.Start.DateTime.Value.Minute, eventItem.Start.DateTime.Value.Second)
                         rs.Fields("StartTime").Value = Start_Time
                     Else
-                        rs.Fields("StartDate").Value = New Date(CLng(eventItem.Start.Date)).ToOADate
+                        rs.Fields("StartDate").Value = CDate(eventItem.Start.Date).ToOADate
                         ' All-day occurrences have no time of day, so they get a fixed start time
                         ' of 06:00 (0.25 as a day fraction).
                         Dim date_start_time As Date = New Date(1899, 12, 30, 6, 0, 0)
@@ -58,7 +58,7 @@ Partial Public Class GoogleCalendar
                         rs.Fields("EndTime").Value = date_End
                     Else
 
-                        rs.Fields("EndDate").Value = New Date(CLng(eventItem.End.Date))
+                        rs.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(eventItem.End.Date))
 
                         ' All-day occurrences get a fixed end time of 22:00 (about 0.9167 as a day
                         ' fraction).
@@ -70,7 +70,7 @@ Partial Public Class GoogleCalendar
                     ' When the occurrence carries no original start, its current start is stored
                     ' as the old start instead.
                     If Not eventItem.OriginalStartTime Is Nothing Then
-                        rs.Fields("OldStartDateTime").Value = eventItem.OriginalStartTime.DateTime.Value
+                        rs.Fields("OldStartDateTime").Value = eventItem.OriginalStartTime.DateTime
 
                     Else
                         rs.Fields("OldStartDateTime").Value = eventItem.Start.DateTime
@@ -78,7 +78,8 @@ Partial Public Class GoogleCalendar
                     End If
 
 
-                    rs.Fields("OldEndDateTime").Value = eventItem.End.DateTime
+                    ' The old end is the original start plus the series' duration.
+                    rs.Fields("OldEndDateTime").Value = eventItem.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
                     rs.Fields("KalGUID").Value = GetKalGUID_FromKalID_PN_Access(ID)
 
                     ' Deleted mirrors the cancelled status, so cancelled occurrences are stored as
@@ -151,7 +152,7 @@ Partial Public Class GoogleCalendar
                     oCmd.Parameters.Add(parStartTime)
                 Else
                     Dim parStartD As New OleDbParameter("@StartDate", OleDbType.Double)
-                    parStartD.Value = New Date(CLng(eventItem.Start.Date)).ToOADate
+                    parStartD.Value = CDate(eventItem.Start.Date).ToOADate
                     oCmd.Parameters.Add(parStartD)
                     Dim date_start_time As Date = New Date(1899, 12, 30, 6, 0, 0)
                     Dim parStartTime As New OleDbParameter("@StartTime", OleDbType.Double)
@@ -179,7 +180,7 @@ Partial Public Class GoogleCalendar
 
                 Else
                     Dim parEndD As New OleDbParameter("@EndDate", OleDbType.Double)
-                    parEndD.Value = New Date(CLng(eventItem.End.Date)).ToOADate
+                    parEndD.Value = DateAdd(DateInterval.Day, -1, CDate(eventItem.End.Date)).ToOADate
                     oCmd.Parameters.Add(parEndD)
                     Dim endtime As Date = New Date(1899, 12, 30, 22, 0, 0)
                     Dim parstartTime As New OleDbParameter("@EndTime", OleDbType.Double)
@@ -188,9 +189,11 @@ Partial Public Class GoogleCalendar
 
                 End If
 
-                oCmd.Parameters.AddWithValue("@OldStartDateTime", OleDbType.DBTimeStamp).Value = eventItem.OriginalStartTime.DateTime.Value
+                ' The original slot: the original start, and that plus the series' duration. An
+                ' all-day occurrence stores Null.
+                oCmd.Parameters.AddWithValue("@OldStartDateTime", OleDbType.DBTimeStamp).Value = If(CType(eventItem.OriginalStartTime.DateTime, Object), DBNull.Value)
 
-                oCmd.Parameters.AddWithValue("@OldEndDateTime", OleDbType.DBTimeStamp).Value = eventItem.End.DateTime
+                oCmd.Parameters.AddWithValue("@OldEndDateTime", OleDbType.DBTimeStamp).Value = If(CType(eventItem.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
 
                 oCmd.Parameters.AddWithValue("@KalID", ID) 'Added 11/16, sonst war ID immer der nachste
 

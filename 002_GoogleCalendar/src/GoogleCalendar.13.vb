@@ -88,13 +88,13 @@ Partial Public Class GoogleCalendar
                         ' OriginalStartTime identifies which slot of the series this occurrence
                         ' replaces. Start.DateTime is used only when it is absent.
                         If item.OriginalStartTime Is Nothing = False Then
-                            recsetz.Fields("OldStartDateTime").Value = item.OriginalStartTime.DateTime.Value
+                            recsetz.Fields("OldStartDateTime").Value = item.OriginalStartTime.DateTime
                         Else
                             recsetz.Fields("OldStartDateTime").Value = item.Start.DateTime
                         End If
 
-                        ' The end comes from the series event CalEvent, not from this occurrence.
-                        recsetz.Fields("OldEndDateTime").Value = CalEvent.End.DateTime
+                        ' The end is this occurrence's original start plus the series' duration.
+                        recsetz.Fields("OldEndDateTime").Value = item.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
                         recsetz.Fields("KalGUID").Value = GUID
                         recsetz.Fields("Deleted").Value = True
                         recsetz.Fields("GoogleInstanceID").Value = item.Id
@@ -143,12 +143,12 @@ Partial Public Class GoogleCalendar
                             End If
 
                             If item.OriginalStartTime Is Nothing = False Then
-                                recset.Fields("OldStartDateTime").Value = item.OriginalStartTime.DateTime.Value
+                                recset.Fields("OldStartDateTime").Value = item.OriginalStartTime.DateTime
                             Else
                                 recset.Fields("OldStartDateTime").Value = item.Start.DateTime
                             End If
 
-                            recset.Fields("OldEndDateTime").Value = CalEvent.End.DateTime
+                            recset.Fields("OldEndDateTime").Value = item.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
                             recset.Fields("KalGUID").Value = GUID
                             recset.Fields("GoogleInstanceID").Value = item.Id
                             ' A new row for an active occurrence is explicitly not deleted.

@@ -99,10 +99,10 @@ Partial Public Class GoogleCalendar
                             cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = EndTime
                         End If
 
-                        ' The old start and end come from CalEvent, not from the instance, so
-                        ' every exception written in one call gets the same old times.
-                        cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = (CalEvent.OriginalStartTime.DateTime.Value)
-                        cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = (CalEvent.End.DateTime)
+                        ' The old start and end are the instance's original slot: its original start,
+                        ' and that plus the series' duration. An all-day instance stores Null.
+                        cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime.DateTime, Object), DBNull.Value)
+                        cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
                         cmdAddNew.Parameters.AddWithValue("@KalID", (ID))
                         cmdAddNew.Parameters.AddWithValue("@Deleted", ((True)))
                         cmdAddNew.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
@@ -171,8 +171,8 @@ Partial Public Class GoogleCalendar
                             cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = EndTime
                         End If
 
-                        cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = (CalEvent.OriginalStartTime.DateTime.Value)
-                        cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = (CalEvent.End.DateTime)
+                        cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime.DateTime, Object), DBNull.Value)
+                        cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
                         cmdAddNew.Parameters.AddWithValue("@KalID", (ID))
                         cmdAddNew.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
 
@@ -284,8 +284,8 @@ Partial Public Class GoogleCalendar
         End Try
     End Function
     ''' <summary>
-    ''' Exceptions are matched here by the KalGUID looked up for the ID, while the sync method
-    ''' matches them by KalID. Returns True only when at least one row was deleted.
+    ''' Exceptions are matched here by the KalGUID looked up for the ID, and by KalID, by which the
+    ''' sync method matches them. Returns True only when at least one row was deleted.
     ''' </summary>
     Private Function DeleteKalenderTerminSerieExceptions_Access(ID As Integer) As Boolean
         Try
@@ -293,12 +293,13 @@ Partial Public Class GoogleCalendar
             If ID < 1 Then Return False
             Dim conn As New System.Data.OleDb.OleDbConnection
             Dim KalID As String = GetKalGUID_FromKalID_PN_Access(ID)
-            Dim strSqlQuery As String = "DELETE FROM KalenderTermineSerieExceptions " & "WHERE KalGUID = ?"
+            Dim strSqlQuery As String = "DELETE FROM KalenderTermineSerieExceptions " & "WHERE KalGUID = ? OR KalID = ?"
             Using conn
                 conn = New OleDb.OleDbConnection(oAccessConnectionString)
                 conn.Open()
                 Dim cmd7 As New System.Data.OleDb.OleDbCommand(strSqlQuery, conn)
                 cmd7.Parameters.AddWithValue("@KalGUID", If(KalID, ""))
+                cmd7.Parameters.AddWithValue("@KalID", ID)
                 Dim NoAffectedLines = cmd7.ExecuteNonQuery()
                 conn.Close()
                 If NoAffectedLines > 0 Then

@@ -120,10 +120,9 @@ Partial Public Class GoogleCalendar
                 Case 3
                     'Monthly On The
                     objCommand.Parameters.AddWithValue("@DayOfWeekMask", OleDbType.Integer).Value = ConvertByDayToDayOfWeekMask(ByDay, True)
-                    ' Instance is the first character of the first BYDAY entry, so that character
-                    ' must be a digit. For example, "2MO" gives 2. An empty ByDay throws here, and
-                    ' no row is written.
-                    objCommand.Parameters.AddWithValue("@Instance", OleDbType.Integer).Value = CInt(ByDay(0).ToString.Substring(0, 1))
+                    ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                    ' instance 5, and an entry without an ordinal 0.
+                    objCommand.Parameters.AddWithValue("@Instance", OleDbType.Integer).Value = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                 Case Else
                     objCommand.Parameters.AddWithValue("@DayOfWeekMask", OleDbType.Integer).Value = ConvertByDayToDayOfWeekMask(ByDay, False)
                     objCommand.Parameters.AddWithValue("@Instance", OleDbType.Integer).Value = 0
@@ -141,14 +140,14 @@ Partial Public Class GoogleCalendar
                 objCommand.Parameters.AddWithValue("@NoEndDate", True)
             End If
             objCommand.Parameters.AddWithValue("@Occurrences", OleDbType.Integer).Value = Count
-            ' A missing Summary throws here, and the event is skipped with only a debug message.
-            objCommand.Parameters.AddWithValue("@Serientext", evnt.Summary.ToString)
+            ' An event without a title gets an empty series text.
+            objCommand.Parameters.AddWithValue("@Serientext", If(evnt.Summary, ""))
             If Count > 0 Then
                 objCommand.Parameters.AddWithValue("@EndOnOccurences", True)
             Else
                 objCommand.Parameters.AddWithValue("@EndOnOccurences", False)
             End If
-            objCommand.Parameters.AddWithValue("@EndOnDate", False)
+            objCommand.Parameters.AddWithValue("@EndOnDate", Count = 0 And [Until] <> Nothing)
             Try
                 'Open Connection
                 conn.Open()
@@ -227,10 +226,9 @@ Partial Public Class GoogleCalendar
                 Select Case RecurrenceType
                     Case 3
                         .Fields.Item("DayOfWeekMask").Value = ConvertByDayToDayOfWeekMask(ByDay, True)
-                        ' Instance is the first character of the first BYDAY entry, so that
-                        ' character must be a digit. For example, "2MO" gives 2. An empty ByDay
-                        ' throws here, and no row is written.
-                        .Fields.Item("Instance").Value = CInt(ByDay(0).ToString.Substring(0, 1))
+                        ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                        ' instance 5, and an entry without an ordinal 0.
+                        .Fields.Item("Instance").Value = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                     Case Else
                         .Fields.Item("DayOfWeekMask").Value = ConvertByDayToDayOfWeekMask(ByDay, False)
                         .Fields.Item("Instance").Value = 0
@@ -247,15 +245,14 @@ Partial Public Class GoogleCalendar
                     .Fields.Item("NoEndDate").Value = True
                 End If
                 .Fields.Item("Occurrences").Value = Count
-                ' A missing Summary throws here, so the outer Catch runs and the pending record is
-                ' never updated.
-                .Fields.Item("Serientext").Value = evnt.Summary.ToString
+                ' An event without a title gets an empty series text.
+                .Fields.Item("Serientext").Value = If(evnt.Summary, "")
                 If Count > 0 Then
                     .Fields.Item("EndOnOccurences").Value = True
                 Else
                     .Fields.Item("EndOnOccurences").Value = False
                 End If
-                .Fields.Item("EndOnDate").Value = False
+                .Fields.Item("EndOnDate").Value = (Count = 0 And [Until] <> Nothing)
                 Try
                     .Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
                 Catch ex As Exception

@@ -38,15 +38,15 @@ Partial Public Class GoogleCalendar
 
                 cmdUpdateKalendertermine.Connection = cnNWind
                 cmdUpdateKalendertermine.CommandText = "UPDATE KalendertermineSerie " _
-                                                    & "SET PatternStartDate = @PatternStartDate, PatternEndDate = @PatternEndDate, StartTime = @StartTime, EndTime = @EndTime, " _
-                                                          & "RecurrenceType = @RecurrenceType, Interval = @Interval, Duration = @Duration, " _
+                                                    & "SET RecurrenceType = @RecurrenceType, PatternStartDate = @PatternStartDate, PatternEndDate = @PatternEndDate, StartTime = @StartTime, EndTime = @EndTime, " _
+                                                          & "Interval = @Interval, Duration = @Duration, " _
                                                           & " DayOfMonth = @DayOfMonth, DayOfWeekMask = @DayOfWeekMask, Instance = @Instance, MonthOfYear = @MonthOfYear, " _
                                                           & "NoEndDate = @NoEndDate, Occurrences = @Occurrences, " _
                                                           & " Serientext = @Serientext, EndOnOccurences = @EndOnOccurences, EndOnDate = @EndOnDate " _
                                         & " WHERE KalID = " & KalID
 
 
-                cmd.Parameters.AddWithValue("@RecurrenceType", RecurrenceType)  'Art Serientermin
+                cmdUpdateKalendertermine.Parameters.AddWithValue("@RecurrenceType", RecurrenceType)  'Art Serientermin
 
                 If evnt.Start.DateTime IsNot Nothing Then
                     'Startdatum Serientermin
@@ -54,13 +54,13 @@ Partial Public Class GoogleCalendar
                     ' Only the date part is kept here. The clock time goes to StartTime
                     ' separately.
                     pSDatum.Value = New Date(evnt.Start.DateTime.Value.Year, evnt.Start.DateTime.Value.Month, evnt.Start.DateTime.Value.Day)
-                    cmd.Parameters.Add(pSDatum)
+                    cmdUpdateKalendertermine.Parameters.Add(pSDatum)
                 Else
                     ' Bei ganztägigen Terminen nicht verwenden!
                     Dim SDatum As Date = evnt.Start.Date
                     Dim pSDatum As New Data.OleDb.OleDbParameter("@PatternStartDate", Data.OleDb.OleDbType.[DBTimeStamp])
                     pSDatum.Value = SDatum
-                    cmd.Parameters.Add(pSDatum)
+                    cmdUpdateKalendertermine.Parameters.Add(pSDatum)
                 End If
 
 
@@ -70,7 +70,7 @@ Partial Public Class GoogleCalendar
                     If evnt.End.DateTime IsNot Nothing Then
                         Dim pEDatum As New Data.OleDb.OleDbParameter("@PatternEndDate", Data.OleDb.OleDbType.[DBTimeStamp])
                         pEDatum.Value = New Date(evnt.End.DateTime.Value.Year, evnt.End.DateTime.Value.Month, evnt.End.DateTime.Value.Day)
-                        cmd.Parameters.Add(pEDatum)
+                        cmdUpdateKalendertermine.Parameters.Add(pEDatum)
                     Else
                         ' Bei ganztägigen Terminen nicht verwenden!
 
@@ -81,12 +81,12 @@ Partial Public Class GoogleCalendar
                         EDatum = EDatum.AddDays(-1)
                         Dim pEDatum As New Data.OleDb.OleDbParameter("@PatternEndDate", Data.OleDb.OleDbType.[DBTimeStamp])
                         pEDatum.Value = EDatum
-                        cmd.Parameters.Add(pEDatum)
+                        cmdUpdateKalendertermine.Parameters.Add(pEDatum)
 
                     End If
 
                 Else
-                    cmd.Parameters.AddWithValue("@PatternEndDate", Data.OleDb.OleDbType.DBDate).Value = Until
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@PatternEndDate", Data.OleDb.OleDbType.DBDate).Value = Until
                 End If
 
                 'Startzeit Serientermin
@@ -97,12 +97,12 @@ Partial Public Class GoogleCalendar
                     ' 09:15.
                     pSZeit.Value = New Date(1899, 12, 30, evnt.Start.DateTime.Value.Hour, evnt.Start.DateTime.Value.Minute, _
                         evnt.Start.DateTime.Value.Second)
-                    cmd.Parameters.Add(pSZeit)
+                    cmdUpdateKalendertermine.Parameters.Add(pSZeit)
                 Else
                     Dim pSZeit As New Data.OleDb.OleDbParameter("@StartTime", Data.OleDb.OleDbType.[DBTimeStamp])
                     ' All-day events get the default window of 06:00 to 22:00.
                     pSZeit.Value = New Date(1899, 12, 30, 6, 0, 0)
-                    cmd.Parameters.Add(pSZeit)
+                    cmdUpdateKalendertermine.Parameters.Add(pSZeit)
                 End If
 
                 'Endzeit Serientermin
@@ -110,81 +110,80 @@ Partial Public Class GoogleCalendar
                     Dim pEZeit As New Data.OleDb.OleDbParameter("@EndTime", Data.OleDb.OleDbType.[DBTimeStamp])
                     pEZeit.Value = New Date(1899, 12, 30, evnt.End.DateTime.Value.Hour, evnt.End.DateTime.Value.Minute, _
                         evnt.End.DateTime.Value.Second)
-                    cmd.Parameters.Add(pEZeit)
+                    cmdUpdateKalendertermine.Parameters.Add(pEZeit)
 
                 Else
                     Dim pEZeit As New Data.OleDb.OleDbParameter("@EndTime", Data.OleDb.OleDbType.[DBTimeStamp])
                     pEZeit.Value = New Date(1899, 12, 30, 22, 0, 0)
-                    cmd.Parameters.Add(pEZeit)
+                    cmdUpdateKalendertermine.Parameters.Add(pEZeit)
                 End If
 
                 'Intervall
                 If Interval = 0 Then
                     ' An Interval of 0 means none was given and is stored as 1, that is every
                     ' period.
-                    cmd.Parameters.AddWithValue("@Interval", Data.OleDb.OleDbType.Integer).Value = 1
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@Interval", Data.OleDb.OleDbType.Integer).Value = 1
                 Else
-                    cmd.Parameters.AddWithValue("@Interval", Data.OleDb.OleDbType.Integer).Value = Interval
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@Interval", Data.OleDb.OleDbType.Integer).Value = Interval
                 End If
 
                 'Dauer
                 If evnt.Start.DateTime IsNot Nothing And evnt.End.DateTime IsNot Nothing Then
                     ' Whole minutes between start and end, so 09:00 to 10:30 gives 90. CInt rounds
                     ' any seconds to the nearest minute.
-                    cmd.Parameters.AddWithValue("@Duration", CInt((evnt.End.DateTime.Value - evnt.Start.DateTime.Value).TotalMinutes))  'Value in minuten
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@Duration", CInt((evnt.End.DateTime.Value - evnt.Start.DateTime.Value).TotalMinutes))  'Value in minuten
                 Else
                     ' 960 minutes is 16 hours, the span from the 06:00 default start to the 22:00
                     ' default end used when the event has no clock times.
-                    cmd.Parameters.AddWithValue("@Duration", 960)  ' Delault 16 Stunden
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@Duration", 960)  ' Delault 16 Stunden
                 End If
 
                 If evnt.Start.DateTime IsNot Nothing Then
-                    cmd.Parameters.AddWithValue("@DayOfMonth", CInt(evnt.Start.DateTime.Value.Day))
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@DayOfMonth", CInt(evnt.Start.DateTime.Value.Day))
                 Else
                     Dim SDatum As Date = evnt.Start.Date
-                    cmd.Parameters.AddWithValue("@DayOfMonth", CInt(SDatum.Day))
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@DayOfMonth", CInt(SDatum.Day))
                 End If
 
                 Select Case RecurrenceType
                     Case 3
-                        cmd.Parameters.AddWithValue("@DayOfWeekMask", ConvertByDayToDayOfWeekMask(ByDay, True))
-                        ' The leading digit of the first BYDAY entry becomes the week instance, so
-                        ' "2MO" gives 2. An entry that does not start with a digit makes CInt
-                        ' throw, and the outer Catch ends the update.
-                        cmd.Parameters.AddWithValue("@Instance", CInt(ByDay(0).ToString.Substring(0, 1)))
+                        cmdUpdateKalendertermine.Parameters.AddWithValue("@DayOfWeekMask", ConvertByDayToDayOfWeekMask(ByDay, True))
+                        ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                        ' instance 5, and an entry without an ordinal 0.
+                        cmdUpdateKalendertermine.Parameters.AddWithValue("@Instance", If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0)))))
                     Case Else
-                        cmd.Parameters.AddWithValue("@DayOfWeekMask", ConvertByDayToDayOfWeekMask(ByDay, False))
-                        cmd.Parameters.AddWithValue("@Instance", 0)
+                        cmdUpdateKalendertermine.Parameters.AddWithValue("@DayOfWeekMask", ConvertByDayToDayOfWeekMask(ByDay, False))
+                        cmdUpdateKalendertermine.Parameters.AddWithValue("@Instance", 0)
                 End Select
 
                 If evnt.Start.DateTime IsNot Nothing Then
-                    cmd.Parameters.AddWithValue("@MonthOfYear", CInt(evnt.Start.DateTime.Value.Month))
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@MonthOfYear", CInt(evnt.Start.DateTime.Value.Month))
                 Else
                     Dim SDatum As Date = evnt.Start.Date
-                    cmd.Parameters.AddWithValue("@MonthOfYear", CInt(SDatum.Month))
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@MonthOfYear", CInt(SDatum.Month))
                 End If
 
                 ' The series counts as open-ended only when neither a positive Count nor an Until
                 ' date was given.
                 If Count > 0 Or Until <> Date.MinValue Then
-                    cmd.Parameters.AddWithValue("@NoEndDate", False)
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@NoEndDate", False)
                 Else
-                    cmd.Parameters.AddWithValue("@NoEndDate", True)
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@NoEndDate", True)
                 End If
 
-                cmd.Parameters.AddWithValue("@Occurrences", Count)
-                cmd.Parameters.AddWithValue("@Serientext", evnt.Summary.ToString)
+                cmdUpdateKalendertermine.Parameters.AddWithValue("@Occurrences", Count)
+                ' An event without a title gets an empty series text.
+                cmdUpdateKalendertermine.Parameters.AddWithValue("@Serientext", If(evnt.Summary, ""))
 
                 ' Only a positive Count sets EndOnOccurences, so a series that ends only by an
                 ' Until date keeps it False.
                 If Count > 0 Then
-                    cmd.Parameters.AddWithValue("@EndOnOccurences", True)
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@EndOnOccurences", True)
                 Else
-                    cmd.Parameters.AddWithValue("@EndOnOccurences", False)
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@EndOnOccurences", False)
                 End If
 
-                ' EndOnDate is always False here, even when an Until date was given.
-                cmd.Parameters.AddWithValue("@EndOnDate", False)  'Datum Ende Serientermin
+                cmdUpdateKalendertermine.Parameters.AddWithValue("@EndOnDate", Count = 0 And [Until] <> Nothing)  'Datum Ende Serientermin
 
             Next
 
@@ -330,9 +329,9 @@ Partial Public Class GoogleCalendar
                     Select Case RecurrenceType
                         Case 3
                             rstKalendertermine.Fields("DayOfWeekMask").Value = ConvertByDayToDayOfWeekMask(ByDay, True)
-                            ' "2MO" gives instance 2. Without a leading digit CInt throws, and the
-                            ' outer Catch logs it.
-                            rstKalendertermine.Fields("Instance").Value = CInt(ByDay(0).ToString.Substring(0, 1))
+                            ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                            ' instance 5, and an entry without an ordinal 0.
+                            rstKalendertermine.Fields("Instance").Value = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                         Case Else
                             rstKalendertermine.Fields("DayOfWeekMask").Value = ConvertByDayToDayOfWeekMask(ByDay, False)
                             rstKalendertermine.Fields("Instance").Value = 0
@@ -352,9 +351,8 @@ Partial Public Class GoogleCalendar
                     End If
 
                     rstKalendertermine.Fields("Occurrences").Value = Count
-                    ' A missing Summary throws here. The outer Catch logs it, and Update is not
-                    ' reached.
-                    rstKalendertermine.Fields("Serientext").Value = evnt.Summary.ToString
+                    ' An event without a title gets an empty series text.
+                    rstKalendertermine.Fields("Serientext").Value = If(evnt.Summary, "")
 
                     If Count > 0 Then
                         rstKalendertermine.Fields("EndOnOccurences").Value = True
@@ -362,7 +360,7 @@ Partial Public Class GoogleCalendar
                         rstKalendertermine.Fields("EndOnOccurences").Value = False
                     End If
 
-                    rstKalendertermine.Fields("EndOnDate").Value = False 'Datum Ende Serientermin
+                    rstKalendertermine.Fields("EndOnDate").Value = (Count = 0 And [Until] <> Nothing) 'Datum Ende Serientermin
 
                     ' A failed Update is logged and not raised, so any remaining passes still run.
                     Try

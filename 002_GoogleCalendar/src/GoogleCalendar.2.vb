@@ -203,6 +203,7 @@ Partial Public Class GoogleCalendar
                     DayOfWeek = DayOfWeek.Replace("8", "")
                     DayOfWeek = DayOfWeek.Replace("9", "")
                     DayOfWeek = DayOfWeek.Replace("0", "")
+                    DayOfWeek = DayOfWeek.Replace("-", "")
                 Else
                     DayOfWeek = ByDay(i).ToString
                 End If
@@ -229,7 +230,7 @@ Partial Public Class GoogleCalendar
 
     Private Function Recurrence_HasValue(ByVal Arr As List(Of String), ByVal Key As String) As Integer
         Try
-            Dim Values() As String = Arr(0).ToString.Split({";"}, StringSplitOptions.RemoveEmptyEntries)
+            Dim Values() As String = Arr.Find(Function(line) line.StartsWith("RRULE")).ToString.Split({";"}, StringSplitOptions.RemoveEmptyEntries)
             For i = 0 To Values.Length - 1
                 If Values(i).ToString.StartsWith(Key) = True Then
                     Return i
@@ -242,7 +243,7 @@ Partial Public Class GoogleCalendar
     End Function
 
     Private Function Recurrence_GetValue(ByVal Arr As List(Of String), ByVal index As Integer) As String
-        Dim Values() As String = Arr(0).ToString.Split({";"}, StringSplitOptions.RemoveEmptyEntries)
+        Dim Values() As String = Arr.Find(Function(line) line.StartsWith("RRULE")).ToString.Split({";"}, StringSplitOptions.RemoveEmptyEntries)
         Return Values(index).ToString.Substring(Values(index).ToString.IndexOf("=") + 1)
     End Function
 

@@ -251,6 +251,7 @@ Partial Public Class GoogleCalendar
 
             myAdapterLocalSqlite.SelectCommand = myCommandLocalSqlite
             myAdapterLocalSqlite.Fill(DSetONLOCALSQLITE)
+            myConnectionLocal.Close()
 
             If DSetONLOCALSQLITE.Tables(0).Rows.Count > 0 Then
                 Return DSetONLOCALSQLITE
@@ -261,6 +262,7 @@ Partial Public Class GoogleCalendar
 
         Catch ex As Exception
             WriteErrorLog(ex.Message & "_" & ex.StackTrace)
+            If myConnectionLocal IsNot Nothing Then myConnectionLocal.Close()
             Return Nothing
 
         End Try
@@ -362,9 +364,9 @@ Partial Public Class GoogleCalendar
                 If row("EndOnOccurences") = False Then
                     ' if the end date was specified without iterations, then assemble an until string
                     If Recurr <> "" Then Recurr += ";"
-                    ' Creates a UTC timestamp at 04:00 on the end day. For example, a
-                    ' PatternEndDate formatted as yyyyMMdd followed by T040000Z.
-                    Recurr += "UNTIL=" & untilStr & "T040000Z"
+                    ' Creates a UTC timestamp at the end of the local end day, so the last
+                    ' occurrence stays in the series.
+                    Recurr += "UNTIL=" & Format(CDate(row("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
                 End If
             End If
 
@@ -380,7 +382,9 @@ Partial Public Class GoogleCalendar
             If row("RecurrenceType") = 3 Then
                 ' Puts the Instance number in front of the day list, which is the RRULE form for
                 ' the nth weekday. For example, Instance 2 in front of MO gives 2MO.
-                wdayStr = row("Instance") & wdayStr
+                ' Instance 5 is the last such weekday, -1 in RRULE. Each day gets the ordinal.
+                Dim Ordinal As String = If(row("Instance") = 5, "-1", row("Instance").ToString)
+                wdayStr = Ordinal & wdayStr.Replace(",", "," & Ordinal)
             End If
             If wdayStr <> "" Then
                 If Recurr <> "" Then Recurr += ";"
@@ -389,8 +393,8 @@ Partial Public Class GoogleCalendar
 
         Next
 
-        ' If no rule was built, an empty list is returned.
-        If Recurr <> "" Then RecurrList.Add(Recurr)
+        ' If no rule was built, as for a relative yearly series, an empty list is returned.
+        If Recurr.StartsWith("RRULE") Then RecurrList.Add(Recurr)
 
         Return RecurrList
 

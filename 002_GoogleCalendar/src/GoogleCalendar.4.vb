@@ -49,18 +49,22 @@ Partial Public Class GoogleCalendar
                     Dim EndTime = New Date(1899, 12, 30, CalEventException.End.DateTime.Value.Hour, CalEventException.End.DateTime.Value.Minute, CalEventException.End.DateTime.Value.Second)
                     cmd.Parameters.AddWithValue("@EndTime", EndTime)
                 Else
-                    cmd.Parameters.AddWithValue("@EndDate", CalEventException.End.Date)
-                    ' All-day instances get a fixed end time of 22:00.
+                    ' Google's all-day end date is exclusive, so one day is taken off. All-day
+                    ' instances get a fixed end time of 22:00.
+                    cmd.Parameters.AddWithValue("@EndDate", DateAdd(DateInterval.Day, -1, CDate(CalEventException.End.Date)))
                     Dim EndTime = New Date(1899, 12, 30, 22, 0, 0)
                     cmd.Parameters.AddWithValue("@EndTime", EndTime)
                 End If
                 If CalEventException.OriginalStartTime IsNot Nothing Then
-                    cmd.Parameters.AddWithValue("@OldStartDateTime", CDate(CalEventException.OriginalStartTime.DateTime.Value))
+                    ' An all-day instance has no original date-time, so both are stored empty.
+                    cmd.Parameters.AddWithValue("@OldStartDateTime", CalEventException.OriginalStartTime.DateTime)
+                    ' The instance's original end is its original start plus the series' duration.
+                    cmd.Parameters.AddWithValue("@OldEndDateTime", CalEventException.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
                 Else
-                    ' Without an original start on the instance, the series start is used.
+                    ' Without an original start on the instance, the series start and end are used.
                     cmd.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
+                    cmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
                 End If
-                cmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
 
                 KalGUID = GetKalGUID_FromKalID_PN_MySQL(ID)
 
@@ -82,6 +86,8 @@ Partial Public Class GoogleCalendar
                     Dim ID_Serie As Int32 = Convert.ToInt32(cmd.ExecuteScalar())
                     oConn.Close()
                 Catch ex As Exception
+                    ' Closed again, so that the next instance can open it.
+                    If oConn.State = ConnectionState.Open Then oConn.Close()
                     WriteErrorLog(ex.Message & "_" & ex.StackTrace & "AddNew Exception for KalID = " & ID)
                 End Try
             End If

@@ -28,7 +28,6 @@ Partial Public Class GoogleCalendar
 
                     Dim oDad As New MySqlDataAdapter
                     Dim odsx As New DataSet
-                    Using oConn
                         oConn.Open()
                         oCmdx.Connection = oConn
 
@@ -40,7 +39,6 @@ Partial Public Class GoogleCalendar
                         oDad.SelectCommand = oCmdx
                         oDad.Fill(odsx)
                         oConn.Close()
-                    End Using
 
 
                     ' The builder derives the UPDATE for oDad.Update from the SELECT. This needs a
@@ -103,12 +101,14 @@ Partial Public Class GoogleCalendar
                         ' OriginalStartTime names the slot in the series that this occurrence
                         ' replaces. Without it, the series start is stored instead.
                         If Not i.OriginalStartTime Is Nothing Then
-                            aCmd.Parameters.AddWithValue("@OldStartDateTime", i.OriginalStartTime.DateTime.Value)
+                            ' An all-day instance has no original date-time, so both stay empty. The original
+                            ' end is the original start plus the series' duration.
+                            aCmd.Parameters.AddWithValue("@OldStartDateTime", i.OriginalStartTime.DateTime)
+                            aCmd.Parameters.AddWithValue("@OldEndDateTime", i.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
                         Else
                             aCmd.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
+                            aCmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
                         End If
-                        ' The old end is always the series end, not that of the occurrence.
-                        aCmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
 
                         aCmd.Parameters.AddWithValue("@KalID", ID)
                         aCmd.Parameters.AddWithValue("@Deleted", True)
@@ -136,7 +136,6 @@ Partial Public Class GoogleCalendar
 
                         Dim oDad As New MySqlDataAdapter
                         Dim odsx As New DataSet
-                        Using oConn
                             oConn.Open()
                             oCmdx.Connection = oConn
 
@@ -146,7 +145,6 @@ Partial Public Class GoogleCalendar
                             oDad.SelectCommand = oCmdx
                             oDad.Fill(odsx)
                             oConn.Close()
-                        End Using
 
 
                         Dim cb As New MySqlCommandBuilder(oDad)
@@ -185,11 +183,14 @@ Partial Public Class GoogleCalendar
                                 aCmd.Parameters.AddWithValue("@EndTime", EndTime)
                             End If
                             If Not i.OriginalStartTime Is Nothing Then
-                                aCmd.Parameters.AddWithValue("@OldStartDateTime", i.OriginalStartTime.DateTime.Value)
+                                ' An all-day instance has no original date-time, so both stay empty. The original
+                                ' end is the original start plus the series' duration.
+                                aCmd.Parameters.AddWithValue("@OldStartDateTime", i.OriginalStartTime.DateTime)
+                                aCmd.Parameters.AddWithValue("@OldEndDateTime", i.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
                             Else
                                 aCmd.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
+                                aCmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
                             End If
-                            aCmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
 
                             aCmd.Parameters.AddWithValue("@KalID", ID)
                             aCmd.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
@@ -320,15 +321,17 @@ Partial Public Class GoogleCalendar
             Dim MysqlConnRead2 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
             If ID < 1 Then Return False
             Dim MysqlConn As New MySqlConnection
-            ' Rows are selected by the KalGUID looked up for ID, not by KalID.
+            ' Rows are selected by the KalGUID looked up for ID, and rows that the instance sync
+            ' wrote with the KalID alone by KalID.
             Dim KalGUID As String = GetKalGUID_FromKalID_PN_MySQL(ID)
-            Dim MySql_Sel As String = "DELETE FROM KalenderTermineSerieExceptions WHERE KalGUID = @KalGUID"
+            Dim MySql_Sel As String = "DELETE FROM KalenderTermineSerieExceptions WHERE KalGUID = @KalGUID OR KalID = @KalID"
             Using MysqlConn
                 MysqlConn = New MySqlConnection(MysqlConnRead2)
 
                 MysqlConn.Open()
                 Dim command As MySqlCommand = New MySqlCommand(MySql_Sel, MysqlConn)
                 command.Parameters.AddWithValue("@KalGUID", KalGUID)
+                command.Parameters.AddWithValue("@KalID", ID)
                 Dim DeletedRows As Integer = command.ExecuteNonQuery()
                 MysqlConn.Close()
                 ' A series without exception rows also returns False, so False does not always

@@ -87,11 +87,9 @@ Partial Public Class GoogleCalendar
             Select Case RecurrenceType
                 Case 3
                     DoRow("DayOfWeekMask") = ConvertByDayToDayOfWeekMask(ByDay, True)
-                    ' The first ByDay entry must start with a digit giving the week of the month,
-                    ' e.g. "2MO" gives Instance 2. An entry such as "-1FR" or "MO", or an empty
-                    ' ByDay, throws here; the outer Catch only prints the error and no row is
-                    ' written.
-                    DoRow("Instance") = CInt(ByDay(0).ToString.Substring(0, 1))
+                    ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                    ' instance 5, and an entry without an ordinal 0.
+                    DoRow("Instance") = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                 Case Else
                     DoRow("DayOfWeekMask") = ConvertByDayToDayOfWeekMask(ByDay, False)
                     DoRow("Instance") = 0
@@ -134,14 +132,14 @@ Partial Public Class GoogleCalendar
                 DoRow("PatternStartDate") = Start_Date_
             End If
 
-            ' An event without a summary throws here, and no row is written.
-            DoRow("Serientext") = evnt.Summary.ToString
+            ' An event without a title gets an empty series text.
+            DoRow("Serientext") = If(evnt.Summary, "")
             If Count > 0 Then
                 DoRow("EndOnOccurences") = True
             Else
                 DoRow("EndOnOccurences") = False
             End If
-            DoRow("EndOnDate") = False
+            DoRow("EndOnDate") = (Count = 0 And [Until] <> Nothing)
 
             DoRow.EndEdit()
 
@@ -228,9 +226,9 @@ Partial Public Class GoogleCalendar
                 Select Case RecurrenceType
                     Case 3
                         DoRow("DayOfWeekMask") = ConvertByDayToDayOfWeekMask(ByDay, True)
-                        ' The first ByDay entry must start with a digit, e.g. "2MO" gives Instance
-                        ' 2. Anything else throws, and no row is updated.
-                        DoRow("Instance") = CInt(ByDay(0).ToString.Substring(0, 1))
+                        ' The ordinal of the first BYDAY entry: "2TU" gives 2, a last weekday ("-1FR") the
+                        ' instance 5, and an entry without an ordinal 0.
+                        DoRow("Instance") = If(Val(ByDay(0)) < 0, 5, CInt(Val(ByDay(0))))
                     Case Else
                         DoRow("DayOfWeekMask") = ConvertByDayToDayOfWeekMask(ByDay, False)
                         DoRow("Instance") = 0
@@ -267,13 +265,14 @@ Partial Public Class GoogleCalendar
                     DoRow("PatternStartDate") = Start_Date_
                 End If
 
-                DoRow("Serientext") = evnt.Summary.ToString
+                ' An event without a title gets an empty series text.
+                DoRow("Serientext") = If(evnt.Summary, "")
                 If Count > 0 Then
                     DoRow("EndOnOccurences") = True
                 Else
                     DoRow("EndOnOccurences") = False
                 End If
-                DoRow("EndOnDate") = False
+                DoRow("EndOnDate") = (Count = 0 And [Until] <> Nothing)
 
                 DoRow.EndEdit()
             Next

@@ -56,7 +56,8 @@ Partial Public Class GoogleCalendar
 
             ' On a full page the whole listing is repeated with one month less. MonthsToSync is
             ' not local, so the smaller value also holds for calendars synced later.
-            If Events.Count >= 2500 Then
+            ' At one month the window can shrink no further, so that full page is synced as it is.
+            If Events.Count >= 2500 And MonthsToSync > 1 Then
                 '' es gibt mehr als 2500 Termine im Google Kalender. Der Zeitraum ist vermutlich zu groß
                 '' Wir wiederholen dieselbe Abfrage für einen Monat weniger        
                 MonthsToSync = MonthsToSync - 1
@@ -70,7 +71,7 @@ Partial Public Class GoogleCalendar
             For Each calendarEvent As [Event] In Events
 
                 ''ungültige Termine ohne Datum werden ignoriert
-                If Not calendarEvent.Start.DateTime.HasValue Then
+                If calendarEvent.Start?.DateTime Is Nothing Then
                     GoTo NextEvent
                 End If
 

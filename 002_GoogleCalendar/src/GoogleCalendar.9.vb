@@ -448,7 +448,7 @@ naechsterKalTermin:
                         ' The object address is preferred, and the record's own street, PLZ and
                         ' Ort are the fallback.
                         If Not IsDBNull(DR_VA("ObjStraße")) Then
-                            If DR_VA("ObjStrasse").ToString <> "" Then
+                            If DR_VA("ObjStraße").ToString <> "" Then
                                 Return DR_VA("objStraße") & ", " & DR_VA("objS-PLZ") & " " & DR_VA("objS-Ort")
                             Else
                                 Return DR_VA("Straße") & ", " & DR_VA("S-PLZ") & " " & DR_VA("S-Ort")

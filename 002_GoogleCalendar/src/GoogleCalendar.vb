@@ -217,6 +217,8 @@ Partial Public Class GoogleCalendar
                         Dim DirectoryInfo As New System.IO.DirectoryInfo(Application.StartupPath)
                         Process.Start(DirectoryInfo.FullName & "\mysql-connector-net-6.8.3.msi")
                         Me.Close()
+                        ' Nothing more starts without the provider.
+                        Exit Sub
                     End If
                 ElseIf AccessDatenpfad <> "" Then
                     AccessDB = True
@@ -229,6 +231,8 @@ Partial Public Class GoogleCalendar
                         Dim DirectoryInfo As New System.IO.DirectoryInfo(Application.StartupPath)
                         Process.Start(DirectoryInfo.FullName & "\AccessDatabaseEngine.exe")
                         Me.Close()
+                        ' Nothing more starts without the provider.
+                        Exit Sub
                     End If
                 Else
                     Me.Close()
