@@ -75,14 +75,14 @@ Partial Public Class GoogleCalendar
 
 
                             ' The instance is matched by its original start time, because its
-                            ' current start may already have been moved.
+                            ' current start may already have been moved in Google.
                             Dim oldstartdt As DateTime = pnExc("OldStartDateTime")
                             Dim oldenddt As DateTime = pnExc("OldEndDateTime")
                             Dim startdt As DateTime = New DateTime(CDate(pnExc("StartDate")).Year, CDate(pnExc("StartDate")).Month, CDate(pnExc("StartDate")).Day, CDate(pnExc("StartTime")).Hour, CDate(pnExc("StartTime")).Minute, CDate(pnExc("StartTime")).Second)
                             Dim enddt As DateTime = New DateTime(CDate(pnExc("EndDate")).Year, CDate(pnExc("EndDate")).Month, CDate(pnExc("EndDate")).Day, CDate(pnExc("EndTime")).Hour, CDate(pnExc("EndTime")).Minute, CDate(pnExc("EndTime")).Second)
 
                             ' Ist die ursprüngliche Startzeit gleich ? 
-                            Dim EventEqual As Boolean? = CalEvent.Start.DateTime = oldstartdt
+                            Dim EventEqual As Boolean? = CalEvent.OriginalStartTime?.DateTime = oldstartdt
 
                             ' The comparison is on the start only. The end is not checked for a
                             ' match, only overwritten.

@@ -261,6 +261,10 @@ Partial Public Class GoogleCalendar
             End With
         Catch ex As Exception
             Debug.Print(ex.Message)
+        Finally
+            ' Closed on every path, so the Access file is not left open.
+            If oCommand IsNot Nothing Then oCommand.Close()
+            If oDB IsNot Nothing Then oDB.Close()
         End Try
     End Sub
 End Class
