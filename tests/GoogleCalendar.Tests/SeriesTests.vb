@@ -20,7 +20,7 @@ Public Class SeriesTests
 
     Private Shared Function Series(id As String, start As DateTime, rrule As String, updated As DateTime) As JObject
         Dim ev = Host.GoogleEvent(id, Alice, start, start.AddHours(1), "Serie", updated)
-        ev("recurrence") = New JArray(rrule)
+        ev("recurrence") = New JArray(rrule.Split("|"c))
         Return ev
     End Function
 
@@ -57,6 +57,7 @@ Public Class SeriesTests
             Assert.Equal(monday.AddDays(2), CDate(exceptions(0)("OldStartDateTime")))
             Assert.False(CBool(exceptions(1)("Deleted")))
             Assert.Equal(monday.AddDays(4), CDate(exceptions(1)("OldStartDateTime")))
+            Assert.Equal(monday.AddDays(4).AddHours(1), CDate(exceptions(1)("OldEndDateTime")))
             Assert.Equal(Host.TimeOnDay(monday.AddHours(2)), CDate(exceptions(1)("StartTime")))
             Assert.Equal("", host.ErrorLog(part))
         End Using
@@ -73,9 +74,14 @@ Public Class SeriesTests
                 host.Execute("INSERT INTO kalendertermineserie (KalID, RecurrenceType, `Interval`, Occurrences, EndOnOccurences) VALUES (@p0, 1, 1, 5, 1)", id)
                 host.Execute("INSERT INTO kalendertermineserieexceptions (KalID, KalGUID, Deleted) SELECT ID, GUID, 1 FROM kalendertermine WHERE ID = @p0", id)
             Next
+            ' The instance sync stores an exception row by KalID alone.
+            host.Execute("INSERT INTO kalendertermineserieexceptions (KalID, Deleted) VALUES (@p0, 1)", cancelled)
             Dim gone = Series("ser3", monday, "RRULE:FREQ=WEEKLY;COUNT=5", Date.Now)
             gone("status") = "cancelled"
-            host.Calendar(Alice) = New JArray(Series("ser2", monday, "RRULE:FREQ=DAILY;COUNT=8", Date.Now), gone)
+            ' A series may have no title.
+            Dim untitled = Series("ser2", monday, "RRULE:FREQ=DAILY;COUNT=8", Date.Now)
+            untitled.Remove("summary")
+            host.Calendar(Alice) = New JArray(untitled, gone)
 
             host.Run(part)
 
@@ -117,6 +123,33 @@ Public Class SeriesTests
         End Using
     End Sub
 
+    ''' <summary>GetRecurrenceList: a series ending on a date keeps its last occurrence, instance 5 is the last weekday, and a relative yearly series gets no rule.</summary>
+    <Theory>
+    <InlineData(1, 3, "RRULE:FREQ=MONTHLY;UNTIL=;INTERVAL=1;BYDAY=-1FR")>
+    <InlineData(2, 3, "RRULE:FREQ=MONTHLY;UNTIL=;INTERVAL=1;BYDAY=-1FR")>
+    <InlineData(1, 6, Nothing)>
+    <InlineData(2, 6, Nothing)>
+    Public Sub Job10_PN_series_rule_ends_after_the_last_day_on_the_last_weekday(part As Integer, type As Integer, expected As String)
+        Using host = NewHost()
+            Dim friday = NextMonday(host).AddDays(4)
+            Dim id = host.AddAppointment(7, friday, friday.AddHours(1), "Letzter Freitag")
+            host.Execute("UPDATE kalendertermine SET IsRecurring = 1 WHERE ID = @p0", id)
+            host.Execute("INSERT INTO kalendertermineserie (KalID, RecurrenceType, `Interval`, Occurrences, EndOnOccurences, NoEndDate, DayOfWeekMask, Instance, PatternStartDate, PatternEndDate) " &
+                         "VALUES (@p0, @p1, 1, 0, 0, 0, 32, 5, @p2, @p2)", id, type, friday.Date)
+
+            host.Run(part)
+
+            Dim rule = host.Calendar(Alice)(0)("recurrence")
+            If expected Is Nothing Then
+                Assert.Null(rule)
+            Else
+                Dim until = Text.RegularExpressions.Regex.Match(rule(0).ToString(), "UNTIL=(\w+)").Groups(1).Value
+                Assert.Equal(expected, rule(0).ToString().Replace(until, ""))
+                Assert.True(Date.ParseExact(until, "yyyyMMdd'T'HHmmss'Z'", Globalization.CultureInfo.InvariantCulture) >= friday.ToUniversalTime(), until)
+            End If
+        End Using
+    End Sub
+
     ''' <summary>Google2PN_AddRecurrence: the RRULE's frequency, end and BYDAY as a kalendertermineserie row.</summary>
     <Theory>
     <InlineData(1, "RRULE:FREQ=DAILY;COUNT=3", 0, 1, 3, True, False, 0, 0)>
@@ -127,8 +160,10 @@ Public Class SeriesTests
     <InlineData(2, "RRULE:FREQ=MONTHLY", 2, 1, 0, False, True, 0, 0)>
     <InlineData(1, "RRULE:FREQ=MONTHLY;COUNT=4;BYDAY=2TU", 3, 1, 4, True, False, 4, 2)>
     <InlineData(2, "RRULE:FREQ=MONTHLY;COUNT=4;BYDAY=2TU", 3, 1, 4, True, False, 4, 2)>
-    <InlineData(1, "RRULE:FREQ=YEARLY;INTERVAL=1", 5, 1, 0, False, True, 0, 0)>
-    <InlineData(2, "RRULE:FREQ=YEARLY;INTERVAL=1", 5, 1, 0, False, True, 0, 0)>
+    <InlineData(1, "RRULE:FREQ=MONTHLY;COUNT=4;BYDAY=-1FR", 3, 1, 4, True, False, 32, 5)>
+    <InlineData(2, "RRULE:FREQ=MONTHLY;COUNT=4;BYDAY=-1FR", 3, 1, 4, True, False, 32, 5)>
+    <InlineData(1, "EXDATE;TZID=Europe/Berlin:20991201T090000|RRULE:FREQ=YEARLY;INTERVAL=1", 5, 1, 0, False, True, 0, 0)>
+    <InlineData(2, "EXDATE;TZID=Europe/Berlin:20991201T090000|RRULE:FREQ=YEARLY;INTERVAL=1", 5, 1, 0, False, True, 0, 0)>
     Public Sub RRULE_is_mapped_to_the_series_row(part As Integer, rrule As String, type As Integer, interval As Integer, occurrences As Integer,
                                                    endOnOccurrences As Boolean, noEndDate As Boolean, dayOfWeekMask As Integer, instance As Integer)
         Using host = NewHost()
@@ -145,6 +180,7 @@ Public Class SeriesTests
             Assert.Equal(noEndDate, CBool(serie("NoEndDate")))
             Assert.Equal(dayOfWeekMask, CInt(serie("DayOfWeekMask")))
             Assert.Equal(instance, CInt(serie("Instance")))
+            Assert.Equal(rrule.Contains("UNTIL"), CBool(serie("EndOnDate")))
             If rrule.Contains("UNTIL") Then Assert.Equal(New Date(2099, 12, 31), CDate(serie("PatternEndDate")))
         End Using
     End Sub

@@ -75,7 +75,9 @@ Public Class SyncTests
     Public Sub Job5_appointment_changed_after_google_is_sent_to_google(part As Integer)
         Using host = NewHost()
             Dim t = host.Tomorrow
-            host.AddAppointment(7, t.AddHours(14), t.AddHours(15.25), "Neu aus PN", "ev6", Date.Now)
+            Dim id = host.AddAppointment(7, t.AddHours(14), t.AddHours(15.25), "Neu aus PN", "ev6", Date.Now)
+            host.AddEmployee(9, "carol@example.com")
+            host.Execute("INSERT INTO kalenderterminemitarbeiter (KalID, MitarbeiterNr) VALUES (@p0, 8), (@p0, 9)", id)
             host.Calendar(Alice) = New JArray(Host.GoogleEvent("ev6", Alice, t.AddHours(10), t.AddHours(11), "Alt", Date.Now.AddDays(-2)))
 
             host.Run(part)
@@ -85,6 +87,7 @@ Public Class SyncTests
             Assert.Equal(t.AddHours(14).ToString("yyyy-MM-dd'T'HH:mm:ss"), ev("start")("dateTime").ToString())
             Assert.Equal(t.AddHours(15.25).ToString("yyyy-MM-dd'T'HH:mm:ss"), ev("end")("dateTime").ToString())
             Assert.Equal("Europe/Berlin", ev("start")("timeZone").ToString())
+            Assert.Equal({"bob@example.com", "carol@example.com"}, ev("attendees").Select(Function(a) a("email").ToString()).OrderBy(Function(e) e))
             Assert.Equal("PN", CStr(host.Execute("SELECT GoogleSyncMaster FROM kalendertermine")))
             Assert.Equal("", host.ErrorLog(part))
         End Using
