@@ -281,7 +281,7 @@ Partial Public Class GoogleCalendar
                 ' on occurrences, otherwise UNTIL, and never both. An empty Occurrences gives no
                 ' end part at all.
                 If dr("NoEndDate") = False Then     'build until
-                    strUntil = Format(dr("PatternEndDate"), "yyyyMMdd")
+                    strUntil = Format(CDate(dr("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
                     Dim strCount2 As String = dr("Occurrences").ToString      'build count
                     If dr("EndOnOccurences") = True Then
                         If strCount2 = "" Then
@@ -293,7 +293,7 @@ Partial Public Class GoogleCalendar
                     If dr("EndOnOccurences") = False Then
                         If StrRecurrence <> "" Then StrRecurrence &= ";"
                         ' The UNTIL value is the end of PatternEndDate's local day in UTC.
-                        StrRecurrence &= "UNTIL=" & Format(CDate(dr("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
+                        StrRecurrence &= "UNTIL=" & strUntil
                     End If
                 End If
                 '-----

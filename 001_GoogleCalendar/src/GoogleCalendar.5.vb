@@ -243,7 +243,7 @@ Partial Public Class GoogleCalendar
             End Select
             Dim UntilDate As String = String.Empty
             If row4.Item("NoEndDate") = False Then
-                UntilDate = Format(row4.Item("PatternEndDate"), "yyyyMMdd")
+                UntilDate = Format(CDate(row4.Item("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
                 Dim Occurrences As String = row4.Item("Occurrences").ToString
 
                 ' EndOnOccurences chooses COUNT or UNTIL, never both, as RRULE requires. When
@@ -268,7 +268,7 @@ Partial Public Class GoogleCalendar
                     ' The end date is sent as the end of that local day in UTC, so its last
                     ' occurrence stays in the series. For example, a PatternEndDate of 2021-06-30
                     ' gives UNTIL=20210630T215959Z in UTC+2.
-                    RecurrenceLine += "UNTIL=" & Format(CDate(row4.Item("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
+                    RecurrenceLine += "UNTIL=" & UntilDate
                 End If
             End If
             Dim Intervall As String = row4.Item("Interval").ToString

@@ -297,7 +297,7 @@ Partial Public Class GoogleCalendar
                 Dim occurrences As String
                 ' With NoEndDate set, neither COUNT nor UNTIL is added and the rule has no end.
                 If ro("NoEndDate") = False Then
-                    enddate = Format(ro("PatternEndDate"), "yyyyMMdd")
+                    enddate = Format(CDate(ro("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
 
                     occurrences = ro("Occurrences").ToString
 
@@ -318,7 +318,7 @@ Partial Public Class GoogleCalendar
                         If daystring <> "" Then daystring &= ";"
                         ' The end date is sent as the end of that local day in UTC, so the last
                         ' occurrence stays in the series.
-                        daystring &= "UNTIL=" & Format(CDate(ro("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
+                        daystring &= "UNTIL=" & enddate
                     End If
                 End If
 

@@ -349,7 +349,7 @@ Partial Public Class GoogleCalendar
             ' and UNTIL is built from PatternEndDate otherwise.
             If row("NoEndDate") = False Then
                 ' first, get until string
-                untilStr = Format(row("PatternEndDate"), "yyyyMMdd")
+                untilStr = Format(CDate(row("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
                 ' if there is an end date, then check whether it is by iteration or date
                 Dim countStr As String = row("Occurrences").ToString
                 If row("EndOnOccurences") = True Then
@@ -366,7 +366,7 @@ Partial Public Class GoogleCalendar
                     If Recurr <> "" Then Recurr += ";"
                     ' Creates a UTC timestamp at the end of the local end day, so the last
                     ' occurrence stays in the series.
-                    Recurr += "UNTIL=" & Format(CDate(row("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
+                    Recurr += "UNTIL=" & untilStr
                 End If
             End If
 
