@@ -67,9 +67,7 @@ Partial Public Class GoogleCalendar
                         ' organized by another account. Only events this calendar owns are synced.
                         Dim kzOK As Boolean = False
                         If Not ev.Organizer Is Nothing Then
-                            Dim orga As New [Event].OrganizerData
-                            orga = ev.Organizer
-                            If orga.Email <> Cal_ID Then
+                            If ev.Organizer.Email <> Cal_ID Then
                                 kzOK = False
                             Else
                                 kzOK = True

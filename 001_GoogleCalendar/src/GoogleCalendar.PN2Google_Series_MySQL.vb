@@ -62,8 +62,7 @@ Partial Public Class GoogleCalendar
                     If CompareEndDate Then
                         GoogleInstance.Status = "cancelled"
                         GoogleInstance.Updated = InstanceRow.Item("LastUpdated")
-                        Dim InstanceResult As [Event]
-                        InstanceResult = service.Events.Update(GoogleInstance, Cal_ID, GoogleInstance.Id).Execute()
+                        service.Events.Update(GoogleInstance, Cal_ID, GoogleInstance.Id).Execute()
                         ' Storing the instance ID lets the change check find this exception row by
                         ' GoogleInstanceID later.
                         Google2PN_WriteInstanceGoogleID_MySQL(InstanceRow.Item("ExID"), GoogleInstance.Id)
@@ -99,8 +98,7 @@ Partial Public Class GoogleCalendar
                         GoogleInstance.End.DateTime = EndDateTimeGitter
                         GoogleInstance.Status = "confirmed"
                         GoogleInstance.Updated = InstanceRow.Item("LastUpdated")
-                        Dim InstanceResult As [Event]
-                        InstanceResult = service.Events.Update(GoogleInstance, Cal_ID, GoogleInstance.Id).Execute()
+                        service.Events.Update(GoogleInstance, Cal_ID, GoogleInstance.Id).Execute()
                         Google2PN_WriteInstanceGoogleID_MySQL(InstanceRow.Item("ExID"), GoogleInstance.Id)
                     End If
                 Next
@@ -114,16 +112,16 @@ Partial Public Class GoogleCalendar
     ''' </summary>
     Private Function PN_Delete_KalenderSerie_Exception_MySQL(KalGUID As Integer) As Boolean
         Try
-            Dim Welcher2 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            Dim conString As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
             If KalGUID = 0 Then Return False
             Dim MysqlConn2 As MySqlConnection = New MySqlConnection
             Dim command As MySqlCommand
-            Dim Phrase As String
-            Phrase = "DELETE FROM kalendertermine WHERE ParentRecurringGUID = @ParentRecurringGUID"
+            Dim strSql As String
+            strSql = "DELETE FROM kalendertermine WHERE ParentRecurringGUID = @ParentRecurringGUID"
             Using (MysqlConn2)
-                MysqlConn2 = New MySqlConnection(Welcher2)
+                MysqlConn2 = New MySqlConnection(conString)
                 MysqlConn2.Open()
-                command = New MySqlCommand(Phrase, MysqlConn2)
+                command = New MySqlCommand(strSql, MysqlConn2)
                 command.Parameters.AddWithValue("@ParentRecurringGUID", CStr(KalGUID))
                 Dim j As Integer = command.ExecuteNonQuery()
                 MysqlConn2.Close()
@@ -150,13 +148,13 @@ Partial Public Class GoogleCalendar
         Try
             Dim MysqlConn7 As MySqlConnection = Nothing
 
-            Dim Welcher7 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
-            MysqlConn7 = New MySqlConnection(Welcher7)
+            Dim conString As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            MysqlConn7 = New MySqlConnection(conString)
             Dim command7 As MySqlCommand = New MySqlCommand
             command7.Connection = MysqlConn7
             command7.CommandText = "UPDATE kalendertermineserieexceptions SET GoogleInstanceID = @GoogleInstanceID WHERE ExID = @ExID "
-            command7.Parameters.AddWithValue("@GoogleInstanceID", CStr(InstanceID))
-            command7.Parameters.AddWithValue("@ExID", CInt(ID))
+            command7.Parameters.AddWithValue("@GoogleInstanceID", InstanceID)
+            command7.Parameters.AddWithValue("@ExID", ID)
             Try
                 MysqlConn7.Open()
                 command7.ExecuteNonQuery()
@@ -176,8 +174,8 @@ Partial Public Class GoogleCalendar
         Dim MysqlConn3 As MySqlConnection = Nothing
         Try
             Dim Instance_ds As New DataSet
-            Dim Welcher3 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
-            MysqlConn3 = New MySqlConnection(Welcher3)
+            Dim conString As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            MysqlConn3 = New MySqlConnection(conString)
             MysqlConn3.Open()
             Dim command3 As MySqlCommand = New MySqlCommand
             Dim adapter3 As New MySqlDataAdapter
@@ -204,7 +202,7 @@ Partial Public Class GoogleCalendar
     ''' holds at most one line and is empty when no rule is produced.
     ''' </summary>
     Private Function GetRecurrenceList_MySQL(KalID As Integer) As List(Of String)
-        Dim Welcher4 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+        Dim conString As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
         Dim MysqlConn4 As MySqlConnection = New MySqlConnection
         Dim command4 As MySqlCommand = New MySqlCommand
         Dim adapter4 As New MySqlDataAdapter
@@ -212,7 +210,7 @@ Partial Public Class GoogleCalendar
         Dim RecurrenceList As List(Of String) = New List(Of String)
         Dim RecurrenceLine As String = String.Empty
         Using (MysqlConn4)
-            MysqlConn4 = New MySqlConnection(Welcher4)
+            MysqlConn4 = New MySqlConnection(conString)
             MysqlConn4.Open()
             command4.Connection = MysqlConn4
             command4.CommandText = "SELECT * FROM kalendertermineserie WHERE KalID = @KalID"
@@ -308,27 +306,27 @@ Partial Public Class GoogleCalendar
     ''' exception delete removes rows by.
     ''' </summary>
     Private Sub Set_KzOutlookNotSync(ID As Integer)
-        Dim Welcher5 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+        Dim conString As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
         Try
             Dim MysqlConn5 As MySqlConnection = New MySqlConnection
             Dim command5 As MySqlCommand = New MySqlCommand
             Dim adapter5 As New MySqlDataAdapter
             Dim ds5 As New DataSet
             Using (MysqlConn5)
-                MysqlConn5 = New MySqlConnection(Welcher5)
+                MysqlConn5 = New MySqlConnection(conString)
             End Using
             Dim cb5 As New MySqlCommandBuilder(adapter5)
             cb5.ConflictOption = ConflictOption.OverwriteChanges
             cb5.RefreshSchema()
-            Dim command51 As MySqlCommand = New MySqlCommand
-            command51.Connection = MysqlConn5
-            command51.CommandText = "UPDATE Kalendertermine SET KzOutlookNotSync = @KzOutlookNotSync, ParentRecurringGUID = @ParentRecurringGUID  WHERE ID = @ID"
-            command51.Parameters.AddWithValue("@KzOutlookNotSync", True)
-            command51.Parameters.AddWithValue("@ParentRecurringGUID", ID)
-            command51.Parameters.AddWithValue("@ID", ID)
+            Dim cmdUpdate As MySqlCommand = New MySqlCommand
+            cmdUpdate.Connection = MysqlConn5
+            cmdUpdate.CommandText = "UPDATE Kalendertermine SET KzOutlookNotSync = @KzOutlookNotSync, ParentRecurringGUID = @ParentRecurringGUID  WHERE ID = @ID"
+            cmdUpdate.Parameters.AddWithValue("@KzOutlookNotSync", True)
+            cmdUpdate.Parameters.AddWithValue("@ParentRecurringGUID", ID)
+            cmdUpdate.Parameters.AddWithValue("@ID", ID)
             Try
                 MysqlConn5.Open()
-                Dim i As Integer = Convert.ToInt32(command51.ExecuteScalar)
+                cmdUpdate.ExecuteScalar()
                 MysqlConn5.Close()
             Catch ex As Exception
                 WriteErrorLog(ex.Message & "_" & ex.StackTrace)
@@ -344,14 +342,14 @@ Partial Public Class GoogleCalendar
     ''' </summary>
     Private Function GetKalGUID_FromGoogleUID_PN_MySQL(ID As String) As String
 
-        Dim Welcher3 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+        Dim conString As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
         Dim MysqlConn3 As MySqlConnection = New MySqlConnection
         Dim command3 As MySqlCommand = New MySqlCommand
         Dim ds3 As New DataSet
         Dim adapter3 As New MySqlDataAdapter
         Dim KalGUID As String = String.Empty
         Using (MysqlConn3)
-            MysqlConn3 = New MySqlConnection(Welcher3)
+            MysqlConn3 = New MySqlConnection(conString)
             MysqlConn3.Open()
             command3.Connection = MysqlConn3
             command3.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"

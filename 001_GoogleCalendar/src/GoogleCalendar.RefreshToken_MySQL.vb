@@ -13,8 +13,6 @@ Imports Google.Apis.Auth.OAuth2.Responses ' damit ist TokenResponse gemeint
 Partial Public Class GoogleCalendar
     Inherits System.Windows.Forms.Form
 
-    'Neue Version
-
     Private Function ConvertByDayToDayOfWeekMask(ByVal ByDay() As String, Optional ByVal WithInstance As Boolean = False) As Integer
         ' alles eingabewerte aufspalten. der wert kann sein: TH, -1TH, 2TU
         'TH=Donnerstag ; -1SA=letzter Samstag ; 2TU=zweiter Dienstag

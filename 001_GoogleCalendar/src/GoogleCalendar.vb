@@ -122,7 +122,7 @@ Partial Public Class GoogleCalendar
 
     End Sub
 
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub GoogleCalendar_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Try
 
