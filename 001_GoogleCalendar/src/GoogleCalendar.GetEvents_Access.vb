@@ -49,20 +49,20 @@ Partial Public Class GoogleCalendar
 
             'Termine aus Google-Kalender holen
             Dim i = 0 'Zähler
-            Dim Temine As IList(Of Google.Apis.Calendar.v3.Data.Event) = request.Execute.Items 'Alle Termine aus Google holen
+            Dim Termine As IList(Of Google.Apis.Calendar.v3.Data.Event) = request.Execute.Items 'Alle Termine aus Google holen
 
             ' The list call reads a single page of at most 2500 events. A full page means events
             ' may be cut off, so the window is shortened by one month and the whole method starts
             ' over. MonthsToSync is a field, so the shorter window also applies to later calls.
             ' At one month the window can shrink no further, so that full page is synced as it is.
-            If Temine.Count >= 2500 And MonthsToSync > 1 Then
+            If Termine.Count >= 2500 And MonthsToSync > 1 Then
                 MonthsToSync -= 1
                 request = Nothing
                 GetEvents_Access(MitarbNr, Cal_ID, SyncTime, StartTime)
                 Exit Sub
             End If
 
-            For Each Item In Temine
+            For Each Item In Termine
 
                 ' Events whose start has no DateTime value, which Google uses for all-day events,
                 ' are not synced.
@@ -74,10 +74,7 @@ Partial Public Class GoogleCalendar
                     ' An event without organizer data also stays False and is skipped. Only events
                     ' organized by the calendar's own address are synced.
                     If Item.Organizer IsNot Nothing Then
-                        Dim KalenMit As New [Event].OrganizerData
-                        KalenMit = Item.Organizer
-
-                        If KalenMit.Email <> Cal_ID Then
+                        If Item.Organizer.Email <> Cal_ID Then
                             'Nur Termine anzeigen, deren Organizer ich bin
                             boolOrganizer = False
                         Else
@@ -97,7 +94,7 @@ Partial Public Class GoogleCalendar
 
                     'Manchmal kam diese Fehlermeldung im Zusammenhang mit dem Alltime-Update beim Öffnen der Verbindung: System.Data.OleDb.OleDbException: Das Schlüsselfeld 'ID' kann keine Nullwerte enthalten.
 
-                    Msg = Cal_ID & ": Prüfe Termin in Google-Kalender " & i & " / " & Temine.Count
+                    Msg = Cal_ID & ": Prüfe Termin in Google-Kalender " & i & " / " & Termine.Count
                     i += 1
                     Using MyConnection
                         MyConnection = New OleDbConnection(ConnectionString)
@@ -198,24 +195,24 @@ Partial Public Class GoogleCalendar
                             End Try
 
                             'neue Ressource mit eintragen
-                            Dim Collection As Google.Apis.Calendar.v3.Data.EventAttendee
+                            Dim attendee As Google.Apis.Calendar.v3.Data.EventAttendee
 
                             If Item.Attendees IsNot Nothing Then
                                 If Item.Attendees.Count > 0 Then
-                                    For Each Collection In Item.Attendees
+                                    For Each attendee In Item.Attendees
                                         ' The calendar owner is not linked as an employee. Other
                                         ' attendees are, but only those whose Organizer flag is
                                         ' not set at all. The employee number is looked up from
                                         ' the attendee email.
-                                        If Collection.Email <> Cal_ID Then
+                                        If attendee.Email <> Cal_ID Then
                                             'Prüfen, ob Attendee ein GruppenKalender ist
                                             'Als mittelfristige Lösung: Attendees die Kalender sind, nicht übernehmen!
                                             'Das ist deshalb wichtig, weil man sonst immer im Kalender auf "change notifications" klickt und somit eine Synchronisierung startet
 
-                                            If Not Collection.Organizer.HasValue Then
+                                            If Not attendee.Organizer.HasValue Then
                                                 'Attendee ist, not organized by the owner of this calendar
 
-                                                Dim MitarbeiterNr As Long = GetMitarbeiterNrFromEmail_Access(Collection.Email)
+                                                Dim MitarbeiterNr As Long = GetMitarbeiterNrFromEmail_Access(attendee.Email)
                                                 Add_KalenderTermineMitarbeiter_Access(MitarbeiterNr, kID)
                                             End If
                                         End If
@@ -268,16 +265,16 @@ Partial Public Class GoogleCalendar
                                 'Ressourcen austragen
                                 If Item.Attendees IsNot Nothing Then
                                     If Item.Attendees.Count > 0 Then
-                                        For Each Collection In Item.Attendees
-                                            If Collection.Email <> Cal_ID Then
+                                        For Each attendee In Item.Attendees
+                                            If attendee.Email <> Cal_ID Then
                                                 'Prüfen, ob Attendee ein GruppenKalender ist
                                                 'Als mittelfristige Lösung: Attendees die Kalender sind, nicht übernehmen!
                                                 'Das ist deshalb wichtig, weil man sonst immer im Kalender auf "change notifications" klickt und somit eine Synchronisierung startet
 
-                                                If Not Collection.Organizer.HasValue Then
+                                                If Not attendee.Organizer.HasValue Then
                                                     'Attendee ist, not organized by the owner of this calendar
 
-                                                    Dim MitarbeiterNr As Long = GetMitarbeiterNrFromEmail_Access(Collection.Email)
+                                                    Dim MitarbeiterNr As Long = GetMitarbeiterNrFromEmail_Access(attendee.Email)
                                                     Dim KalID As Long = 0
                                                     ' If ID does not parse, KalID stays 0.
                                                     Long.TryParse(oRow("ID").ToString, KalID)
@@ -303,7 +300,7 @@ Partial Public Class GoogleCalendar
                                     oRow.BeginEdit()
                                     oRow("LastUpdated") = New Date(CDate(Item.Updated).Year, CDate(Item.Updated).Month, CDate(Item.Updated).Day, CDate(Item.Updated).Hour, CDate(Item.Updated).Minute, CDate(Item.Updated).Second)
 
-                                    If DirectCast(Item.Start, EventDateTime).DateTime IsNot Nothing Then
+                                    If Item.Start.DateTime IsNot Nothing Then
                                         oRow("vonDatum") = New Date(CDate(Item.Start.DateTime).Year, CDate(Item.Start.DateTime).Month, CDate(Item.Start.DateTime).Day)
                                         ' Access keeps a time of day as a value on its day zero,
                                         ' 1899-12-30. Only the time part of this value matters.
@@ -320,7 +317,7 @@ Partial Public Class GoogleCalendar
                                     End If
 
                                     'bisDatum eintragen
-                                    If DirectCast(Item.End, EventDateTime).DateTime IsNot Nothing Then
+                                    If Item.End.DateTime IsNot Nothing Then
                                         oRow("bisDatum") = New Date(CDate(Item.End.DateTime).Year, CDate(Item.End.DateTime).Month, CDate(Item.End.DateTime).Day)
                                         Dim uhrzeit As DateTime = New DateTime(1899, 12, 30, CDate(Item.End.DateTime).Hour, CDate(Item.End.DateTime).Minute, CDate(Item.End.DateTime).Second)
                                         oRow("bisZeit") = uhrzeit
@@ -329,7 +326,7 @@ Partial Public Class GoogleCalendar
                                         ' after its last day, so one day is subtracted. An all-day
                                         ' event on a single day D arrives with end D+1 and is
                                         ' stored with bisDatum D and bisZeit 22:00.
-                                        Dim uhrzeit As DateTime = DateAdd(DateInterval.Day, CDbl(-1), CDate(Item.End.Date)) 'Tag um Eins verkürzen
+                                        Dim uhrzeit As DateTime = DateAdd(DateInterval.Day, -1, CDate(Item.End.Date)) 'Tag um Eins verkürzen
                                         oRow("bisDatum") = uhrzeit
                                         Dim uhrzeit2 As DateTime = New DateTime(1899, 12, 30, 22, 0, 0)
                                         oRow("bisZeit") = uhrzeit2
@@ -560,9 +557,9 @@ Partial Public Class GoogleCalendar
                                             For Each rowKalMit As DataRow In KalMit_myDataSet.Tables(0).Rows
                                                 If Not IsDBNull(rowKalMit("GoogleCalEmail")) Then
                                                     If rowKalMit("GoogleCalEmail").ToString <> "" Then
-                                                        Dim x As New List(Of EventAttendee)
-                                                        x.Add(New EventAttendee() With {.Email = rowKalMit("GoogleCalEmail").ToString})
-                                                        Item.Attendees = x
+                                                        Dim attendees As New List(Of EventAttendee)
+                                                        attendees.Add(New EventAttendee() With {.Email = rowKalMit("GoogleCalEmail").ToString})
+                                                        Item.Attendees = attendees
                                                     End If
                                                 End If
                                             Next
@@ -573,9 +570,9 @@ Partial Public Class GoogleCalendar
                                         ' Otherwise the rules from Google are sent back as they
                                         ' were.
                                         If oRow("IsRecurring") = True Then
-                                            Dim rekursionen As List(Of String) = Me.GetRecurrenceList_Access(CInt(oRow("ID")))
-                                            If rekursionen.Count > 0 Then
-                                                Item.Recurrence = rekursionen
+                                            Dim EventRecurrence As List(Of String) = Me.GetRecurrenceList_Access(CInt(oRow("ID")))
+                                            If EventRecurrence.Count > 0 Then
+                                                Item.Recurrence = EventRecurrence
                                             End If
                                         End If
 
@@ -651,10 +648,9 @@ Partial Public Class GoogleCalendar
 
 
         Catch ex As Exception
-            Dim aa = ex.Message
             ' Only a not-found error with exactly this message text is printed for debugging.
             ' Every error is logged, and the method ends.
-            If aa = "Google.Apis.Requests.RequestError  Not Found [404]  Errors [   Message[Not Found] Location[ - ] Reason[notFound] Domain[global]  ]  " Then
+            If ex.Message = "Google.Apis.Requests.RequestError  Not Found [404]  Errors [   Message[Not Found] Location[ - ] Reason[notFound] Domain[global]  ]  " Then
                 Debug.Print("ex")
             End If
             WriteErrorLog(ex.Message & "_" & ex.StackTrace)

@@ -41,30 +41,30 @@ Partial Public Class GoogleCalendar
 
                 ' Aufgezählt nach [LastUpdated], [StartDate], [StartTime], [EndDate], [EndTime], [OldStartDateTime], [OldEndDateTime], [KalID], [Deleted], [GoogleInstanceID]
                 ' 1. [LastUpdated]
-                oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@LastUpdated", OleDb.OleDbType.DBTimeStamp)).Value = CDate(New Date(CalInst.Updated.Value.Year, CalInst.Updated.Value.Month, CalInst.Updated.Value.Day, CalInst.Updated.Value.Hour, CalInst.Updated.Value.Minute, CalInst.Updated.Value.Second))
+                oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@LastUpdated", OleDb.OleDbType.DBTimeStamp)).Value = New Date(CalInst.Updated.Value.Year, CalInst.Updated.Value.Month, CalInst.Updated.Value.Day, CalInst.Updated.Value.Hour, CalInst.Updated.Value.Minute, CalInst.Updated.Value.Second)
                 ' 2. [StartDate]
                 If CalInst.Start.DateTime.HasValue Then
                     ' Date and time go into separate columns as OLE Automation doubles. The date
                     ' keeps no fraction, so 24.07.2015 becomes 42209.
-                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@StartDate", OleDb.OleDbType.Double)).Value = CDate(New Date(CalInst.Start.DateTime.Value.Year, CalInst.Start.DateTime.Value.Month, CalInst.Start.DateTime.Value.Day)).ToOADate
+                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@StartDate", OleDb.OleDbType.Double)).Value = (New Date(CalInst.Start.DateTime.Value.Year, CalInst.Start.DateTime.Value.Month, CalInst.Start.DateTime.Value.Day)).ToOADate
                     ' The time is set on 30.12.1899, the OLE Automation zero date, so only the day
                     ' fraction remains: 09:00 becomes 0.375.
-                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@StartTime", OleDb.OleDbType.Double)).Value = CDate(New Date(1899, 12, 30, CalInst.Start.DateTime.Value.Hour, CalInst.Start.DateTime.Value.Minute, CalInst.Start.DateTime.Value.Second)).ToOADate
+                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@StartTime", OleDb.OleDbType.Double)).Value = (New Date(1899, 12, 30, CalInst.Start.DateTime.Value.Hour, CalInst.Start.DateTime.Value.Minute, CalInst.Start.DateTime.Value.Second)).ToOADate
                 Else
                     oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@StartDate", OleDb.OleDbType.Double)).Value = CDate(CalInst.Start.Date).ToOADate
                     ' All-day instances have no DateTime, so the row gets the fixed times 06:00 to
                     ' 22:00.
-                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@StartTime", OleDb.OleDbType.Double)).Value = CDate(New Date(1899, 12, 30, 6, 0, 0)).ToOADate
+                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@StartTime", OleDb.OleDbType.Double)).Value = (New Date(1899, 12, 30, 6, 0, 0)).ToOADate
                 End If
 
                 ' 3. [EndDate]
                 If CalInst.End.DateTime.HasValue Then
-                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndDate", OleDb.OleDbType.Double)).Value = CDate(New Date(CalInst.End.DateTime.Value.Year, CalInst.End.DateTime.Value.Month, CalInst.End.DateTime.Value.Day)).ToOADate
-                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndTime", OleDb.OleDbType.Double)).Value = CDate(New Date(1899, 12, 30, CalInst.End.DateTime.Value.Hour, CalInst.End.DateTime.Value.Minute, CalInst.End.DateTime.Value.Second)).ToOADate
+                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndDate", OleDb.OleDbType.Double)).Value = (New Date(CalInst.End.DateTime.Value.Year, CalInst.End.DateTime.Value.Month, CalInst.End.DateTime.Value.Day)).ToOADate
+                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndTime", OleDb.OleDbType.Double)).Value = (New Date(1899, 12, 30, CalInst.End.DateTime.Value.Hour, CalInst.End.DateTime.Value.Minute, CalInst.End.DateTime.Value.Second)).ToOADate
                 Else
                     ' Google's all-day end date is exclusive, so one day is taken off, as in the DAO path.
                     oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndDate", OleDb.OleDbType.Double)).Value = DateAdd(DateInterval.Day, -1, CDate(CalInst.End.Date)).ToOADate
-                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndTime", OleDb.OleDbType.Double)).Value = CDate(New Date(1899, 12, 30, 22, 0, 0)).ToOADate
+                    oCmd.Parameters.Add(New System.Data.OleDb.OleDbParameter("@EndTime", OleDb.OleDbType.Double)).Value = (New Date(1899, 12, 30, 22, 0, 0)).ToOADate
                 End If
                 '4. [OldStartDateTime]  und 5. [OldEndDateTime]
                 ' The instance's original slot: its original start, and that plus the series'
@@ -146,25 +146,21 @@ Partial Public Class GoogleCalendar
                         oRSet.Fields("LastUpdated").Value = New Date(CalInst.Updated.Value.Year, CalInst.Updated.Value.Month, CalInst.Updated.Value.Day, CalInst.Updated.Value.Hour, CalInst.Updated.Value.Minute, CalInst.Updated.Value.Second)
                         If CalInst.Start.DateTime.HasValue Then
                             oRSet.Fields("StartDate").Value = New Date(CalInst.Start.DateTime.Value.Year, CalInst.Start.DateTime.Value.Month, CalInst.Start.DateTime.Value.Day)
-                            Dim termin3start As New DateTime(1899, 12, 30, CalInst.Start.DateTime.Value.Hour, CalInst.Start.DateTime.Value.Minute, CalInst.Start.DateTime.Value.Second)
-                            oRSet.Fields("StartTime").Value = termin3start
+                            oRSet.Fields("StartTime").Value = New DateTime(1899, 12, 30, CalInst.Start.DateTime.Value.Hour, CalInst.Start.DateTime.Value.Minute, CalInst.Start.DateTime.Value.Second)
                         Else
                             oRSet.Fields("StartDate").Value = CalInst.Start.Date
-                            Dim termin3start As New DateTime(1899, 12, 30, 6, 0, 0)
-                            oRSet.Fields("StartTime").Value = termin3start
+                            oRSet.Fields("StartTime").Value = New DateTime(1899, 12, 30, 6, 0, 0)
                         End If
                         If CalInst.End.DateTime.HasValue Then
                             oRSet.Fields("EndDate").Value = New Date(CalInst.End.DateTime.Value.Year, CalInst.End.DateTime.Value.Month, CalInst.End.DateTime.Value.Day)
-                            Dim Termin3Ende As New DateTime(1899, 12, 30, CalInst.End.DateTime.Value.Hour, CalInst.End.DateTime.Value.Minute, CalInst.End.DateTime.Value.Second)
-                            oRSet.Fields("EndTime").Value = Termin3Ende
+                            oRSet.Fields("EndTime").Value = New DateTime(1899, 12, 30, CalInst.End.DateTime.Value.Hour, CalInst.End.DateTime.Value.Minute, CalInst.End.DateTime.Value.Second)
                         Else
                             ' All-day end dates from the calendar are exclusive, so one day is
                             ' subtracted. A single-day event on 24.07.2015 arrives with End.Date
                             ' 25.07.2015 and is stored with EndDate 24.07.2015.
                             Dim temp As Date = DateAdd(DateInterval.Day, -1, CType(CalInst.End.Date, Date))
                             oRSet.Fields("EndDate").Value = temp
-                            Dim Termin3Ende As New DateTime(1899, 12, 30, 22, 0, 0)
-                            oRSet.Fields("EndTime").Value = Termin3Ende
+                            oRSet.Fields("EndTime").Value = New DateTime(1899, 12, 30, 22, 0, 0)
                         End If
                         ' OriginalStartTime identifies the occurrence the instance replaces.
                         ' Without it the current start is used, which is empty for all-day
@@ -206,22 +202,18 @@ Partial Public Class GoogleCalendar
                         oRSet.Fields("LastUpdated").Value = New Date(CalInst.Updated.Value.Year, CalInst.Updated.Value.Month, CalInst.Updated.Value.Day, CalInst.Updated.Value.Hour, CalInst.Updated.Value.Minute, CalInst.Updated.Value.Second)
                         If CalInst.Start.DateTime.HasValue Then
                             oRSet.Fields("StartDate").Value = New Date(CalInst.Start.DateTime.Value.Year, CalInst.Start.DateTime.Value.Month, CalInst.Start.DateTime.Value.Day)
-                            Dim termin3start As New DateTime(1899, 12, 30, CalInst.Start.DateTime.Value.Hour, CalInst.Start.DateTime.Value.Minute, CalInst.Start.DateTime.Value.Second)
-                            oRSet.Fields("StartTime").Value = termin3start
+                            oRSet.Fields("StartTime").Value = New DateTime(1899, 12, 30, CalInst.Start.DateTime.Value.Hour, CalInst.Start.DateTime.Value.Minute, CalInst.Start.DateTime.Value.Second)
                         Else
                             oRSet.Fields("StartDate").Value = CalInst.Start.Date
-                            Dim termin3start As New DateTime(1899, 12, 30, 6, 0, 0)
-                            oRSet.Fields("StartTime").Value = termin3start
+                            oRSet.Fields("StartTime").Value = New DateTime(1899, 12, 30, 6, 0, 0)
                         End If
                         If CalInst.End.DateTime.HasValue Then
                             oRSet.Fields("EndDate").Value = New Date(CalInst.End.DateTime.Value.Year, CalInst.End.DateTime.Value.Month, CalInst.End.DateTime.Value.Day)
-                            Dim Termin3Ende As New DateTime(1899, 12, 30, CalInst.End.DateTime.Value.Hour, CalInst.End.DateTime.Value.Minute, CalInst.End.DateTime.Value.Second)
-                            oRSet.Fields("EndTime").Value = Termin3Ende
+                            oRSet.Fields("EndTime").Value = New DateTime(1899, 12, 30, CalInst.End.DateTime.Value.Hour, CalInst.End.DateTime.Value.Minute, CalInst.End.DateTime.Value.Second)
                         Else
                             Dim temp As Date = DateAdd(DateInterval.Day, -1, CType(CalInst.End.Date, Date))
                             oRSet.Fields("EndDate").Value = temp
-                            Dim Termin3Ende As New DateTime(1899, 12, 30, 22, 0, 0)
-                            oRSet.Fields("EndTime").Value = Termin3Ende
+                            oRSet.Fields("EndTime").Value = New DateTime(1899, 12, 30, 22, 0, 0)
                         End If
                         If Not CalInst.OriginalStartTime Is Nothing Then
                             oRSet.Fields("OldStartDateTime").Value = CalInst.OriginalStartTime.DateTime
@@ -280,7 +272,7 @@ Partial Public Class GoogleCalendar
                                 Dim aktualisierungsdatum1 As Date = CDate(oRSet.Fields("LastUpdated").Value)
                                 CalInst.Updated = aktualisierungsdatum1
                                 ' Aktualisiere den Termin
-                                Dim updatedEventInst = service.Events.Update(CalInst, Cal_ID, CalInst.Id).Execute()
+                                service.Events.Update(CalInst, Cal_ID, CalInst.Id).Execute()
                             Else
                                 ' Wenn die Terminserie neuere Eintragungen als die Datenbank hat
                                 oRSet.Edit()
@@ -290,22 +282,18 @@ Partial Public Class GoogleCalendar
                                 oRSet.Fields("GoogleInstanceID").Value = CalInst.Id
                                 If CalInst.Start.DateTime.HasValue Then
                                     oRSet.Fields("StartDate").Value = New Date(CalInst.Start.DateTime.Value.Year, CalInst.Start.DateTime.Value.Month, CalInst.Start.DateTime.Value.Day)
-                                    Dim termin3start As New DateTime(1899, 12, 30, CalInst.Start.DateTime.Value.Hour, CalInst.Start.DateTime.Value.Minute, CalInst.Start.DateTime.Value.Second)
-                                    oRSet.Fields("StartTime").Value = termin3start
+                                    oRSet.Fields("StartTime").Value = New DateTime(1899, 12, 30, CalInst.Start.DateTime.Value.Hour, CalInst.Start.DateTime.Value.Minute, CalInst.Start.DateTime.Value.Second)
                                 Else
                                     oRSet.Fields("StartDate").Value = CalInst.Start.Date
-                                    Dim termin3start As New DateTime(1899, 12, 30, 6, 0, 0)
-                                    oRSet.Fields("StartTime").Value = termin3start
+                                    oRSet.Fields("StartTime").Value = New DateTime(1899, 12, 30, 6, 0, 0)
                                 End If
                                 If CalInst.End.DateTime.HasValue Then
                                     oRSet.Fields("EndDate").Value = New Date(CalInst.End.DateTime.Value.Year, CalInst.End.DateTime.Value.Month, CalInst.End.DateTime.Value.Day)
-                                    Dim termin3Ende As New DateTime(1899, 12, 30, CalInst.End.DateTime.Value.Hour, CalInst.End.DateTime.Value.Minute, CalInst.End.DateTime.Value.Second)
-                                    oRSet.Fields("EndTime").Value = termin3Ende
+                                    oRSet.Fields("EndTime").Value = New DateTime(1899, 12, 30, CalInst.End.DateTime.Value.Hour, CalInst.End.DateTime.Value.Minute, CalInst.End.DateTime.Value.Second)
                                 Else
                                     Dim temp As Date = DateAdd(DateInterval.Day, -1, CType(CalInst.End.Date, Date))
                                     oRSet.Fields("EndDate").Value = temp
-                                    Dim Termin3Ende As New DateTime(1899, 12, 30, 22, 0, 0)
-                                    oRSet.Fields("EndTime").Value = Termin3Ende
+                                    oRSet.Fields("EndTime").Value = New DateTime(1899, 12, 30, 22, 0, 0)
                                 End If
                                 ' An instance that is present again clears any Deleted mark set
                                 ' earlier.

@@ -242,7 +242,7 @@ Partial Public Class GoogleCalendar
 
                                 ' An error from the Google call is not caught here. It reaches the
                                 ' outer Catch, which logs it and skips the remaining items.
-                                Dim TestvarKE As [Event] = service.Events.Update(Item, Cal_ID, Item.Id).Execute()
+                                service.Events.Update(Item, Cal_ID, Item.Id).Execute()
 
 
                             Else
@@ -494,8 +494,8 @@ Partial Public Class GoogleCalendar
             If evnt.Start.DateTime.HasValue Then
                 command.Parameters.AddWithValue("@DayOfMonth", OleDbType.Integer).Value = evnt.Start.DateTime.Value.Day
             Else
-                Dim pEnd As Date = evnt.Start.Date
-                command.Parameters.AddWithValue("@DayOfMonth", OleDbType.Integer).Value = pEnd.Day
+                Dim pStart As Date = evnt.Start.Date
+                command.Parameters.AddWithValue("@DayOfMonth", OleDbType.Integer).Value = pStart.Day
             End If
 
 
@@ -514,8 +514,8 @@ Partial Public Class GoogleCalendar
             If evnt.Start.DateTime.HasValue Then
                 command.Parameters.AddWithValue("@MonthOfYear", OleDbType.Integer).Value = evnt.Start.DateTime.Value.Month
             Else
-                Dim pEnd As Date = evnt.Start.Date
-                command.Parameters.AddWithValue("@MonthOfYear", OleDbType.Integer).Value = pEnd.Month
+                Dim pStart As Date = evnt.Start.Date
+                command.Parameters.AddWithValue("@MonthOfYear", OleDbType.Integer).Value = pStart.Month
             End If
 
 

@@ -105,7 +105,7 @@ Partial Public Class GoogleCalendar
             Else
                 ' All-day events get 16 hours × 60 = 960 minutes, which matches the 06:00
                 ' StartTime and 22:00 EndTime set above.
-                rst.Fields("Duration").Value = CInt(960)
+                rst.Fields("Duration").Value = 960
             End If
 
 
@@ -281,7 +281,7 @@ Partial Public Class GoogleCalendar
                 If evnt.Start.DateTime.HasValue And evnt.End.DateTime.HasValue Then
                     command2.Parameters.AddWithValue("@Duration", CInt((evnt.End.DateTime.Value - evnt.Start.DateTime.Value).TotalMinutes))
                 Else
-                    command2.Parameters.AddWithValue("@Duration", CInt(960))
+                    command2.Parameters.AddWithValue("@Duration", 960)
                 End If
 
                 If evnt.Start.DateTime.HasValue Then
@@ -444,7 +444,7 @@ Partial Public Class GoogleCalendar
                         If evnt.Start.DateTime.HasValue And evnt.End.DateTime.HasValue Then
                             .Fields("Duration").Value = CInt((evnt.End.DateTime.Value - evnt.Start.DateTime.Value).TotalMinutes)
                         Else
-                            .Fields("Duration").Value = CInt(960)
+                            .Fields("Duration").Value = 960
                         End If
 
 
@@ -621,10 +621,10 @@ Partial Public Class GoogleCalendar
 
                 Dim command As OleDb.OleDbCommand = New OleDb.OleDbCommand(strSQLDel, connection)
 
-                Dim effectesRows As Integer = command.ExecuteNonQuery()
+                Dim affectedRows As Integer = command.ExecuteNonQuery()
                 connection.Close()
 
-                If effectesRows > 0 Then
+                If affectedRows > 0 Then
                     Return True
                 Else
                     Return False

@@ -566,15 +566,15 @@ Partial Public Class GoogleCalendar
                     GetGredentials().Wait()
                     If OAUth2Credential Is Nothing = False Then 'Wenn Berechtigungen vorliegen, fortfahren (noch nicht ganz sicher)
                         'Prüfen ob Termine aus Google übernommen werden müssen -  Die Zeiten sind vorerst vollkommen willkürlich gewählt. 
-                        Dim ee As Date = Now
+                        Dim CalenderLastSyncTimestamp As Date = Now
                         ' The checked window is the 24 hours up to now.
-                        Dim ss As Date = Now.AddDays(-1)
+                        Dim CalenderLastDelTimestamp As Date = Now.AddDays(-1)
                         Msg = "Mitarbeiter: " & MitNr & " mit dem Konto: " & Cal_ID & " wird synchronisiert"
-                        GetEvents_Access(MitNr, Cal_ID, ee, ss)
+                        GetEvents_Access(MitNr, Cal_ID, CalenderLastSyncTimestamp, CalenderLastDelTimestamp)
                         'Termine ins Google-Konto übertragen
-                        If skipGoogleAccount = False Then AddEventFromPN_Calendar_Access(MitNr, Cal_ID, ee)
-                        If skipGoogleAccount = False Then DeleteEventFromPN_Calendar_Access(MitNr, Cal_ID, ee)
-                        If skipGoogleAccount = False Then DeleteLonleyPN_Calendar_Access(MitNr, Cal_ID, ee)
+                        If skipGoogleAccount = False Then AddEventFromPN_Calendar_Access(MitNr, Cal_ID, CalenderLastSyncTimestamp)
+                        If skipGoogleAccount = False Then DeleteEventFromPN_Calendar_Access(MitNr, Cal_ID, CalenderLastSyncTimestamp)
+                        If skipGoogleAccount = False Then DeleteLonleyPN_Calendar_Access(MitNr, Cal_ID, CalenderLastSyncTimestamp)
                     End If
                 Next
             End If

@@ -323,8 +323,7 @@ Partial Public Class GoogleCalendar
                 Return 0
             End If
             For Each orow As DataRow In oDS.Tables(0).Rows
-                Dim KalID As Integer = orow("ID")
-                Return KalID
+                Return orow("ID")
             Next
 
         Catch ex As Exception

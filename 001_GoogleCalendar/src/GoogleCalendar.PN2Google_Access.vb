@@ -291,7 +291,7 @@ Partial Public Class GoogleCalendar
             ' Positional binding: MitArbNr, vonDatum, GoogleSyncTime, in the placeholder order.
             da.SelectCommand.Parameters.Add("@MitArbNr", OleDb.OleDbType.Integer).Value = MitArbNr
             da.SelectCommand.Parameters.Add("@vonDatum", OleDb.OleDbType.Date).Value = TageGlobalMinStart
-            ' The date only, as in the MySQL twin: imported rows carry SyncTime cut to seconds.
+            ' The date only, as in DeleteLonleyPN_Calendar_MySQL: imported rows carry SyncTime cut to seconds.
             da.SelectCommand.Parameters.Add("@GoogleSyncTime", OleDb.OleDbType.Date).Value = SyncTime.Date
             da.Fill(dsPN)
 

@@ -1,6 +1,5 @@
 Imports Google.Apis.Calendar.v3
 Imports Google.Apis.Calendar.v3.Data
-Imports CalScopeV2 = Google.Apis.Calendar.v3.CalendarService.Scope
 Imports Google.Apis.Auth.OAuth2
 Imports Google.Apis.Services
 Imports Google.Apis.Util.Store
@@ -71,7 +70,7 @@ Partial Public Class GoogleCalendar
                             If TimeChanged Then
                                 googleInstance.Status = "cancelled"
                                 googleInstance.Updated = dr("LastUpdated")
-                                Dim aktualisierterTermin3 As [Event] = service.Events.Update(googleInstance, Cal_ID, googleInstance.Id).Execute()
+                                service.Events.Update(googleInstance, Cal_ID, googleInstance.Id).Execute()
                                 ' Stores the instance ID so the exception row can later be found
                                 ' by GoogleInstanceID.
                                 Google2PN_WriteInstanceGoogleID_Access(dr("ExID"), googleInstance.Id)
@@ -100,7 +99,7 @@ Partial Public Class GoogleCalendar
                                 ' Also restores an instance that was cancelled online.
                                 googleInstance.Status = "confirmed"
                                 googleInstance.Updated = dr("LastUpdated")
-                                Dim UpdatedEvent As [Event] = service.Events.Update(googleInstance, Cal_ID, googleInstance.Id).Execute()
+                                service.Events.Update(googleInstance, Cal_ID, googleInstance.Id).Execute()
                                 If IsDBNull(dr("GoogleInstanceID")) Then
                                 ElseIf dr("GoogleInstanceID") = "" Then
                                 End If
@@ -133,17 +132,17 @@ Partial Public Class GoogleCalendar
             ' An empty GUID returns before the database is touched. This keeps the DELETE from
             ' matching appointments that have an empty ParentRecurringGUID.
             If KalGUID = "" Then Return False
-            Dim cnCount As OleDbConnection = New OleDbConnection()
+            Dim cn As OleDbConnection = New OleDbConnection()
 
             sqlCmd = "DELETE FROM KalenderTermine WHERE ParentRecurringGUID = ?"
-            Using cnCount
+            Using cn
                 Dim NumChanges As Integer
-                cnCount = New OleDbConnection(cs)
-                cnCount.Open()
-                Dim cmd As OleDbCommand = New OleDbCommand(sqlCmd, cnCount)
+                cn = New OleDbConnection(cs)
+                cn.Open()
+                Dim cmd As OleDbCommand = New OleDbCommand(sqlCmd, cn)
                 cmd.Parameters.AddWithValue("@ParentRecurringGUID", KalGUID)
                 NumChanges = cmd.ExecuteNonQuery()
-                cnCount.Close()
+                cn.Close()
                 If NumChanges > 0 Then
                     Return True
                 Else
@@ -234,30 +233,30 @@ Partial Public Class GoogleCalendar
         Try
 
             Dim cs As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
-            Dim cnCount As OleDbConnection = New OleDbConnection()
-            Dim cmdCount As OleDbCommand = New OleDbCommand()
-            Dim daCount As OleDbDataAdapter = New OleDbDataAdapter()
-            Dim dsCount As DataSet = New DataSet()
+            Dim cn As OleDbConnection = New OleDbConnection()
+            Dim cmd As OleDbCommand = New OleDbCommand()
+            Dim da As OleDbDataAdapter = New OleDbDataAdapter()
+            Dim ds As DataSet = New DataSet()
 
             Dim ListRecurrence As New List(Of String)
             Dim StrRecurrence As String = String.Empty
 
             '----- Get recurrence data
-            Using cnCount
-                cnCount = New OleDbConnection(cs)
-                cnCount.Open()
-                cmdCount.Connection = cnCount
-                cmdCount.CommandText = "SELECT * FROM KalenderTermineSerie WHERE KalID = " & KalID
-                daCount.SelectCommand = cmdCount
-                daCount.Fill(dsCount)
-                cnCount.Close()
+            Using cn
+                cn = New OleDbConnection(cs)
+                cn.Open()
+                cmd.Connection = cn
+                cmd.CommandText = "SELECT * FROM KalenderTermineSerie WHERE KalID = " & KalID
+                da.SelectCommand = cmd
+                da.Fill(ds)
+                cn.Close()
             End Using
             '-----Get recurrence data
 
             '---- Convert PN recurrence data to Google -----
-            For Each dr As DataRow In dsCount.Tables(0).Rows
+            For Each dr As DataRow In ds.Tables(0).Rows
                 Dim strUntil As String
-                Dim strCount As String
+                Dim strInterval As String
                 Dim strByday As String
 
                 ' Types 2 and 3 both map to MONTHLY and differ only in the BYDAY part below.
@@ -282,12 +281,12 @@ Partial Public Class GoogleCalendar
                 ' end part at all.
                 If dr("NoEndDate") = False Then     'build until
                     strUntil = Format(CDate(dr("PatternEndDate")).AddDays(1).AddSeconds(-1).ToUniversalTime, "yyyyMMdd'T'HHmmss'Z'")
-                    Dim strCount2 As String = dr("Occurrences").ToString      'build count
+                    Dim strCount As String = dr("Occurrences").ToString      'build count
                     If dr("EndOnOccurences") = True Then
-                        If strCount2 = "" Then
+                        If strCount = "" Then
                         Else
                             If StrRecurrence <> "" Then StrRecurrence &= ";"
-                            StrRecurrence &= "COUNT=" & strCount2
+                            StrRecurrence &= "COUNT=" & strCount
                         End If
                     End If
                     If dr("EndOnOccurences") = False Then
@@ -299,11 +298,11 @@ Partial Public Class GoogleCalendar
                 '-----
 
                 '-----Interval
-                strCount = dr("Interval").ToString
-                If strCount = "" Then
+                strInterval = dr("Interval").ToString
+                If strInterval = "" Then
                 Else
                     If StrRecurrence <> "" Then StrRecurrence &= ";"
-                    StrRecurrence &= "INTERVAL=" & strCount
+                    StrRecurrence &= "INTERVAL=" & strInterval
                 End If
                 '-----
 
@@ -360,23 +359,23 @@ Partial Public Class GoogleCalendar
 
             '-----Get old data from KalenderTermineSerieExceptions
             Dim cs As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
-            Dim cnCount As OleDbConnection = New OleDbConnection()
-            Dim cmdCount As OleDbCommand = New OleDbCommand()
-            Dim daCount As OleDbDataAdapter = New OleDbDataAdapter()
-            Dim dsCount As DataSet = New DataSet()
+            Dim cn As OleDbConnection = New OleDbConnection()
+            Dim cmd As OleDbCommand = New OleDbCommand()
+            Dim da As OleDbDataAdapter = New OleDbDataAdapter()
+            Dim ds As DataSet = New DataSet()
 
-            Using cnCount
-                cnCount = New OleDbConnection(cs)
-                cnCount.Open()
-                cmdCount.Connection = cnCount
-                cmdCount.CommandText = "SELECT * FROM KalenderTermineSerieExceptions WHERE GoogleInstanceID = ?"
-                cmdCount.Parameters.AddWithValue("@GoogleInstanceID", CalEvent.Id)
-                daCount.SelectCommand = cmdCount
-                daCount.Fill(dsCount)
-                cnCount.Close()
+            Using cn
+                cn = New OleDbConnection(cs)
+                cn.Open()
+                cmd.Connection = cn
+                cmd.CommandText = "SELECT * FROM KalenderTermineSerieExceptions WHERE GoogleInstanceID = ?"
+                cmd.Parameters.AddWithValue("@GoogleInstanceID", CalEvent.Id)
+                da.SelectCommand = cmd
+                da.Fill(ds)
+                cn.Close()
             End Using
 
-            Dim cmdB As OleDbCommandBuilder = New OleDbCommandBuilder(daCount)
+            Dim cmdB As OleDbCommandBuilder = New OleDbCommandBuilder(da)
             cmdB.ConflictOption = ConflictOption.OverwriteChanges
             cmdB.RefreshSchema()
 
@@ -388,7 +387,7 @@ Partial Public Class GoogleCalendar
             ' Single quotes are doubled so the ID stays inside the SQL literal. This uses the same
             ' filter as the OleDb query above, so both see the same rows.
             ObjRecordset = ObjDatabase.OpenRecordset("SELECT * FROM KalenderTermineSerieExceptions WHERE GoogleInstanceID = '" & Replace(CalEvent.Id, "'", "''") & "'")
-            If dsCount.Tables(0).Rows.Count = 0 Then  'add new
+            If ds.Tables(0).Rows.Count = 0 Then  'add new
                 ObjRecordset.AddNew()
             Else                                       'update
                 ObjRecordset.Edit()
@@ -400,23 +399,23 @@ Partial Public Class GoogleCalendar
                 ' The time is stored on 1899-12-30, the zero date of Access, so the field carries
                 ' only a time. The date goes to StartDate, and the two are joined again when
                 ' pushing to Google.
-                Dim dblStartTime As Date = New Date(1899, 12, 30, CalEvent.Start.DateTime.Value.Hour, CalEvent.Start.DateTime.Value.Minute, CalEvent.Start.DateTime.Value.Second)
-                ObjRecordset.Fields("StartTime").Value = dblStartTime
+                Dim dTime As Date = New Date(1899, 12, 30, CalEvent.Start.DateTime.Value.Hour, CalEvent.Start.DateTime.Value.Minute, CalEvent.Start.DateTime.Value.Second)
+                ObjRecordset.Fields("StartTime").Value = dTime
             Else
                 ' All-day instances get the fixed times 06:00 to 22:00.
                 ObjRecordset.Fields("StartDate").Value = CDate(CalEvent.Start.Date)
-                Dim dblStartTime As Date = New Date(1899, 12, 30, 6, 0, 0)
-                ObjRecordset.Fields("StartTime").Value = dblStartTime
+                Dim dTime As Date = New Date(1899, 12, 30, 6, 0, 0)
+                ObjRecordset.Fields("StartTime").Value = dTime
             End If
             If CalEvent.End.DateTime.HasValue Then
                 ObjRecordset.Fields("EndDate").Value = New Date(CalEvent.End.DateTime.Value.Year, CalEvent.End.DateTime.Value.Month, CalEvent.End.DateTime.Value.Day)
-                Dim dblStartTime As Date = New Date(1899, 12, 30, CalEvent.End.DateTime.Value.Hour, CalEvent.End.DateTime.Value.Minute, CalEvent.End.DateTime.Value.Second)
-                ObjRecordset.Fields("EndTime").Value = dblStartTime
+                Dim dTime As Date = New Date(1899, 12, 30, CalEvent.End.DateTime.Value.Hour, CalEvent.End.DateTime.Value.Minute, CalEvent.End.DateTime.Value.Second)
+                ObjRecordset.Fields("EndTime").Value = dTime
             Else
-                ' Google's all-day end date is exclusive, so one day is taken off, as in the MySQL twin.
+                ' Google's all-day end date is exclusive, so one day is taken off, as in Check_RecurringEventID_InKalenderTermineExceptions_MySQL.
                 ObjRecordset.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(CalEvent.End.Date))
-                Dim dblStartTime As Date = New Date(1899, 12, 30, 22, 0, 0)
-                ObjRecordset.Fields("EndTime").Value = dblStartTime
+                Dim dTime As Date = New Date(1899, 12, 30, 22, 0, 0)
+                ObjRecordset.Fields("EndTime").Value = dTime
             End If
             If CalEvent.OriginalStartTime IsNot Nothing Then
                 ' The original start is kept as OldStartDateTime. PN2Google_WriteInstances_Access
@@ -442,7 +441,7 @@ Partial Public Class GoogleCalendar
 
             Try
                 ' A failed exception write is logged, and the appointment below is still updated.
-                ObjRecordset.Update(1, False)       'update exceptions Record in PN
+                ObjRecordset.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)       'update exceptions Record in PN
             Catch ex As Exception
                 WriteErrorLog(ex.Message & "_" & ex.StackTrace)
             End Try
@@ -456,7 +455,7 @@ Partial Public Class GoogleCalendar
                 ObjRecordset2.Fields("KzOutlookNotSync").Value = True
                 ObjRecordset2.Fields("ParentRecurringGUID").Value = KalGUID
                 ObjRecordset2.Fields("LastUpdated").Value = CalEvent.Updated.Value
-                ObjRecordset2.Update(1, False)
+                ObjRecordset2.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
             End If
 
         Catch ex As Exception
