@@ -73,9 +73,9 @@ Partial Public Class GoogleCalendar
             Else
                 Me.Msg = "Authentifizierung für " & Me.Cal_ID & " wird initialisiert ..."
                 ' Only the refresh token is known here.
-                Dim storedResponse As New GoogleOauthAPI.StoredResponse(Me.RefreshToken)
+                Dim savedResponse As New GoogleOauthAPI.StoredResponse(Me.RefreshToken)
 
-                Me.OAUth2Credential = Await GoogleWebAuthorizationBroker.AuthorizeAsync(New ClientSecrets With {.ClientId = "YOUR_CLIENT_ID.apps.googleusercontent.com", .ClientSecret = "YOUR_CLIENT_SECRET"}, {CalendarService.Scope.Calendar}, Me.Cal_ID, CancellationToken.None, New GoogleOauthAPI.SavedDataStore(storedResponse))
+                Me.OAUth2Credential = Await GoogleWebAuthorizationBroker.AuthorizeAsync(New ClientSecrets With {.ClientId = "YOUR_CLIENT_ID.apps.googleusercontent.com", .ClientSecret = "YOUR_CLIENT_SECRET"}, {CalendarService.Scope.Calendar}, Me.Cal_ID, CancellationToken.None, New GoogleOauthAPI.SavedDataStore(savedResponse))
                 Me.Msg = ""
 
             End If
