@@ -71,9 +71,9 @@ Partial Public Class GoogleCalendar
                 cmd.Parameters.AddWithValue("@KalID", ID)
                 cmd.Parameters.AddWithValue("@KalGUID", KalGUID)
                 If CalEventException.Status = "cancelled" Then
-                    cmd.Parameters.AddWithValue("@Deleted", CBool(True))
+                    cmd.Parameters.AddWithValue("@Deleted", True)
                 Else
-                    cmd.Parameters.AddWithValue("@Deleted", CBool(False))
+                    cmd.Parameters.AddWithValue("@Deleted", False)
                 End If
 
                 cmd.Parameters.AddWithValue("@GoogleInstanceID", CalEventException.Id)
@@ -83,7 +83,7 @@ Partial Public Class GoogleCalendar
                 Try
                     oConn.Open()
                     ' ExecuteScalar returns the LAST_INSERT_ID() from the second statement.
-                    Dim ID_Serie As Int32 = Convert.ToInt32(cmd.ExecuteScalar())
+                    cmd.ExecuteScalar()
                     oConn.Close()
                 Catch ex As Exception
                     ' Closed again, so that the next instance can open it.

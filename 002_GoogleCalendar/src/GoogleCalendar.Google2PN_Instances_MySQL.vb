@@ -24,39 +24,39 @@ Partial Public Class GoogleCalendar
                 ' The Calendar API reports a removed occurrence of a series with the status
                 ' "cancelled".
                 If i.Status = "cancelled" Then
-                    Dim oCmdx As New MySqlCommand
+                    Dim cmd As New MySqlCommand
 
-                    Dim oDad As New MySqlDataAdapter
-                    Dim odsx As New DataSet
+                    Dim da As New MySqlDataAdapter
+                    Dim ds As New DataSet
                         oConn.Open()
-                        oCmdx.Connection = oConn
+                        cmd.Connection = oConn
 
                         ' Rows are matched on both the series ID and the occurrence ID. Every
                         ' matching row is handled, not just the first.
-                        oCmdx.CommandText = "Select * From KalendertermineSerieExceptions where KalID = @KalID AND GoogleInstanceID = @GoogleInstanceID"
-                        oCmdx.Parameters.AddWithValue("@KalID", ID)
-                        oCmdx.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
-                        oDad.SelectCommand = oCmdx
-                        oDad.Fill(odsx)
+                        cmd.CommandText = "Select * From KalendertermineSerieExceptions where KalID = @KalID AND GoogleInstanceID = @GoogleInstanceID"
+                        cmd.Parameters.AddWithValue("@KalID", ID)
+                        cmd.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
+                        da.SelectCommand = cmd
+                        da.Fill(ds)
                         oConn.Close()
 
 
-                    ' The builder derives the UPDATE for oDad.Update from the SELECT. This needs a
+                    ' The builder derives the UPDATE for da.Update from the SELECT. This needs a
                     ' primary key in the result.
-                    Dim cb As New MySqlCommandBuilder(oDad)
+                    Dim cb As New MySqlCommandBuilder(da)
                     ' With OverwriteChanges the generated UPDATE matches on the key only, so a row
                     ' changed by someone else since the fill is still overwritten.
                     cb.ConflictOption = ConflictOption.OverwriteChanges
                     cb.RefreshSchema()
 
                     ' An existing exception row is only flagged as deleted. Its dates are kept.
-                    If odsx.Tables(0).Rows.Count <> 0 Then
-                        For Each tmpRow As DataRow In odsx.Tables(0).Rows
+                    If ds.Tables(0).Rows.Count <> 0 Then
+                        For Each tmpRow As DataRow In ds.Tables(0).Rows
                             tmpRow.BeginEdit()
                             tmpRow("Deleted") = True
                             tmpRow.EndEdit()
                         Next
-                        oDad.Update(odsx)
+                        da.Update(ds)
                     Else
 
                         Dim aCmd As New MySqlCommand
@@ -76,7 +76,7 @@ Partial Public Class GoogleCalendar
                         ' keeps its day in StartDate and 14:30:00 in StartTime.
                         If Not i.Start.DateTime Is Nothing Then
                             aCmd.Parameters.AddWithValue("@StartDate", New Date(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day))
-                            Dim StartTime As Date = New Date(1899, 12, 30, CDate(i.Start.DateTime.Value).Hour, CDate(i.Start.DateTime.Value).Minute, CDate(i.Start.DateTime.Value).Second)
+                            Dim StartTime As Date = New Date(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
                             aCmd.Parameters.AddWithValue("@StartTime", StartTime)
                         Else
                             aCmd.Parameters.AddWithValue("@StartDate", i.Start.Date)
@@ -87,7 +87,7 @@ Partial Public Class GoogleCalendar
                         End If
                         If Not i.End.DateTime Is Nothing Then
                             aCmd.Parameters.AddWithValue("@EndDate", New Date(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day))
-                            Dim EndTime As Date = New Date(1899, 12, 30, CDate(i.End.DateTime.Value).Hour, CDate(i.End.DateTime.Value).Minute, CDate(i.End.DateTime.Value).Second)
+                            Dim EndTime As Date = New Date(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
                             aCmd.Parameters.AddWithValue("@EndTime", EndTime)
                         Else
                             ' The end date of an all-day event is exclusive, so one day is taken
@@ -117,7 +117,7 @@ Partial Public Class GoogleCalendar
                             oConn.Open()
                             ' An insert that fails is only logged, and the loop moves on to the
                             ' next occurrence.
-                            Dim newID As Integer = Convert.ToInt32(aCmd.ExecuteScalar())
+                            aCmd.ExecuteScalar()
                             oConn.Close()
                         Catch ex As Exception
 
@@ -132,26 +132,26 @@ Partial Public Class GoogleCalendar
                     ' changed on their own. All others get no exception row.
                     If i.Sequence <> CalEvent.Sequence Then
 
-                        Dim oCmdx As New MySqlCommand
+                        Dim cmd As New MySqlCommand
 
-                        Dim oDad As New MySqlDataAdapter
-                        Dim odsx As New DataSet
+                        Dim da As New MySqlDataAdapter
+                        Dim ds As New DataSet
                             oConn.Open()
-                            oCmdx.Connection = oConn
+                            cmd.Connection = oConn
 
-                            oCmdx.CommandText = "Select * From KalendertermineSerieExceptions where KalID = @KalID AND GoogleInstanceID = @GoogleInstanceID"
-                            oCmdx.Parameters.AddWithValue("@KalID", ID)
-                            oCmdx.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
-                            oDad.SelectCommand = oCmdx
-                            oDad.Fill(odsx)
+                            cmd.CommandText = "Select * From KalendertermineSerieExceptions where KalID = @KalID AND GoogleInstanceID = @GoogleInstanceID"
+                            cmd.Parameters.AddWithValue("@KalID", ID)
+                            cmd.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
+                            da.SelectCommand = cmd
+                            da.Fill(ds)
                             oConn.Close()
 
 
-                        Dim cb As New MySqlCommandBuilder(oDad)
+                        Dim cb As New MySqlCommandBuilder(da)
                         cb.ConflictOption = ConflictOption.OverwriteChanges
                         cb.RefreshSchema()
 
-                        If odsx.Tables(0).Rows.Count = 0 Then
+                        If ds.Tables(0).Rows.Count = 0 Then
 
                             Dim aCmd As New MySqlCommand
                             aCmd.Connection = oConn
@@ -165,7 +165,7 @@ Partial Public Class GoogleCalendar
 
                             If Not i.Start.DateTime Is Nothing Then
                                 aCmd.Parameters.AddWithValue("@StartDate", New Date(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day))
-                                Dim StartTime As Date = New Date(1899, 12, 30, CDate(i.Start.DateTime.Value).Hour, CDate(i.Start.DateTime.Value).Minute, CDate(i.Start.DateTime.Value).Second)
+                                Dim StartTime As Date = New Date(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
                                 aCmd.Parameters.AddWithValue("@StartTime", StartTime)
                             Else
                                 aCmd.Parameters.AddWithValue("@StartDate", i.Start.Date)
@@ -174,7 +174,7 @@ Partial Public Class GoogleCalendar
                             End If
                             If Not i.End.DateTime Is Nothing Then
                                 aCmd.Parameters.AddWithValue("@EndDate", New Date(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day))
-                                Dim EndTime As Date = New Date(1899, 12, 30, CDate(i.End.DateTime.Value).Hour, CDate(i.End.DateTime.Value).Minute, CDate(i.End.DateTime.Value).Second)
+                                Dim EndTime As Date = New Date(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
                                 aCmd.Parameters.AddWithValue("@EndTime", EndTime)
                             Else
                                 Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(i.End.Date))
@@ -196,14 +196,14 @@ Partial Public Class GoogleCalendar
                             aCmd.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
                             Try
                                 oConn.Open()
-                                Dim newID As Integer = Convert.ToInt32(aCmd.ExecuteScalar())
+                                aCmd.ExecuteScalar()
                                 oConn.Close()
                             Catch ex As Exception
 
                                 WriteErrorLog(ex.Message & "_" & ex.StackTrace & "AddNew Exception for KalID = " & ID)
                             End Try
                         Else
-                            For Each tmpRow As DataRow In odsx.Tables(0).Rows
+                            For Each tmpRow As DataRow In ds.Tables(0).Rows
 
                                 ' The newer side wins. If the stored row is newer, it is pushed to
                                 ' the calendar. Otherwise the calendar values overwrite the row.
@@ -226,7 +226,7 @@ Partial Public Class GoogleCalendar
                                     i.Updated = CDate(tmpRow("LastUpdated"))
                                     ' Updating by the occurrence ID changes only this occurrence,
                                     ' not the whole series.
-                                    Dim updatedEvent As [Event] = service.Events.Update(i, Cal_ID, i.Id).Execute()
+                                    service.Events.Update(i, Cal_ID, i.Id).Execute()
                                 Else
 
                                     tmpRow.BeginEdit()
@@ -236,7 +236,7 @@ Partial Public Class GoogleCalendar
                                     tmpRow("GoogleInstanceID") = i.Id
                                     If Not i.Start.DateTime Is Nothing Then
                                         tmpRow("StartDate") = New Date(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day)
-                                        Dim StartTime As Date = New Date(1899, 12, 30, CDate(i.Start.DateTime.Value).Hour, CDate(i.Start.DateTime.Value).Minute, CDate(i.Start.DateTime.Value).Second)
+                                        Dim StartTime As Date = New Date(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
                                         tmpRow("StartTime") = StartTime
                                     Else
                                         tmpRow("StartDate") = i.Start.Date
@@ -245,7 +245,7 @@ Partial Public Class GoogleCalendar
                                     End If
                                     If Not i.End.DateTime Is Nothing Then
                                         tmpRow("EndDate") = New Date(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day)
-                                        Dim EndTime As Date = New Date(1899, 12, 30, CDate(i.End.DateTime.Value).Hour, CDate(i.End.DateTime.Value).Minute, CDate(i.End.DateTime.Value).Second)
+                                        Dim EndTime As Date = New Date(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
                                         tmpRow("EndTime") = EndTime
                                     Else
                                         ' The same rules as on insert: the exclusive all-day end
@@ -257,7 +257,7 @@ Partial Public Class GoogleCalendar
                                         tmpRow("EndTime") = EndTime
                                     End If
                                     tmpRow.EndEdit()
-                                    oDad.Update(odsx)
+                                    da.Update(ds)
                                 End If
                             Next
 
@@ -287,16 +287,16 @@ Partial Public Class GoogleCalendar
         Try
             ' A fresh connection string is built on each call, with 120 s connect and command
             ' timeouts and compression on.
-            Dim MysqlConnRead2 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            Dim MysqlConString As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
             ' Checked before any database access, so IDs of 0 or less never reach the server.
             If ID < 1 Then Return False
             Dim MysqlConn As New MySqlConnection
-            Dim MySql_Sel As String = "DELETE FROM KalenderTermineSerie WHERE KalID = @KalID"
+            Dim strSql As String = "DELETE FROM KalenderTermineSerie WHERE KalID = @KalID"
             Using MysqlConn
-                MysqlConn = New MySqlConnection(MysqlConnRead2)
+                MysqlConn = New MySqlConnection(MysqlConString)
 
                 MysqlConn.Open()
-                Dim command As MySqlCommand = New MySqlCommand(MySql_Sel, MysqlConn)
+                Dim command As MySqlCommand = New MySqlCommand(strSql, MysqlConn)
                 command.Parameters.AddWithValue("@KalID", ID)
                 Dim DeletedRows As Integer = command.ExecuteNonQuery()
                 MysqlConn.Close()
@@ -318,18 +318,18 @@ Partial Public Class GoogleCalendar
     ''' </summary>
     Private Function DeleteKalenderTerminSerieExceptions_MySQL(ByVal ID As Int32) As Boolean
         Try
-            Dim MysqlConnRead2 As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            Dim MysqlConString As String = "server=" & MySqlServer & ";uid=" & MySqlUser & ";pwd=" & MySqlPW & ";database=" & MySqlAdressen & ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
             If ID < 1 Then Return False
             Dim MysqlConn As New MySqlConnection
             ' Rows are selected by the KalGUID looked up for ID, and rows that the instance sync
             ' wrote with the KalID alone by KalID.
             Dim KalGUID As String = GetKalGUID_FromKalID_PN_MySQL(ID)
-            Dim MySql_Sel As String = "DELETE FROM KalenderTermineSerieExceptions WHERE KalGUID = @KalGUID OR KalID = @KalID"
+            Dim strSql As String = "DELETE FROM KalenderTermineSerieExceptions WHERE KalGUID = @KalGUID OR KalID = @KalID"
             Using MysqlConn
-                MysqlConn = New MySqlConnection(MysqlConnRead2)
+                MysqlConn = New MySqlConnection(MysqlConString)
 
                 MysqlConn.Open()
-                Dim command As MySqlCommand = New MySqlCommand(MySql_Sel, MysqlConn)
+                Dim command As MySqlCommand = New MySqlCommand(strSql, MysqlConn)
                 command.Parameters.AddWithValue("@KalGUID", KalGUID)
                 command.Parameters.AddWithValue("@KalID", ID)
                 Dim DeletedRows As Integer = command.ExecuteNonQuery()

@@ -38,9 +38,9 @@ Partial Public Class GoogleCalendar
                 MySqlConnection.Close()
             End Using
 
-            Dim Insert As New MySqlCommandBuilder(MySqlDataAdapterTermine)
-            Insert.ConflictOption = ConflictOption.OverwriteChanges
-            Insert.RefreshSchema()
+            Dim cmdBuilder As New MySqlCommandBuilder(MySqlDataAdapterTermine)
+            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
+            cmdBuilder.RefreshSchema()
             Dim DoRow As DataRow
             DoRow = DS_KalenderTermineSerie.Tables(0).NewRow
             DoRow.BeginEdit()
@@ -183,12 +183,12 @@ Partial Public Class GoogleCalendar
                 MySqlConnection.Close()
             End Using
 
-            Dim Insert As New MySqlCommandBuilder(MySqlDataAdapterTermine)
+            Dim cmdBuilder As New MySqlCommandBuilder(MySqlDataAdapterTermine)
             ' Rows are matched by primary key only, so the values set here replace whatever is
             ' stored. The builder can only generate the UPDATE if the select includes a primary
             ' key or unique column.
-            Insert.ConflictOption = ConflictOption.OverwriteChanges
-            Insert.RefreshSchema()
+            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
+            cmdBuilder.RefreshSchema()
             ' Every row with this KalID gets the same values. KalID itself is left unchanged.
             For Each DoRow As DataRow In DS_KalenderTermineSerie.Tables(0).Rows
                 DoRow.BeginEdit()
@@ -314,11 +314,11 @@ Partial Public Class GoogleCalendar
                 MySqlConnection.Close()
             End Using
             If DS_MySqlTermin.Tables(0).Rows.Count <> 0 Then
-                For Each DoRowM As DataRow In DS_MySqlTermin.Tables(0).Rows
+                For Each row As DataRow In DS_MySqlTermin.Tables(0).Rows
                     ' If several rows share the GUID, the last row's GoogleUID is used. With no
                     ' row, the ID stays empty. A NULL GoogleUID throws, and the function returns
                     ' "".
-                    Google_UID = DoRowM("GoogleUID")
+                    Google_UID = row("GoogleUID")
                 Next
             End If
             ' Get Events List
@@ -374,10 +374,10 @@ Partial Public Class GoogleCalendar
             MySqlConnection = New MySqlConnection(MySqlVerbindung)
 
 
-            Const sql99 = "SELECT KalID, MitarbeiterNr FROM KalenderTermineMitarbeiter WHERE KalID = @KalID AND MitarbeiterNr = @MitarbeiterNr "
+            Const sqlSelect = "SELECT KalID, MitarbeiterNr FROM KalenderTermineMitarbeiter WHERE KalID = @KalID AND MitarbeiterNr = @MitarbeiterNr "
             Using MySqlConnection
                 Using MySqlCommand As New MySqlCommand(
-                                        sql99, MySqlConnection)
+                                        sqlSelect, MySqlConnection)
 
                     'Parameter hinzufügen
                     MySqlCommand.Parameters.AddWithValue("@KalID", KalID)
@@ -453,9 +453,9 @@ Partial Public Class GoogleCalendar
             Using MySqlConnection
                 MySqlConnection = New MySqlConnection(MySqlVerbindung)
                 MySqlConnection.Open()
-                Dim cmr As MySqlCommand = New MySqlCommand(sql, MySqlConnection)
+                Dim cmd As MySqlCommand = New MySqlCommand(sql, MySqlConnection)
 
-                Dim i As Integer = cmr.ExecuteNonQuery()
+                Dim i As Integer = cmd.ExecuteNonQuery()
                 MySqlConnection.Close()
 
                 'if i is not 0 then delete is success

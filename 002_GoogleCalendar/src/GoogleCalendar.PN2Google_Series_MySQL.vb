@@ -4,7 +4,6 @@ Imports Google.Apis.Auth.OAuth2
 Imports Google.Apis.Services
 Imports System.Threading
 Imports Google.Apis.Util.Store
-Imports GDI = System.Drawing
 Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
 Imports Google.Apis.Auth.OAuth2.Flows
@@ -64,19 +63,19 @@ Partial Public Class GoogleCalendar
                         ' Start.DateTime is a nullable value that stays empty for all-day events,
                         ' so the comparison yields Nothing and GetValueOrDefault treats it as no
                         ' match. All-day instances are therefore never cancelled or moved here.
-                        Dim result As Nullable(Of Boolean) = ev.Start.DateTime = StartDT
-                        Dim result1 As Nullable(Of Boolean) = ev.End.DateTime = EndDT
+                        Dim CompareStartDate As Nullable(Of Boolean) = ev.Start.DateTime = StartDT
+                        Dim CompareEndDate As Nullable(Of Boolean) = ev.End.DateTime = EndDT
                         ' AndAlso on nullable Booleans is three-valued: the result is False if
                         ' either side is False, Nothing if a side is Nothing and neither is False,
                         ' and True only when both are True.
-                        Dim result2 As Nullable(Of Boolean) = result AndAlso result1
-                        If result2.GetValueOrDefault() Then
+                        Dim CompareBoth As Nullable(Of Boolean) = CompareStartDate AndAlso CompareEndDate
+                        If CompareBoth.GetValueOrDefault() Then
                             ' The event is a single instance of the series, so updating its status
                             ' cancels only that occurrence and not the whole series.
                             ev.Status = "cancelled"
                             ev.Updated = row("LastUpdated")
 
-                            Dim uev As [Event] = service.Events.Update(ev, Cal_ID, ev.Id).Execute
+                            service.Events.Update(ev, Cal_ID, ev.Id).Execute
 
                             ' Stores the instance id on the exception row so the occurrence can be
                             ' related to its instance later.
@@ -98,17 +97,17 @@ Partial Public Class GoogleCalendar
                         Dim EndDtn As DateTime = New DateTime(CDate(row("EndDate")).Year, CDate(row("EndDate")).Month, CDate(row("EndDate")).Day, CDate(row("EndTime")).Hour, CDate(row("EndTime")).Minute, CDate(row("EndTime")).Second)
 
 
-                        Dim result As Nullable(Of Boolean) = ev.Start.DateTime = StartDTo
-                        Dim result1 As Nullable(Of Boolean) = ev.End.DateTime = EndDTo
-                        Dim result2 As Nullable(Of Boolean) = result AndAlso result1
-                        If result2.GetValueOrDefault() Then
+                        Dim CompareStartDate As Nullable(Of Boolean) = ev.Start.DateTime = StartDTo
+                        Dim CompareEndDate As Nullable(Of Boolean) = ev.End.DateTime = EndDTo
+                        Dim CompareBoth As Nullable(Of Boolean) = CompareStartDate AndAlso CompareEndDate
+                        If CompareBoth.GetValueOrDefault() Then
                             ev.Start.DateTime = StartDTn
                             ev.End.DateTime = EndDtn
                             ev.Status = "confirmed"
 
                             ev.Updated = row("LastUpdated")
 
-                            Dim uev As [Event] = service.Events.Update(ev, Cal_ID, ev.Id).Execute
+                            service.Events.Update(ev, Cal_ID, ev.Id).Execute
 
                             If IsDBNull(row("GoogleInstanceID")) Then
                             ElseIf row("GoogleInstanceID") = "" Then
@@ -153,7 +152,6 @@ Partial Public Class GoogleCalendar
                 con.Open()
                 Dim command As New MySqlCommand(strExpressionDel, con)
 
-                Dim readerDel As MySqlDataReader
 
 
 
@@ -220,14 +218,12 @@ Partial Public Class GoogleCalendar
 
     Private Function GetException_FromPN_MySQL(KalID As Integer) As DataSet
 
-        Dim DSetONLOCALSQLITE As DataSet ' DATASET IS AN IN MEMORY DATA TABLE COLLECTION ==> THINK ARRAY
-        Dim readerLocalSqlite As MySqlDataReader
-        Dim strExpressionLocal = ""
-        Dim myConnectionLocal As MySqlConnection = Nothing
+        Dim DSET As DataSet ' DATASET IS AN IN MEMORY DATA TABLE COLLECTION ==> THINK ARRAY
+        Dim myConnection As MySqlConnection = Nothing
 
 
         Try
-            DSetONLOCALSQLITE = New DataSet
+            DSET = New DataSet
 
             Dim myConnectionString As String =
             "server=" & MySqlServer & ";" &
@@ -236,25 +232,25 @@ Partial Public Class GoogleCalendar
             "database=" & MySqlAdressen & ";" &
             "Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
 
-            myConnectionLocal = New MySqlConnection(myConnectionString)
-            myConnectionLocal.Open()
+            myConnection = New MySqlConnection(myConnectionString)
+            myConnection.Open()
 
-            Dim myCommandLocalSqlite = New MySqlCommand
-            Dim myAdapterLocalSqlite = New MySqlDataAdapter
-            myCommandLocalSqlite.Connection = myConnectionLocal
-            myCommandLocalSqlite.CommandText = "Select * From kalendertermineserieexceptions Where KalGUID = @KalGUID"
+            Dim myCommand = New MySqlCommand
+            Dim myAdapter = New MySqlDataAdapter
+            myCommand.Connection = myConnection
+            myCommand.CommandText = "Select * From kalendertermineserieexceptions Where KalGUID = @KalGUID"
             ' The exception table is keyed by the appointment GUID, not by KalID, so the id is
             ' translated first. Errors from that lookup are caught and logged by the Try in this
             ' method.
-            myCommandLocalSqlite.Parameters.AddWithValue("@KalGUID", GetKalGUID_FromKalID_PN_MySQL(KalID))
+            myCommand.Parameters.AddWithValue("@KalGUID", GetKalGUID_FromKalID_PN_MySQL(KalID))
 
 
-            myAdapterLocalSqlite.SelectCommand = myCommandLocalSqlite
-            myAdapterLocalSqlite.Fill(DSetONLOCALSQLITE)
-            myConnectionLocal.Close()
+            myAdapter.SelectCommand = myCommand
+            myAdapter.Fill(DSET)
+            myConnection.Close()
 
-            If DSetONLOCALSQLITE.Tables(0).Rows.Count > 0 Then
-                Return DSetONLOCALSQLITE
+            If DSET.Tables(0).Rows.Count > 0 Then
+                Return DSET
             Else
                 Return Nothing
             End If
@@ -262,7 +258,7 @@ Partial Public Class GoogleCalendar
 
         Catch ex As Exception
             WriteErrorLog(ex.Message & "_" & ex.StackTrace)
-            If myConnectionLocal IsNot Nothing Then myConnectionLocal.Close()
+            If myConnection IsNot Nothing Then myConnection.Close()
             Return Nothing
 
         End Try
@@ -278,9 +274,7 @@ Partial Public Class GoogleCalendar
     Private Function GetRecurrenceList_MySQL(KalID As Integer) As List(Of String)
         Dim Recurr As String
         Dim RecurrList As New List(Of String)
-        Dim strExpression = ""
-        Dim readerSqlite As MySqlDataReader
-        Dim myConnectionSqlite As MySqlConnection
+        Dim myConnection As MySqlConnection
         Dim myConnectionString As String =
             "server=" & MySqlServer & ";" &
             "uid=" & MySqlUser & ";" &
@@ -288,26 +282,26 @@ Partial Public Class GoogleCalendar
             "database=" & MySqlAdressen & ";" &
             "Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
         ' Then for more than one column:
-        myConnectionSqlite = New MySqlConnection()
+        myConnection = New MySqlConnection()
 
 
-        Dim myCommandSqlite = New MySqlCommand()
-        Dim myAdapterSqlite = New MySqlDataAdapter
+        Dim myCommand = New MySqlCommand()
+        Dim myAdapter = New MySqlDataAdapter
         Dim DSET As New DataSet
 
 
         Recurr = String.Empty
-        Using myConnectionSqlite
-            myConnectionSqlite = New MySqlConnection(myConnectionString)
-            myConnectionSqlite.Open()
+        Using myConnection
+            myConnection = New MySqlConnection(myConnectionString)
+            myConnection.Open()
 
-            myCommandSqlite.Connection = myConnectionSqlite
-            myCommandSqlite.CommandText = "SELECT * FROM kalendertermineserie WHERE KalID = " & KalID
+            myCommand.Connection = myConnection
+            myCommand.CommandText = "SELECT * FROM kalendertermineserie WHERE KalID = " & KalID
 
-            myAdapterSqlite.SelectCommand = myCommandSqlite
-            myAdapterSqlite.Fill(DSET)
+            myAdapter.SelectCommand = myCommand
+            myAdapter.Fill(DSET)
 
-            myConnectionSqlite.Close()
+            myConnection.Close()
         End Using
 
         'Datum MUSS  im Format yyyymmdd vorliegen, sonst spuckt Google einen Fehler aus!!!!
@@ -445,7 +439,7 @@ Partial Public Class GoogleCalendar
             Try
                 myConnection.Open()
 
-                Dim RecKalID As Integer = Convert.ToInt32(myCommandWrite.ExecuteScalar())
+                myCommandWrite.ExecuteScalar()
                 myConnection.Close()
 
             Catch ex As Exception
@@ -468,8 +462,6 @@ Partial Public Class GoogleCalendar
     ''' </summary>
     Private Function GetKalGUID_FromGoogleUID_PN_MySQL(ID As String) As String
         Dim GUID As String
-        Dim strExpression = ""
-        Dim readerSqlite As MySqlDataReader
         Dim myConnectionString As String =
             "server=" & MySqlServer & ";" &
             "uid=" & MySqlUser & ";" &
@@ -477,25 +469,25 @@ Partial Public Class GoogleCalendar
             "database=" & MySqlAdressen & ";" &
             "Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
         ' Then for more than one column:
-        Dim myConnectionSqlite = New MySqlConnection
+        Dim myConnection = New MySqlConnection
 
-        Dim myCommandSqlite = New MySqlCommand()
-        Dim myAdapterSqlite = New MySqlDataAdapter
+        Dim myCommand = New MySqlCommand()
+        Dim myAdapter = New MySqlDataAdapter
         Dim DSET As New DataSet
         GUID = String.Empty
-        Using myConnectionSqlite
-            myConnectionSqlite = New MySqlConnection(myConnectionString)
-            myConnectionSqlite.Open()
-            myCommandSqlite.Connection = myConnectionSqlite
-            myCommandSqlite.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
-            myCommandSqlite.Parameters.AddWithValue("@GoogleUID", ID)
+        Using myConnection
+            myConnection = New MySqlConnection(myConnectionString)
+            myConnection.Open()
+            myCommand.Connection = myConnection
+            myCommand.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
+            myCommand.Parameters.AddWithValue("@GoogleUID", ID)
 
 
-            myAdapterSqlite.SelectCommand = myCommandSqlite
-            myAdapterSqlite.Fill(DSET)
+            myAdapter.SelectCommand = myCommand
+            myAdapter.Fill(DSET)
 
 
-            myConnectionSqlite.Close()
+            myConnection.Close()
         End Using
 
         If DSET.Tables(0).Rows.Count <> 0 Then
@@ -524,8 +516,6 @@ Partial Public Class GoogleCalendar
     ''' </summary>
     Private Function GetKalGUID_FromKalID_PN_MySQL(ID As Integer) As String
         Dim GUID As String
-        Dim strExpression = ""
-        Dim readerSqlite As MySqlDataReader
         Dim myConnectionString As String =
             "server=" & MySqlServer & ";" &
             "uid=" & MySqlUser & ";" &
@@ -533,24 +523,24 @@ Partial Public Class GoogleCalendar
             "database=" & MySqlAdressen & ";" &
             "Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
         ' Then for more than one column:
-        Dim myConnectionSqlite = New MySqlConnection
+        Dim myConnection = New MySqlConnection
 
-        Dim myCommandSqlite = New MySqlCommand()
-        Dim myAdapterSqlite = New MySqlDataAdapter
+        Dim myCommand = New MySqlCommand()
+        Dim myAdapter = New MySqlDataAdapter
         Dim DSET As New DataSet
         GUID = String.Empty
-        Using myConnectionSqlite
-            myConnectionSqlite = New MySqlConnection(myConnectionString)
-            myConnectionSqlite.Open()
-            myCommandSqlite.Connection = myConnectionSqlite
-            myCommandSqlite.CommandText = "SELECT * FROM KalenderTermine WHERE ID = " & ID
+        Using myConnection
+            myConnection = New MySqlConnection(myConnectionString)
+            myConnection.Open()
+            myCommand.Connection = myConnection
+            myCommand.CommandText = "SELECT * FROM KalenderTermine WHERE ID = " & ID
 
 
-            myAdapterSqlite.SelectCommand = myCommandSqlite
-            myAdapterSqlite.Fill(DSET)
+            myAdapter.SelectCommand = myCommand
+            myAdapter.Fill(DSET)
 
 
-            myConnectionSqlite.Close()
+            myConnection.Close()
         End Using
 
         If DSET.Tables(0).Rows.Count <> 0 Then
@@ -578,8 +568,6 @@ Partial Public Class GoogleCalendar
     ''' Connection and query errors are passed on to the caller.
     ''' </summary>
     Private Function GetKalID_FromGoogleUID_PN_MySQL(ID As String) As Integer
-        Dim strExpression = ""
-        Dim readerSqlite As MySqlDataReader
         Dim myConnectionString As String =
             "server=" & MySqlServer & ";" &
             "uid=" & MySqlUser & ";" &
@@ -587,25 +575,25 @@ Partial Public Class GoogleCalendar
             "database=" & MySqlAdressen & ";" &
             "Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
         ' Then for more than one column:
-        Dim myConnectionSqlite = New MySqlConnection
+        Dim myConnection = New MySqlConnection
 
-        Dim myCommandSqlite = New MySqlCommand()
-        Dim myAdapterSqlite = New MySqlDataAdapter
+        Dim myCommand = New MySqlCommand()
+        Dim myAdapter = New MySqlDataAdapter
         Dim DSET As New DataSet
 
-        Using myConnectionSqlite
-            myConnectionSqlite = New MySqlConnection(myConnectionString)
-            myConnectionSqlite.Open()
-            myCommandSqlite.Connection = myConnectionSqlite
-            myCommandSqlite.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
-            myCommandSqlite.Parameters.AddWithValue("@GoogleUID", ID)
+        Using myConnection
+            myConnection = New MySqlConnection(myConnectionString)
+            myConnection.Open()
+            myCommand.Connection = myConnection
+            myCommand.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
+            myCommand.Parameters.AddWithValue("@GoogleUID", ID)
 
 
-            myAdapterSqlite.SelectCommand = myCommandSqlite
-            myAdapterSqlite.Fill(DSET)
+            myAdapter.SelectCommand = myCommand
+            myAdapter.Fill(DSET)
 
 
-            myConnectionSqlite.Close()
+            myConnection.Close()
         End Using
 
         If DSET.Tables(0).Rows.Count <> 0 Then

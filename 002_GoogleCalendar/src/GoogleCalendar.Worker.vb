@@ -18,17 +18,17 @@ Partial Public Class GoogleCalendar
         Dim BYDAY() As String = {}
         Dim Interval As Integer
         Dim Count As Integer
-        Dim HasValue As Integer
+        Dim idx As Integer
         Dim dtUntil As DateTime
         Try
-            HasValue = Recurrence_HasValue(evnt.Recurrence, "INTERVAL")
-            If HasValue > -1 Then Interval = Recurrence_GetValue(evnt.Recurrence, HasValue)
-            HasValue = Recurrence_HasValue(evnt.Recurrence, "COUNT")
-            If HasValue > -1 Then Count = Recurrence_GetValue(evnt.Recurrence, HasValue)
-            HasValue = Recurrence_HasValue(evnt.Recurrence, "UNTIL")
-            If HasValue > -1 Then DateTime.TryParseExact(Recurrence_GetValue(evnt.Recurrence, HasValue).Substring(0, 8), "yyyyMMdd", Nothing, DateTimeStyles.None, dtUntil)
-            HasValue = Recurrence_HasValue(evnt.Recurrence, "BYDAY")
-            If HasValue > -1 Then BYDAY = Recurrence_GetValue(evnt.Recurrence, HasValue).Split({","}, StringSplitOptions.RemoveEmptyEntries)
+            idx = Recurrence_HasValue(evnt.Recurrence, "INTERVAL")
+            If idx > -1 Then Interval = Recurrence_GetValue(evnt.Recurrence, idx)
+            idx = Recurrence_HasValue(evnt.Recurrence, "COUNT")
+            If idx > -1 Then Count = Recurrence_GetValue(evnt.Recurrence, idx)
+            idx = Recurrence_HasValue(evnt.Recurrence, "UNTIL")
+            If idx > -1 Then DateTime.TryParseExact(Recurrence_GetValue(evnt.Recurrence, idx).Substring(0, 8), "yyyyMMdd", Nothing, DateTimeStyles.None, dtUntil)
+            idx = Recurrence_HasValue(evnt.Recurrence, "BYDAY")
+            If idx > -1 Then BYDAY = Recurrence_GetValue(evnt.Recurrence, idx).Split({","}, StringSplitOptions.RemoveEmptyEntries)
 
             If Recurrence_HasValue(evnt.Recurrence, "RRULE:FREQ=DAILY") > -1 Then
                 If MySqlDB = True Then Add_KalenderTermineSerie_MySQL(0, KalID, evnt, Interval, Count, dtUntil, Nothing)
@@ -96,11 +96,11 @@ Partial Public Class GoogleCalendar
 
     Private Sub AddRow_OutputTable(ByVal ID As Integer, ByVal MitNr As Integer)
         Try
-            Dim CurCol As DataRow
-            CurCol = dtOutput.NewRow
-            CurCol.Item("ID") = ID
-            CurCol.Item("MitarbeiterNr") = MitNr
-            dtOutput.Rows.Add(CurCol)
+            Dim row As DataRow
+            row = dtOutput.NewRow
+            row.Item("ID") = ID
+            row.Item("MitarbeiterNr") = MitNr
+            dtOutput.Rows.Add(row)
         Catch ex As Exception
             MsgBox(ex.Message & vbNewLine & ex.StackTrace)
             WriteErrorLog(ex.Message & "_" & ex.StackTrace)
@@ -251,8 +251,8 @@ Partial Public Class GoogleCalendar
         Dim TempDir As String
         Try
             Dim oAppDir As New DirectoryInfo(Application.StartupPath)
-            Dim oWinDir As New DirectoryInfo(oAppDir.Parent.FullName)
-            Dim oHandwerkerQDir As New DirectoryInfo(oWinDir.Parent.FullName)
+            Dim oHandwerkDir As New DirectoryInfo(oAppDir.Parent.FullName)
+            Dim oHandwerkerQDir As New DirectoryInfo(oHandwerkDir.Parent.FullName)
             TempDir = oHandwerkerQDir.ToString & "\Temp"
         Catch ex As Exception
             TempDir = ""
@@ -264,8 +264,8 @@ Partial Public Class GoogleCalendar
         Dim HandwerkerQDir As String
         Try
             Dim oAppDir As New DirectoryInfo(Application.StartupPath)
-            Dim oWinDir As New DirectoryInfo(oAppDir.Parent.FullName)
-            HandwerkerQDir = oWinDir.ToString
+            Dim oHandwerkDir As New DirectoryInfo(oAppDir.Parent.FullName)
+            HandwerkerQDir = oHandwerkDir.ToString
         Catch ex As Exception
             HandwerkerQDir = ""
         End Try
@@ -282,12 +282,12 @@ Partial Public Class GoogleCalendar
         Dim MySQL_Command As MySqlCommand
         Dim MySQL_DataAdapter As MySqlDataAdapter
         Dim MySQL_DataSet As DataSet
-        Dim MysqlConn As String
+        Dim MysqlConString As String
 
         Try
             MySQL_DataSet = New DataSet
-            MysqlConn = "server=" + MySqlServer + ";uid=" + MySqlUser + ";pwd=" + MySqlPW + ";database=" + MySqlAdressen + ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
-            MySQL_Conn = New MySqlConnection(MysqlConn)
+            MysqlConString = "server=" + MySqlServer + ";uid=" + MySqlUser + ";pwd=" + MySqlPW + ";database=" + MySqlAdressen + ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            MySQL_Conn = New MySqlConnection(MysqlConString)
             MySQL_Conn.Open()
             MySQL_Command = New MySqlCommand()
             MySQL_DataAdapter = New MySqlDataAdapter()
@@ -330,12 +330,12 @@ Partial Public Class GoogleCalendar
         Dim MySQL_Command As MySqlCommand
         Dim MySQL_DataAdapter As MySqlDataAdapter
         Dim MySQL_DataSet As DataSet
-        Dim MysqlConn As String
+        Dim MysqlConString As String
 
         Try
             MySQL_DataSet = New DataSet
-            MysqlConn = "server=" + MySqlServer + ";uid=" + MySqlUser + ";pwd=" + MySqlPW + ";database=" + MySqlAdressen + ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
-            MySQL_Conn = New MySqlConnection(MysqlConn)
+            MysqlConString = "server=" + MySqlServer + ";uid=" + MySqlUser + ";pwd=" + MySqlPW + ";database=" + MySqlAdressen + ";Persist Security Info=True;Connect Timeout=120;Default Command Timeout=120;Use Compression = True;"
+            MySQL_Conn = New MySqlConnection(MysqlConString)
             MySQL_Conn.Open()
             MySQL_Command = New MySqlCommand()
             MySQL_DataAdapter = New MySqlDataAdapter()

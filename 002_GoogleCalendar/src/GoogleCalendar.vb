@@ -1,4 +1,3 @@
-Imports GoogleCalendar.cls_Google
 Imports System.Globalization
 Imports System.IO
 
@@ -155,9 +154,9 @@ Partial Public Class GoogleCalendar
             ' The auth library's file store writes the token here as
             ' "Google.Apis.Auth.OAuth2.Responses.TokenResponse-" plus the key. Cal_ID must
             ' therefore match the key used at sign-in, or no file is found.
-            Dim InfoDirectory As New System.IO.FileInfo(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\Google.Apis.Auth\Google.Apis.Auth.OAuth2.Responses.TokenResponse-" & Cal_ID)
-            If InfoDirectory.Exists Then
-                Dim myFile As TextReader = New StreamReader(InfoDirectory.FullName)
+            Dim TokenFile As New System.IO.FileInfo(System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\Google.Apis.Auth\Google.Apis.Auth.OAuth2.Responses.TokenResponse-" & Cal_ID)
+            If TokenFile.Exists Then
+                Dim myFile As TextReader = New StreamReader(TokenFile.FullName)
                 Dim myJsonFile As JsonTextReader = New JsonTextReader(myFile)
                 Dim myToken = JsonConvert.DeserializeObject(Of Token)(myFile.ReadToEnd)
 
@@ -172,7 +171,7 @@ Partial Public Class GoogleCalendar
                 ' refresh token only in the database.
                 myFile.Close()
 
-                InfoDirectory.Delete()
+                TokenFile.Delete()
             End If
         End If
 
@@ -187,7 +186,7 @@ Partial Public Class GoogleCalendar
         Environment.Exit(0)
     End Sub
 
-    Private Sub Form1_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
+    Private Sub GoogleCalendar_Load(sender As Object, e As System.EventArgs) Handles MyBase.Load
 
         Dim ArgNr As Integer
         Dim DB_Type As String
@@ -433,7 +432,7 @@ Partial Public Class GoogleCalendar
         Dim DayStr() As String = {}
         Dim Count As Integer
         Dim Interval As Integer
-        Dim sDayCounter As Date
+        Dim untilDate As Date
 
         Try
             ' A missing INTERVAL or COUNT leaves the value at 0, which is passed on unchanged.
@@ -450,9 +449,9 @@ Partial Public Class GoogleCalendar
             sPos = Recurrence_HasValue(evnt.Recurrence, "UNTIL")
             If sPos > -1 Then
                 ' Only the first 8 characters are parsed, so a value like yyyyMMddTHHmmssZ keeps
-                ' just the date. If parsing fails or UNTIL is absent, sDayCounter is
+                ' just the date. If parsing fails or UNTIL is absent, untilDate is
                 ' Date.MinValue.
-                Date.TryParseExact(Recurrence_GetValue(evnt.Recurrence, sPos).Substring(0, 8), "yyyyMMdd", Nothing, DateTimeStyles.None, sDayCounter)
+                Date.TryParseExact(Recurrence_GetValue(evnt.Recurrence, sPos).Substring(0, 8), "yyyyMMdd", Nothing, DateTimeStyles.None, untilDate)
             End If
 
             sPos = Recurrence_HasValue(evnt.Recurrence, "BYDAY")
@@ -467,20 +466,20 @@ Partial Public Class GoogleCalendar
             If Recurrence_HasValue(evnt.Recurrence, "RRULE:FREQ=DAILY") > -1 Then
 
                 If MySqlDB = True Then
-                    Edit_KalenderTermineSerie_MySQL(0, KalID, evnt, Interval, Count, sDayCounter, Nothing)
+                    Edit_KalenderTermineSerie_MySQL(0, KalID, evnt, Interval, Count, untilDate, Nothing)
                 End If
                 If AccessDB = True Then
-                    Edit_KalenderTermineSerie_Access_DAO(0, KalID, evnt, Interval, Count, sDayCounter, Nothing)
+                    Edit_KalenderTermineSerie_Access_DAO(0, KalID, evnt, Interval, Count, untilDate, Nothing)
                 End If
             End If
 
             If Recurrence_HasValue(evnt.Recurrence, "RRULE:FREQ=WEEKLY") > -1 Then
 
                 If MySqlDB = True Then
-                    Edit_KalenderTermineSerie_MySQL(1, KalID, evnt, Interval, Count, sDayCounter, DayStr)
+                    Edit_KalenderTermineSerie_MySQL(1, KalID, evnt, Interval, Count, untilDate, DayStr)
                 End If
                 If AccessDB = True Then
-                    Edit_KalenderTermineSerie_Access_DAO(1, KalID, evnt, Interval, Count, sDayCounter, DayStr)
+                    Edit_KalenderTermineSerie_Access_DAO(1, KalID, evnt, Interval, Count, untilDate, DayStr)
                 End If
             End If
 
@@ -489,19 +488,19 @@ Partial Public Class GoogleCalendar
                 If DayStr.Length > 0 Then
                     '( Monatlich / Monatstag )
                     If MySqlDB = True Then
-                        Edit_KalenderTermineSerie_MySQL(3, KalID, evnt, Interval, Count, sDayCounter, DayStr)
+                        Edit_KalenderTermineSerie_MySQL(3, KalID, evnt, Interval, Count, untilDate, DayStr)
                     End If
                     If AccessDB = True Then
-                        Edit_KalenderTermineSerie_Access_DAO(3, KalID, evnt, Interval, Count, sDayCounter, DayStr)
+                        Edit_KalenderTermineSerie_Access_DAO(3, KalID, evnt, Interval, Count, untilDate, DayStr)
                     End If
 
                 Else
                     '( Monatlich / Stelle des Monats )
                     If MySqlDB = True Then
-                        Edit_KalenderTermineSerie_MySQL(2, KalID, evnt, Interval, Count, sDayCounter, DayStr)
+                        Edit_KalenderTermineSerie_MySQL(2, KalID, evnt, Interval, Count, untilDate, DayStr)
                     End If
                     If AccessDB = True Then
-                        Edit_KalenderTermineSerie_Access_DAO(2, KalID, evnt, Interval, Count, sDayCounter, DayStr)
+                        Edit_KalenderTermineSerie_Access_DAO(2, KalID, evnt, Interval, Count, untilDate, DayStr)
                     End If
 
                 End If
@@ -509,10 +508,10 @@ Partial Public Class GoogleCalendar
 
             If Recurrence_HasValue(evnt.Recurrence, "RRULE:FREQ=YEARLY") > -1 Then
                 If MySqlDB = True Then
-                    Edit_KalenderTermineSerie_MySQL(5, KalID, evnt, Interval, Count, sDayCounter, DayStr)
+                    Edit_KalenderTermineSerie_MySQL(5, KalID, evnt, Interval, Count, untilDate, DayStr)
                 End If
                 If AccessDB = True Then
-                    Edit_KalenderTermineSerie_Access_DAO(5, KalID, evnt, Interval, Count, sDayCounter, DayStr)
+                    Edit_KalenderTermineSerie_Access_DAO(5, KalID, evnt, Interval, Count, untilDate, DayStr)
                 End If
             End If
 
