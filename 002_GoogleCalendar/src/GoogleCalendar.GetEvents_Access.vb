@@ -81,11 +81,7 @@ Partial Public Class GoogleCalendar
                 ' An event without organizer data keeps IsOrganizer False and is skipped. Only
                 ' events whose organizer email equals Cal_ID are synced from this calendar.
                 If Not IsNothing(calendarEvent.Organizer) Then
-                    Dim Event_OrganizerData As New Google.Apis.Calendar.v3.Data.[Event].OrganizerData
-
-                    Event_OrganizerData = calendarEvent.Organizer
-
-                    If Not Event_OrganizerData.Email = Cal_ID Then
+                    If Not calendarEvent.Organizer.Email = Cal_ID Then
                         IsOrganizer = False
                     Else
                         IsOrganizer = True
@@ -103,13 +99,13 @@ Partial Public Class GoogleCalendar
                     da_Termine As New OleDb.OleDbDataAdapter,
                     ds_Termine As New DataSet
 
-                Dim pfad As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+                Dim conString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
                 Msg = Cal_ID & ": Prüfe Termin in Google-Kalender " & i & " / " & Events.Count
                 i += 1
                 Using conNew
 
-                    conNew = New OleDbConnection(pfad)
+                    conNew = New OleDbConnection(conString)
                     conNew.Open()
 
                     cmd_Termine.Connection = conNew
@@ -127,11 +123,11 @@ Partial Public Class GoogleCalendar
                         conNew.Close()
                     End If
                 End Using
-                Dim custCB = New OleDbCommandBuilder(da_Termine)
+                Dim cmdBuilder = New OleDbCommandBuilder(da_Termine)
                 ' OverwriteChanges puts only the key into the WHERE clause. The row is written
                 ' even if it was changed in the database after Fill.
-                custCB.ConflictOption = ConflictOption.OverwriteChanges
-                custCB.RefreshSchema()
+                cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
+                cmdBuilder.RefreshSchema()
 
                 ' No row has this GoogleUID. The event is created locally only when it is not
                 ' cancelled, so a cancelled event with no row is never added.
@@ -162,13 +158,13 @@ Partial Public Class GoogleCalendar
                                 ' of DaysPast.
                                 aRequest.TimeMin = Date.Now.AddDays(-3)
 
-                                Dim ATeachEvent As List(Of [Event])
+                                Dim serienInstanzen As List(Of [Event])
                                 Dim aEvents As Events
                                 aEvents = aRequest.Execute
-                                ATeachEvent = aEvents.Items
+                                serienInstanzen = aEvents.Items
 
                                 ''AddNew Instance 
-                                Google2PN_Add_Recurrence_Instances_Access_DAO(calendarEvent, ATeachEvent, EventID, conNew)
+                                Google2PN_Add_Recurrence_Instances_Access_DAO(calendarEvent, serienInstanzen, EventID, conNew)
                             End If
 
                             Check_RecurringEventID_InKalenderTermineExceptions_Access_DAO(
@@ -305,28 +301,28 @@ Partial Public Class GoogleCalendar
                                 ' Access keeps date and time in separate columns. The time is
                                 ' stored on 30.12.1899, Access's zero date, so only its time part
                                 ' has a meaning.
-                                row.Item("vonDatum") = CDate(New Date(GoogleDateTime.Year,
-                                       GoogleDateTime.Month, GoogleDateTime.Day))
-                                row.Item("vonZeit") = CDate(New Date(1899, 12, 30, GoogleDateTime.Hour, GoogleDateTime.Minute, GoogleDateTime.Second))
+                                row.Item("vonDatum") = New Date(GoogleDateTime.Year,
+                                       GoogleDateTime.Month, GoogleDateTime.Day)
+                                row.Item("vonZeit") = New Date(1899, 12, 30, GoogleDateTime.Hour, GoogleDateTime.Minute, GoogleDateTime.Second)
                             Else
                                 ' For date-only values the times default to 06:00 for the start
                                 ' and 22:00 for the end.
                                 row.Item("vonDatum") = calendarEvent.Start.Date
-                                row.Item("vonZeit") = CDate(New Date(1899, 12, 30, 6, 0, 0))
+                                row.Item("vonZeit") = New Date(1899, 12, 30, 6, 0, 0)
                             End If
 
 
                             If Not IsNothing(calendarEvent.End.DateTime) Then
                                 GoogleDateTime = calendarEvent.End.DateTime
-                                row.Item("bisDatum") = CDate(New Date(GoogleDateTime.Year,
-                                           GoogleDateTime.Month, GoogleDateTime.Day))
-                                row.Item("bisZeit") = CDate(New Date(1899, 12, 30, GoogleDateTime.Hour, GoogleDateTime.Minute, GoogleDateTime.Second))
+                                row.Item("bisDatum") = New Date(GoogleDateTime.Year,
+                                           GoogleDateTime.Month, GoogleDateTime.Day)
+                                row.Item("bisZeit") = New Date(1899, 12, 30, GoogleDateTime.Hour, GoogleDateTime.Minute, GoogleDateTime.Second)
                             Else
                                 ' A Google all-day end date is exclusive, so one day is
                                 ' subtracted. An end of 11.03 gives bisDatum 10.03.
-                                Dim DatumBisMinusEintag As Date = CDate(DateAdd(DateInterval.Day, -1, CType(calendarEvent.End.Date, Date)))
+                                Dim DatumBisMinusEintag As Date = DateAdd(DateInterval.Day, -1, CType(calendarEvent.End.Date, Date))
                                 row.Item("bisDatum") = DatumBisMinusEintag
-                                row.Item("bisZeit") = CDate(New Date(1899, 12, 30, 22, 0, 0))
+                                row.Item("bisZeit") = New Date(1899, 12, 30, 22, 0, 0)
                             End If
 
                             If Not IsNothing(calendarEvent.Summary) Then
@@ -390,16 +386,16 @@ Partial Public Class GoogleCalendar
                                 aRequest.MaxResults = 2500
                                 aRequest.TimeMin = Date.Now.AddDays(-3)
 
-                                Dim ATeachEvent As List(Of [Event])
+                                Dim serienInstanzen As List(Of [Event])
                                 Dim aEvents As Events = aRequest.Execute()
-                                ATeachEvent = aEvents.Items
+                                serienInstanzen = aEvents.Items
 
                                 ''EditInstance(s)
                                 Dim GUID = row.Item("Guid").ToString
                                 GUID.Replace("{", "")
                                 GUID.Replace("}", "")
                                 GUID.Replace(" ", "")
-                                Google2PN_Recurrence_Instances_Access_DAO(calendarEvent, ATeachEvent, GUID)
+                                Google2PN_Recurrence_Instances_Access_DAO(calendarEvent, serienInstanzen, GUID)
 
                             End If
 
@@ -429,16 +425,16 @@ Partial Public Class GoogleCalendar
                                 aRequest.MaxResults = 2500
                                 aRequest.TimeMin = Date.Now.AddDays(-3)
 
-                                Dim ATeachEvent As List(Of [Event])
+                                Dim serienInstanzen As List(Of [Event])
                                 Dim aEvents As Events = aRequest.Execute()
-                                ATeachEvent = aEvents.Items
+                                serienInstanzen = aEvents.Items
 
                                 ''EditInstance(s)
                                 Dim GUID = row.Item("GUID").ToString
                                 GUID.Replace("{", "")
                                 GUID.Replace("}", "")
                                 GUID.Replace(" ", "")
-                                Google2PN_Recurrence_Instances_Access_DAO(calendarEvent, ATeachEvent, GUID)
+                                Google2PN_Recurrence_Instances_Access_DAO(calendarEvent, serienInstanzen, GUID)
 
                             End If
 

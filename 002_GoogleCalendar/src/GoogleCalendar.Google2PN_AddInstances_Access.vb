@@ -142,7 +142,7 @@ Partial Public Class GoogleCalendar
                     ' Time of day is cut off here, so the double is a whole number of days. The
                     ' time part goes into StartTime.
                     Dt_tmp = New Date(eventItem.Start.DateTime.Value.Year, eventItem.Start.DateTime.Value.Month, eventItem.Start.DateTime.Value.Day) ' only Date necessary DD.MM.YYYY
-                    parStartD.Value = CDbl(Dt_tmp.ToOADate)
+                    parStartD.Value = Dt_tmp.ToOADate
                     oCmd.Parameters.Add(parStartD)
 
                     ' Base date 30.12.1899 is OA day 0, so ToOADate gives only the day fraction.
@@ -170,22 +170,22 @@ Partial Public Class GoogleCalendar
 
 
                     Dt_tmp = New Date(eventItem.End.DateTime.Value.Year, eventItem.End.DateTime.Value.Month, eventItem.End.DateTime.Value.Day)
-                    parEndD.Value = CDbl(Dt_tmp.ToOADate)
+                    parEndD.Value = Dt_tmp.ToOADate
                     oCmd.Parameters.Add(parEndD)
 
                     Dim date_End As Date = New Date(1899, 12, 30, eventItem.End.DateTime.Value.Hour, eventItem.End.DateTime.Value.Minute, eventItem.End.DateTime.Value.Second)
-                    Dim parstartTime As New OleDbParameter("@EndTime", OleDbType.Double)
-                    parstartTime.Value = date_End.ToOADate
-                    oCmd.Parameters.Add(parstartTime)
+                    Dim parEndTime As New OleDbParameter("@EndTime", OleDbType.Double)
+                    parEndTime.Value = date_End.ToOADate
+                    oCmd.Parameters.Add(parEndTime)
 
                 Else
                     Dim parEndD As New OleDbParameter("@EndDate", OleDbType.Double)
                     parEndD.Value = DateAdd(DateInterval.Day, -1, CDate(eventItem.End.Date)).ToOADate
                     oCmd.Parameters.Add(parEndD)
                     Dim endtime As Date = New Date(1899, 12, 30, 22, 0, 0)
-                    Dim parstartTime As New OleDbParameter("@EndTime", OleDbType.Double)
-                    parstartTime.Value = endtime.ToOADate
-                    oCmd.Parameters.Add(parstartTime)
+                    Dim parEndTime As New OleDbParameter("@EndTime", OleDbType.Double)
+                    parEndTime.Value = endtime.ToOADate
+                    oCmd.Parameters.Add(parEndTime)
 
                 End If
 

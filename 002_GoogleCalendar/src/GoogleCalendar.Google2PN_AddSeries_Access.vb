@@ -167,14 +167,14 @@ Partial Public Class GoogleCalendar
     Private Sub Add_KalenderTermineSerie_Access_DAO(RecurrenceType As Integer, KalID As Integer, evnt As [Event], Interval As Integer, Count As Integer, Until As Date, ByDay() As String)
         Dim oDB As DAO.Database
         Dim Engine As DAO.DBEngine
-        Dim oCommand As DAO.Recordset
+        Dim rst As DAO.Recordset
         Try
             Engine = New DAO.DBEngine
             ' The third argument opens the database writable. Missing.Value leaves the connect
             ' string at its default.
             oDB = Engine.OpenDatabase(AccessDatenpfad, Nothing, False, Reflection.Missing.Value)
-            oCommand = oDB.OpenRecordset("KalenderTermineSerie")
-            With oCommand
+            rst = oDB.OpenRecordset("KalenderTermineSerie")
+            With rst
                 ' AddNew only buffers the new record; nothing reaches the table until Update.
                 .AddNew()
                 If evnt.Start.DateTime IsNot Nothing Then
@@ -263,7 +263,7 @@ Partial Public Class GoogleCalendar
             Debug.Print(ex.Message)
         Finally
             ' Closed on every path, so the Access file is not left open.
-            If oCommand IsNot Nothing Then oCommand.Close()
+            If rst IsNot Nothing Then rst.Close()
             If oDB IsNot Nothing Then oDB.Close()
         End Try
     End Sub

@@ -21,7 +21,7 @@ Partial Public Class GoogleCalendar
     Private Function Google2PN_Recurrence_Instances_Access_DAO(ByVal CalEvent As [Event], ByVal items As List(Of [Event]), ByVal GUID As String)
 
         Try
-            Dim DAOengine1 As New DAO.DBEngine
+            Dim DAOengine As New DAO.DBEngine
             Dim DAOdatabase As DAO.Database
             Dim connString1 As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
@@ -31,7 +31,7 @@ Partial Public Class GoogleCalendar
                 ' cancellation is still recorded.
                 If item.Status = "cancelled" Then
                     'Delete event if recognized in DB
-                    DAOdatabase = DAOengine1.OpenDatabase(AccessDatenpfad)
+                    DAOdatabase = DAOengine.OpenDatabase(AccessDatenpfad)
                     ' Single quotes are doubled so GUID and the instance ID stay inside their SQL
                     ' string literals.
                     Dim recset = DAOdatabase.OpenRecordset("Select * From KalendertermineSerieExceptions where KalGUID = '" & Replace(GUID, "'", "''") & "' AND GoogleInstanceID = '" & Replace(item.Id, "'", "''") & "'")
@@ -51,7 +51,7 @@ Partial Public Class GoogleCalendar
                         Loop
                     Else
                         'insert new exception to DB 
-                        DAOdatabase = DAOengine1.OpenDatabase(AccessDatenpfad)
+                        DAOdatabase = DAOengine.OpenDatabase(AccessDatenpfad)
                         Dim recsetz = DAOdatabase.OpenRecordset("KalenderTermineSerieExceptions")
                         recsetz.AddNew()
                         ' LastUpdated is stored to whole seconds. The fractional part of
@@ -116,7 +116,7 @@ Partial Public Class GoogleCalendar
                         Dim ds As New DataSet
 
 
-                        DAOdatabase = DAOengine1.OpenDatabase(AccessDatenpfad)
+                        DAOdatabase = DAOengine.OpenDatabase(AccessDatenpfad)
                         Dim recset = DAOdatabase.OpenRecordset("Select * From KalendertermineSerieExceptions where KalGUID = '" & Replace(GUID, "'", "''") & "' AND GoogleInstanceID = '" & Replace(item.Id, "'", "''") & "'")
                         If recset.EOF = True Then
                             recset.AddNew()
@@ -201,7 +201,7 @@ Partial Public Class GoogleCalendar
 
                                     ' Update sends the whole occurrence, with only Start, End and
                                     ' Updated replaced from the local row.
-                                    Dim updatedEvent As [Event] = service.Events.Update(item, Cal_ID, item.Id).Execute()
+                                    service.Events.Update(item, Cal_ID, item.Id).Execute()
 
 
                                 Else

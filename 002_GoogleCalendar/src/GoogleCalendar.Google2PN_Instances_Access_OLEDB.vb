@@ -73,7 +73,7 @@ Partial Public Class GoogleCalendar
                         ' Add calls must follow the column order in the VALUES list.
                         cmdAddNew.Parameters.AddWithValue("@LastUpdated", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Updated.Value.Year, i.Updated.Value.Month, i.Updated.Value.Day, i.Updated.Value.Hour, i.Updated.Value.Minute, i.Updated.Value.Second)
                         If i.Start.DateTime IsNot Nothing Then
-                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, (i.Start.DateTime.Value.Day))
+                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day)
                             ' Access keeps a time-only value as a time on 30 Dec 1899, its day
                             ' zero, so only the hour, minute and second of this value carry
                             ' meaning.
@@ -87,7 +87,7 @@ Partial Public Class GoogleCalendar
                         End If
 
                         If i.End.DateTime IsNot Nothing Then
-                            cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, (i.End.DateTime.Value.Day))
+                            cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day)
                             cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
                         Else
                             ' Google gives an all-day end date as the day after the last day, so
@@ -103,8 +103,8 @@ Partial Public Class GoogleCalendar
                         ' and that plus the series' duration. An all-day instance stores Null.
                         cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime.DateTime, Object), DBNull.Value)
                         cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
-                        cmdAddNew.Parameters.AddWithValue("@KalID", (ID))
-                        cmdAddNew.Parameters.AddWithValue("@Deleted", ((True)))
+                        cmdAddNew.Parameters.AddWithValue("@KalID", ID)
+                        cmdAddNew.Parameters.AddWithValue("@Deleted", True)
                         cmdAddNew.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
 
                         ' If one insert fails, it is logged and the loop goes on. Any other
@@ -153,7 +153,7 @@ Partial Public Class GoogleCalendar
                         cmdAddNew.CommandText = "INSERT INTO KalendertermineSerieExceptions (LastUpdated, StartDate, StartTime, EndDate, EndTime, OldStartDateTime, OldEndDateTime, KalID, GoogleInstanceID)  VALUES (@LastUpdated, @StartDate, @StartTime, @EndDate, @EndTime, @OldStartDateTime, @OldEndDateTime, @KalID, @GoogleInstanceID); "
                         cmdAddNew.Parameters.AddWithValue("@LastUpdated", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Updated.Value.Year, i.Updated.Value.Month, i.Updated.Value.Day, i.Updated.Value.Hour, i.Updated.Value.Minute, i.Updated.Value.Second)
                         If i.Start.DateTime IsNot Nothing Then
-                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, (i.Start.DateTime.Value.Day))
+                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day)
                             cmdAddNew.Parameters.AddWithValue("@StartTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
                         Else
                             cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = i.Start.Date
@@ -162,7 +162,7 @@ Partial Public Class GoogleCalendar
                         End If
 
                         If i.End.DateTime IsNot Nothing Then
-                            cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, (i.End.DateTime.Value.Day))
+                            cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day)
                             cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
                         Else
                             Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(i.End.Date))
@@ -173,7 +173,7 @@ Partial Public Class GoogleCalendar
 
                         cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime.DateTime, Object), DBNull.Value)
                         cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
-                        cmdAddNew.Parameters.AddWithValue("@KalID", (ID))
+                        cmdAddNew.Parameters.AddWithValue("@KalID", ID)
                         cmdAddNew.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
 
                         Try
@@ -191,15 +191,15 @@ Partial Public Class GoogleCalendar
                             ' Google. Otherwise, including when both times are equal, the Google
                             ' instance overwrites the local row.
                             If row("LastUpdated") > i.Updated Then
-                                Dim ozTime As Date
-                                Dim oZTime2 As Date
+                                Dim oDate As Date
+                                Dim oTime As Date
 
-                                ozTime = CDate(row("StartDate"))
-                                oZTime2 = CDate(row("StartTime"))
-                                Dim StartTime = New DateTime(ozTime.Year, ozTime.Month, ozTime.Day, oZTime2.Hour, oZTime2.Minute, oZTime2.Second)
-                                ozTime = CDate(row("EndDate"))
-                                oZTime2 = CDate(row("EndTime"))
-                                Dim EndTime = New DateTime(ozTime.Year, ozTime.Month, ozTime.Day, oZTime2.Hour, oZTime2.Minute, oZTime2.Second)
+                                oDate = CDate(row("StartDate"))
+                                oTime = CDate(row("StartTime"))
+                                Dim StartTime = New DateTime(oDate.Year, oDate.Month, oDate.Day, oTime.Hour, oTime.Minute, oTime.Second)
+                                oDate = CDate(row("EndDate"))
+                                oTime = CDate(row("EndTime"))
+                                Dim EndTime = New DateTime(oDate.Year, oDate.Month, oDate.Day, oTime.Hour, oTime.Minute, oTime.Second)
 
                                 Dim newEventDateTime = New Data.EventDateTime() With {.DateTime = StartTime}
                                 Dim newEventDateTimeEnd = New Data.EventDateTime() With {.DateTime = EndTime}
@@ -212,16 +212,16 @@ Partial Public Class GoogleCalendar
                                 ' it is sent. All its other fields go back to Google exactly as
                                 ' they were received.
                                 Dim request As EventsResource.UpdateRequest = service.Events.Update(i, Cal_ID, i.Id)
-                                Dim response As Data.Event = request.Execute()
+                                request.Execute()
                             Else
                                 row.BeginEdit()
                                 ' Seconds are kept and milliseconds dropped. A row written from
                                 ' Google at 10:00:00.500 is stored as 10:00:00, so that same
                                 ' Google version never counts as newer locally.
                                 row("LastUpdated") = New DateTime(i.Updated.Value.Year, i.Updated.Value.Month, i.Updated.Value.Day, i.Updated.Value.Hour, i.Updated.Value.Minute, i.Updated.Value.Second)
-                                row("GoogleInstanceID") = (i.Id)
+                                row("GoogleInstanceID") = i.Id
                                 If i.Start.DateTime IsNot Nothing Then
-                                    row("StartDate") = New DateTime(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, (i.Start.DateTime.Value.Day))
+                                    row("StartDate") = New DateTime(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day)
                                     row("StartTime") = New DateTime(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
                                 Else
                                     row("StartDate") = i.Start.Date
@@ -230,7 +230,7 @@ Partial Public Class GoogleCalendar
                                 End If
 
                                 If i.End.DateTime IsNot Nothing Then
-                                    row("EndDate") = New DateTime(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, (i.End.DateTime.Value.Day))
+                                    row("EndDate") = New DateTime(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day)
                                     row("EndTime") = New DateTime(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
                                 Else
                                     Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(i.End.Date))
@@ -269,8 +269,8 @@ Partial Public Class GoogleCalendar
             Using conn
                 conn = New OleDb.OleDbConnection(oAccessConnectionString)
                 conn.Open()
-                Dim cmd7 As New System.Data.OleDb.OleDbCommand(strSqlQuery, conn)
-                Dim NoAffectedLines = cmd7.ExecuteNonQuery()
+                Dim cmd As New System.Data.OleDb.OleDbCommand(strSqlQuery, conn)
+                Dim NoAffectedLines = cmd.ExecuteNonQuery()
                 conn.Close()
                 If NoAffectedLines > 0 Then
                     Return True
@@ -292,15 +292,15 @@ Partial Public Class GoogleCalendar
             Dim oAccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
             If ID < 1 Then Return False
             Dim conn As New System.Data.OleDb.OleDbConnection
-            Dim KalID As String = GetKalGUID_FromKalID_PN_Access(ID)
+            Dim KalGUID As String = GetKalGUID_FromKalID_PN_Access(ID)
             Dim strSqlQuery As String = "DELETE FROM KalenderTermineSerieExceptions " & "WHERE KalGUID = ? OR KalID = ?"
             Using conn
                 conn = New OleDb.OleDbConnection(oAccessConnectionString)
                 conn.Open()
-                Dim cmd7 As New System.Data.OleDb.OleDbCommand(strSqlQuery, conn)
-                cmd7.Parameters.AddWithValue("@KalGUID", If(KalID, ""))
-                cmd7.Parameters.AddWithValue("@KalID", ID)
-                Dim NoAffectedLines = cmd7.ExecuteNonQuery()
+                Dim cmd As New System.Data.OleDb.OleDbCommand(strSqlQuery, conn)
+                cmd.Parameters.AddWithValue("@KalGUID", If(KalGUID, ""))
+                cmd.Parameters.AddWithValue("@KalID", ID)
+                Dim NoAffectedLines = cmd.ExecuteNonQuery()
                 conn.Close()
                 If NoAffectedLines > 0 Then
                     Return True

@@ -13,22 +13,22 @@ Partial Public Class GoogleCalendar
     Private Sub Edit_KalenderTermineSerie_Access_OLEDB(ByVal RecurrenceType As Integer, ByVal KalID As Integer, ByVal evnt As Google.Apis.Calendar.v3.Data.Event, ByVal Interval As Integer, ByVal Count As Integer, ByVal Until As Date, ByVal ByDay() As String)
         Try
             'Anpassung über OLEDB
-            Dim strProviderNwind As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+            Dim conString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
-            Dim cnNWind As New Data.OleDb.OleDbConnection
+            Dim cn As New Data.OleDb.OleDbConnection
             Dim cmd As New Data.OleDb.OleDbCommand
             Dim da As New Data.OleDb.OleDbDataAdapter
             Dim ds As New Data.DataSet
 
-            Using cnNWind
-                cnNWind = New Data.OleDb.OleDbConnection(strProviderNwind)
-                cnNWind.Open()
-                cmd.Connection = cnNWind
+            Using cn
+                cn = New Data.OleDb.OleDbConnection(conString)
+                cn.Open()
+                cmd.Connection = cn
                 ' KalID is an Integer, so the concatenated filter can only hold a number.
                 cmd.CommandText = "SELECT * FROM KalenderTermineSerie WHERE KalID = " & KalID
                 da.SelectCommand = cmd
                 da.Fill(ds)
-                cnNWind.Close()
+                cn.Close()
             End Using
 
             Dim cmdUpdateKalendertermine = New Data.OleDb.OleDbCommand
@@ -36,7 +36,7 @@ Partial Public Class GoogleCalendar
             For Each Zeile As DataRow In ds.Tables(0).Rows
 
 
-                cmdUpdateKalendertermine.Connection = cnNWind
+                cmdUpdateKalendertermine.Connection = cn
                 cmdUpdateKalendertermine.CommandText = "UPDATE KalendertermineSerie " _
                                                     & "SET RecurrenceType = @RecurrenceType, PatternStartDate = @PatternStartDate, PatternEndDate = @PatternEndDate, StartTime = @StartTime, EndTime = @EndTime, " _
                                                           & "Interval = @Interval, Duration = @Duration, " _
@@ -139,10 +139,10 @@ Partial Public Class GoogleCalendar
                 End If
 
                 If evnt.Start.DateTime IsNot Nothing Then
-                    cmdUpdateKalendertermine.Parameters.AddWithValue("@DayOfMonth", CInt(evnt.Start.DateTime.Value.Day))
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@DayOfMonth", evnt.Start.DateTime.Value.Day)
                 Else
                     Dim SDatum As Date = evnt.Start.Date
-                    cmdUpdateKalendertermine.Parameters.AddWithValue("@DayOfMonth", CInt(SDatum.Day))
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@DayOfMonth", SDatum.Day)
                 End If
 
                 Select Case RecurrenceType
@@ -157,10 +157,10 @@ Partial Public Class GoogleCalendar
                 End Select
 
                 If evnt.Start.DateTime IsNot Nothing Then
-                    cmdUpdateKalendertermine.Parameters.AddWithValue("@MonthOfYear", CInt(evnt.Start.DateTime.Value.Month))
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@MonthOfYear", evnt.Start.DateTime.Value.Month)
                 Else
                     Dim SDatum As Date = evnt.Start.Date
-                    cmdUpdateKalendertermine.Parameters.AddWithValue("@MonthOfYear", CInt(SDatum.Month))
+                    cmdUpdateKalendertermine.Parameters.AddWithValue("@MonthOfYear", SDatum.Month)
                 End If
 
                 ' The series counts as open-ended only when neither a positive Count nor an Until
@@ -188,9 +188,9 @@ Partial Public Class GoogleCalendar
             Next
 
             Try
-                cnNWind.Open()
+                cn.Open()
                 cmdUpdateKalendertermine.ExecuteNonQuery()
-                cnNWind.Close()
+                cn.Close()
 
             Catch ex As Exception
                 Debug.Print(ex.Message)
@@ -210,24 +210,24 @@ Partial Public Class GoogleCalendar
         Try
             'Anpassung über DAO.Recorset
 
-            Dim strProviderNwind As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+            Dim conString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
-            Dim cnNWind As New Data.OleDb.OleDbConnection
+            Dim cn As New Data.OleDb.OleDbConnection
             Dim cmd As New Data.OleDb.OleDbCommand
             Dim da As New Data.OleDb.OleDbDataAdapter
             Dim ds As New Data.DataSet
-            Dim dbKalendertermine_Access_OLEDB As DAO.Database
+            Dim dbKalendertermine As DAO.Database
             Dim dbEngine_Kalendertermine As DAO.DBEngine
             Dim rstKalendertermine As DAO.Recordset
 
-            Using cnNWind
-                cnNWind = New Data.OleDb.OleDbConnection(strProviderNwind)
-                cnNWind.Open()
-                cmd.Connection = cnNWind
+            Using cn
+                cn = New Data.OleDb.OleDbConnection(conString)
+                cn.Open()
+                cmd.Connection = cn
                 cmd.CommandText = "SELECT * FROM KalenderTermineSerie WHERE KalID = " & KalID
                 da.SelectCommand = cmd
                 da.Fill(ds)
-                cnNWind.Close()
+                cn.Close()
             End Using
 
             Dim cmdUpdateKalendertermine = New Data.OleDb.OleDbCommand()
@@ -238,12 +238,12 @@ Partial Public Class GoogleCalendar
             For Each Zeile As DataRow In ds.Tables(0).Rows
 
 
-                Dim typKdTermine As New Guid("00000100-0000-0010-8000-00AA006D2EA4")
+                Dim daoClsid As New Guid("00000100-0000-0010-8000-00AA006D2EA4")
                 ' Creates the COM class with this CLSID and uses it as the DAO engine, so DAO must
                 ' be registered on the machine.
-                dbEngine_Kalendertermine = Activator.CreateInstance(Runtime.InteropServices.Marshal.GetTypeFromCLSID(typKdTermine))
+                dbEngine_Kalendertermine = Activator.CreateInstance(Runtime.InteropServices.Marshal.GetTypeFromCLSID(daoClsid))
 
-                dbKalendertermine_Access_OLEDB = _
+                dbKalendertermine = _
                    dbEngine_Kalendertermine.OpenDatabase _
                    (AccessDatenpfad, _
                        Nothing, _
@@ -252,7 +252,7 @@ Partial Public Class GoogleCalendar
 
 
                 rstKalendertermine = _
-                    dbKalendertermine_Access_OLEDB.OpenRecordset _
+                    dbKalendertermine.OpenRecordset _
                        ("SELECT * FROM KalenderTermineSerie WHERE KalID = " & KalID, Missing.Value, Missing.Value, Missing.Value)
 
                 ' Edit is only called when a matching record exists.
@@ -320,10 +320,10 @@ Partial Public Class GoogleCalendar
                     End If
 
                     If evnt.Start.DateTime IsNot Nothing Then
-                        rstKalendertermine.Fields("DayOfMonth").Value = CInt(evnt.Start.DateTime.Value.Day)
+                        rstKalendertermine.Fields("DayOfMonth").Value = evnt.Start.DateTime.Value.Day
                     Else
                         Dim SDatum As Date = evnt.Start.Date
-                        rstKalendertermine.Fields("DayOfMonth").Value = CInt(SDatum.Day)
+                        rstKalendertermine.Fields("DayOfMonth").Value = SDatum.Day
                     End If
 
                     Select Case RecurrenceType
@@ -338,10 +338,10 @@ Partial Public Class GoogleCalendar
                     End Select
 
                     If evnt.Start.DateTime IsNot Nothing Then
-                        rstKalendertermine.Fields("MonthOfYear").Value = CInt(evnt.Start.DateTime.Value.Month)
+                        rstKalendertermine.Fields("MonthOfYear").Value = evnt.Start.DateTime.Value.Month
                     Else
                         Dim SDatum As Date = evnt.Start.Date
-                        rstKalendertermine.Fields("MonthOfYear").Value = CInt(SDatum.Month)
+                        rstKalendertermine.Fields("MonthOfYear").Value = SDatum.Month
                     End If
 
                     If Count > 0 Or Until <> Date.MinValue Then ' Kein Ende Unbegrenzt
@@ -433,16 +433,16 @@ Partial Public Class GoogleCalendar
                         & "VALUES (@KalID, @MitarbeiterNr) "
 
                     ' Reuses the connection closed above and opens it again just for the insert.
-                    Dim ComOleDbConnection As New OleDb.OleDbCommand(sql, OleDbConnection)
+                    Dim cmdInsert As New OleDb.OleDbCommand(sql, OleDbConnection)
 
-                    Using ComOleDbConnection
+                    Using cmdInsert
                         ' Positional binding again, so the order must match the VALUES list.
-                        ComOleDbConnection.Parameters.AddWithValue("@KalID", KalID)
-                        ComOleDbConnection.Parameters.AddWithValue("@MitarbeiterNr", MitNr)
+                        cmdInsert.Parameters.AddWithValue("@KalID", KalID)
+                        cmdInsert.Parameters.AddWithValue("@MitarbeiterNr", MitNr)
 
                         Try
                             OleDbConnection.Open()
-                            ComOleDbConnection.ExecuteScalar()
+                            cmdInsert.ExecuteScalar()
                             OleDbConnection.Close()
 
                         Catch ex As Exception
@@ -507,23 +507,23 @@ Partial Public Class GoogleCalendar
     ''' </summary>
     Private Function GetMitarbeiterNrFromEmail_Access(ByVal Email As String) As Long
         Try
-            Dim strProviderNwind As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+            Dim conString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
-            Dim cnNWind As New Data.OleDb.OleDbConnection
+            Dim cn As New Data.OleDb.OleDbConnection
             Dim cmd As New Data.OleDb.OleDbCommand
             Dim da As New Data.OleDb.OleDbDataAdapter
             Dim ds As New Data.DataSet
 
-            Using cnNWind
-                cnNWind = New Data.OleDb.OleDbConnection(strProviderNwind)
-                cnNWind.Open()
-                cmd.Connection = cnNWind
+            Using cn
+                cn = New Data.OleDb.OleDbConnection(conString)
+                cn.Open()
+                cmd.Connection = cn
                 cmd.CommandText = "SELECT Nr, GoogleCalEmail FROM Mitarb WHERE GoogleCalEmail = @Email"
                 ' A missing address is sent as an empty string rather than Nothing.
                 cmd.Parameters.AddWithValue("@Email", If(Email, ""))
                 da.SelectCommand = cmd
                 da.Fill(ds)
-                cnNWind.Close()
+                cn.Close()
             End Using
 
             If ds.Tables(0).Rows.Count > 0 Then

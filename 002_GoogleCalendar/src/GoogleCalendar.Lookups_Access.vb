@@ -22,7 +22,7 @@ Partial Public Class GoogleCalendar
 
             Dim cmd As New OleDbCommand
             Dim cmdBuilder As OleDbCommandBuilder
-            Dim dt As New OleDbDataAdapter
+            Dim da As New OleDbDataAdapter
             Dim ds As New DataSet
             Dim TerminSerieID As Integer
             TerminSerieID = GetKalID_FromGoogleUID_PN_Access(RecEventID)
@@ -30,27 +30,27 @@ Partial Public Class GoogleCalendar
 
             Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
-            Dim Koni As New OleDbConnection
+            Dim cn As New OleDbConnection
 
-            Using Koni
-                Koni = New OleDbConnection(AccessConnectionString)
-                Koni.Open()
-                cmd.Connection = Koni
+            Using cn
+                cn = New OleDbConnection(AccessConnectionString)
+                cn.Open()
+                cmd.Connection = cn
                 cmd.CommandText = "SELECT * FROM KalenderTermineSerieExceptions WHERE GoogleInstanceID = @GoogleInstanceID"
                 cmd.Parameters.AddWithValue("@GoogleInstanceID", CalEvent.Id)
-                dt.SelectCommand = cmd
-                dt.Fill(ds)
-                Koni.Close()
+                da.SelectCommand = cmd
+                da.Fill(ds)
+                cn.Close()
             End Using
 
             'ds contains one table and we retrieve it with Tables(0)
-            cmdBuilder = New OleDbCommandBuilder(dt)
+            cmdBuilder = New OleDbCommandBuilder(da)
             cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
             cmdBuilder.RefreshSchema()
 
             If ds.Tables(0).Rows.Count = 0 Then
                 Dim NEWcmd As New OleDbCommand
-                NEWcmd.Connection = Koni
+                NEWcmd.Connection = cn
 
                 ' OLE DB binds by position, so the columns follow the order in which the parameters
                 ' are added below.
@@ -95,9 +95,9 @@ Partial Public Class GoogleCalendar
                 End If
                 NEWcmd.Parameters.AddWithValue("@GoogleInstanceID", CalEvent.Id)
                 Try
-                    Koni.Open()
+                    cn.Open()
                     NEWcmd.ExecuteNonQuery()
-                    Koni.Close()
+                    cn.Close()
                 Catch ex As Exception
                     WriteErrorLog(ex.Message & "_" & ex.StackTrace & "AddNew Exception for KalID = " & TerminSerieID)
                 End Try
@@ -110,29 +110,29 @@ Partial Public Class GoogleCalendar
     End Sub
     Private Function GetValueFromTable_Access(ByVal Table As String, ByVal Field As String, ByVal Filter As String, ByVal DB As String) As String
         Try
-            Dim AccessDB As String
-            AccessDB = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessData & DB
+            Dim conString As String
+            conString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessData & DB
 
-            Dim KalID As String
+            Dim value As String
             Dim cmd As New OleDbCommand
-            Dim dt As New OleDbDataAdapter
+            Dim da As New OleDbDataAdapter
             Dim ds As New DataTable
-            Dim Term As New OleDbConnection
-            Using Term
-                Term = New OleDbConnection(AccessDB)
+            Dim cn As New OleDbConnection
+            Using cn
+                cn = New OleDbConnection(conString)
 
-                Term.Open()
-                cmd.Connection = Term
+                cn.Open()
+                cmd.Connection = cn
                 cmd.CommandText = "SELECT " & Field & " FROM " & Table & " WHERE " & Filter
-                dt.SelectCommand = cmd
-                dt.Fill(ds)
-                Term.Close()
+                da.SelectCommand = cmd
+                da.Fill(ds)
+                cn.Close()
             End Using
             If ds.Rows.Count > 0 Then
                 For Each row As DataRow In ds.Rows
                     Field = Field.Replace("`", "") 'Behandlung von Felder mit Leerzeichen :  Kopfdaten.`Datum Von`
-                    KalID = row(Field).ToString
-                    Return KalID
+                    value = row(Field).ToString
+                    Return value
                 Next
             Else
                 Return ""
@@ -151,22 +151,22 @@ Partial Public Class GoogleCalendar
         Try
             Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
-            Dim Koni As New OleDbConnection
+            Dim cn As New OleDbConnection
 
-            Dim ODBC As New OleDbCommand
-            Dim dt As New OleDbDataAdapter
+            Dim cmd As New OleDbCommand
+            Dim da As New OleDbDataAdapter
             Dim ds As New DataSet
             Dim googleID As String = String.Empty
             Dim googleIDChild As String = String.Empty
-            Using Koni
-                Koni = New OleDbConnection(AccessConnectionString)
-                Koni.Open()
-                ODBC.Connection = Koni
-                ODBC.CommandText = "SELECT * FROM KalenderTermine WHERE GUID = @GUID"
-                ODBC.Parameters.AddWithValue("@GUID", If(GUID, ""))
-                dt.SelectCommand = ODBC
-                dt.Fill(ds)
-                Koni.Close()
+            Using cn
+                cn = New OleDbConnection(AccessConnectionString)
+                cn.Open()
+                cmd.Connection = cn
+                cmd.CommandText = "SELECT * FROM KalenderTermine WHERE GUID = @GUID"
+                cmd.Parameters.AddWithValue("@GUID", If(GUID, ""))
+                da.SelectCommand = cmd
+                da.Fill(ds)
+                cn.Close()
             End Using
             If Not ds.Tables(0).Rows.Count = 0 Then
 
@@ -209,21 +209,21 @@ Partial Public Class GoogleCalendar
 
             Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
-            Dim Koni As New OleDbConnection
+            Dim cn As New OleDbConnection
 
-            Dim ODBC As New OleDbCommand
-            Dim dt As New OleDbDataAdapter
+            Dim cmd As New OleDbCommand
+            Dim da As New OleDbDataAdapter
             Dim ds As New DataSet
             Dim GUID As String = String.Empty
-            Using Koni
-                Koni = New OleDbConnection(AccessConnectionString)
-                Koni.Open()
-                ODBC.Connection = Koni
-                ODBC.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
-                ODBC.Parameters.AddWithValue("@GoogleUID", If(ID, ""))
-                dt.SelectCommand = ODBC
-                dt.Fill(ds)
-                Koni.Close()
+            Using cn
+                cn = New OleDbConnection(AccessConnectionString)
+                cn.Open()
+                cmd.Connection = cn
+                cmd.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
+                cmd.Parameters.AddWithValue("@GoogleUID", If(ID, ""))
+                da.SelectCommand = cmd
+                da.Fill(ds)
+                cn.Close()
             End Using
             If Not ds.Tables(0).Rows.Count = 0 Then
                 For Each row As DataRow In ds.Tables(0).Rows
@@ -249,20 +249,20 @@ Partial Public Class GoogleCalendar
 
             Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
-            Dim Koni As New OleDbConnection
+            Dim cn As New OleDbConnection
 
-            Dim ODBC As New OleDbCommand
-            Dim dt As New OleDbDataAdapter
+            Dim cmd As New OleDbCommand
+            Dim da As New OleDbDataAdapter
             Dim ds As New DataSet
             Dim GUID As String = String.Empty
-            Using Koni
-                Koni = New OleDbConnection(AccessConnectionString)
-                Koni.Open()
-                ODBC.Connection = Koni
-                ODBC.CommandText = "SELECT * FROM KalenderTermine WHERE ID = " & ID
-                dt.SelectCommand = ODBC
-                dt.Fill(ds)
-                Koni.Close()
+            Using cn
+                cn = New OleDbConnection(AccessConnectionString)
+                cn.Open()
+                cmd.Connection = cn
+                cmd.CommandText = "SELECT * FROM KalenderTermine WHERE ID = " & ID
+                da.SelectCommand = cmd
+                da.Fill(ds)
+                cn.Close()
             End Using
             If Not ds.Tables(0).Rows.Count = 0 Then
                 For Each row As DataRow In ds.Tables(0).Rows
@@ -289,26 +289,26 @@ Partial Public Class GoogleCalendar
 
             Dim AccessConnectionString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
-            Dim Koni As New OleDbConnection
+            Dim cn As New OleDbConnection
 
-            Dim ODBC As New OleDbCommand
-            Dim dt As New OleDbDataAdapter
+            Dim cmd As New OleDbCommand
+            Dim da As New OleDbDataAdapter
             Dim ds As New DataSet
-            Dim GUID As String = String.Empty
-            Using Koni
-                Koni = New OleDbConnection(AccessConnectionString)
-                Koni.Open()
-                ODBC.Connection = Koni
-                ODBC.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
-                ODBC.Parameters.AddWithValue("@GoogleUID", If(ID, ""))
-                dt.SelectCommand = ODBC
-                dt.Fill(ds)
-                Koni.Close()
+            Dim KalID As String = String.Empty
+            Using cn
+                cn = New OleDbConnection(AccessConnectionString)
+                cn.Open()
+                cmd.Connection = cn
+                cmd.CommandText = "SELECT * FROM KalenderTermine WHERE GoogleUID = @GoogleUID"
+                cmd.Parameters.AddWithValue("@GoogleUID", If(ID, ""))
+                da.SelectCommand = cmd
+                da.Fill(ds)
+                cn.Close()
             End Using
             If Not ds.Tables(0).Rows.Count = 0 Then
                 For Each row As DataRow In ds.Tables(0).Rows
-                    GUID = (row("ID"))
-                    Return GUID
+                    KalID = (row("ID"))
+                    Return KalID
                 Next
             End If
             Return 0

@@ -124,13 +124,13 @@ Partial Public Class GoogleCalendar
                         ' Date and time are kept in separate columns. The day comes from the date
                         ' column and the clock time from the time column, so day D with 14:30:00
                         ' gives D at 14:30:00. Milliseconds are dropped.
-                        Dim sTartAdObj As DateTime = DR_VA("vonDatum")
-                        Dim sTartAdZeit As DateTime = DR_VA("vonZeit")
-                        Dim sTartAd As DateTime = New DateTime(sTartAdObj.Year, sTartAdObj.Month, sTartAdObj.Day, sTartAdZeit.Hour, sTartAdZeit.Minute, sTartAdZeit.Second)
+                        Dim StartDatum As DateTime = DR_VA("vonDatum")
+                        Dim StartZeit As DateTime = DR_VA("vonZeit")
+                        Dim Start As DateTime = New DateTime(StartDatum.Year, StartDatum.Month, StartDatum.Day, StartZeit.Hour, StartZeit.Minute, StartZeit.Second)
 
-                        Dim EndeAdObj As DateTime = DR_VA("bisDatum")
-                        Dim EndeAdZeit As DateTime = DR_VA("bisZeit")
-                        Dim EndeAd As DateTime = New DateTime(EndeAdObj.Year, EndeAdObj.Month, EndeAdObj.Day, EndeAdZeit.Hour, EndeAdZeit.Minute, EndeAdZeit.Second)
+                        Dim EndeDatum As DateTime = DR_VA("bisDatum")
+                        Dim EndeZeit As DateTime = DR_VA("bisZeit")
+                        Dim Ende As DateTime = New DateTime(EndeDatum.Year, EndeDatum.Month, EndeDatum.Day, EndeZeit.Hour, EndeZeit.Minute, EndeZeit.Second)
 
                         ' Rows with a non-empty GoogleUID were skipped above, so GoogleUID here is
                         ' null or empty. One of the two branches below therefore always runs, and
@@ -150,7 +150,7 @@ Partial Public Class GoogleCalendar
                                 Upd_Com.CommandText = "UPDATE KalenderTermine Set GoogleSyncTime = @SyncTime, GoogleUID = @p1, GoogleSyncMaster = @p2  WHERE ID = " & KalID
 
                                 Upd_Com.Parameters.Add("@SyncTime", OleDb.OleDbType.Date).Value = SyncTime
-                                Dim GoogleUID As String = GetChildGoogleUID_FromKalID_PN_Access(DR_VA("ParentRecurringGUID"), sTartAd, EndeAd)
+                                Dim GoogleUID As String = GetChildGoogleUID_FromKalID_PN_Access(DR_VA("ParentRecurringGUID"), Start, Ende)
                                 Upd_Com.Parameters.AddWithValue("@p1", GoogleUID)
                                 ' "PN" marks the local database as sync master for this row.
                                 Upd_Com.Parameters.AddWithValue("@p2", "PN")
@@ -174,7 +174,7 @@ Partial Public Class GoogleCalendar
                                 Upd_Com.CommandText = "UPDATE KalenderTermine Set GoogleSyncTime = @SyncTime, GoogleUID = @p1, GoogleSyncMaster = @p2  WHERE ID = " & KalID
 
                                 Upd_Com.Parameters.Add("@SyncTime", OleDb.OleDbType.Date).Value = SyncTime
-                                Dim GoogleUID As String = GetChildGoogleUID_FromKalID_PN_Access(DR_VA("ParentRecurringGUID"), sTartAd, EndeAd)
+                                Dim GoogleUID As String = GetChildGoogleUID_FromKalID_PN_Access(DR_VA("ParentRecurringGUID"), Start, Ende)
                                 Upd_Com.Parameters.AddWithValue("@p1", GoogleUID)
                                 Upd_Com.Parameters.AddWithValue("@p2", "PN")
 
@@ -192,25 +192,25 @@ Partial Public Class GoogleCalendar
 
                         End If
 
-                        Dim AdresseData As New OleDbCommand
-                        Dim AdresseAdapter As New OleDbDataAdapter()
-                        Dim DS_Adresse As New DataSet
-                        AdresseData.Connection = VA_Con
+                        Dim KM_Com As New OleDbCommand
+                        Dim KM_Da As New OleDbDataAdapter()
+                        Dim DS_KM As New DataSet
+                        KM_Com.Connection = VA_Con
                         ' Staff linked to the appointment, with their calendar e-mail, are passed
                         ' to AddEvents as the attendee table.
-                        AdresseData.CommandText = "SELECT KalenderTermineMitarbeiter.KalID, KalenderTermineMitarbeiter.MitarbeiterNr, Mitarb.GoogleCalEmail " &
+                        KM_Com.CommandText = "SELECT KalenderTermineMitarbeiter.KalID, KalenderTermineMitarbeiter.MitarbeiterNr, Mitarb.GoogleCalEmail " &
 "FROM KalenderTermineMitarbeiter INNER JOIN Mitarb ON KalenderTermineMitarbeiter.MitarbeiterNr = Mitarb.Nr " &
 "where KalID = " & CLng(DR_VA("ID"))
 
-                        AdresseAdapter.SelectCommand = AdresseData
-                        AdresseAdapter.Fill(DS_Adresse)
+                        KM_Da.SelectCommand = KM_Com
+                        KM_Da.Fill(DS_KM)
 
                         ' An empty result means no event was created. The row keeps a null
                         ' GoogleUID and is picked up again on the next run while its start still
                         ' lies inside the window.
-                        Dim GoogleRead As String = AddEvents(DR_VA("Suchbegriff").ToString, "", DR_VA("Beschreibung").ToString, sTartAd, EndeAd, DR_VA("ID"), DS_Adresse.Tables(0))
+                        Dim GoogleID As String = AddEvents(DR_VA("Suchbegriff").ToString, "", DR_VA("Beschreibung").ToString, Start, Ende, DR_VA("ID"), DS_KM.Tables(0))
 
-                        If GoogleRead <> "" Then
+                        If GoogleID <> "" Then
 
                             'eingetragen in PN_Cal also man alles OK
                             Dim KalID As Integer = DR_VA("ID")
@@ -219,7 +219,7 @@ Partial Public Class GoogleCalendar
                             Upd_Com.CommandText = "UPDATE KalenderTermine Set GoogleSyncTime = @SyncTime, GoogleUID = @p1, GoogleSyncMaster = @p2  WHERE ID = " & KalID
 
                             Upd_Com.Parameters.Add("@SyncTime", OleDb.OleDbType.Date).Value = SyncTime
-                            Upd_Com.Parameters.AddWithValue("@p1", GoogleRead)
+                            Upd_Com.Parameters.AddWithValue("@p1", GoogleID)
                             Upd_Com.Parameters.AddWithValue("@p2", "PN")
                             Try
                                 VA_Con.Open()
@@ -299,10 +299,10 @@ naechsterKalTermin:
                         DR_VA("GoogleSyncMaster") = System.DBNull.Value
                         DR_VA("GoogleSyncTime") = SyncTime
                         DR_VA.EndEdit()
-                        Dim createCMab As New OleDbCommandBuilder(VA_Da)
+                        Dim cmdBuilder As New OleDbCommandBuilder(VA_Da)
                         ' OverwriteChanges matches rows by key only, so changes made by others
                         ' since the fill are overwritten.
-                        createCMab.ConflictOption = ConflictOption.OverwriteChanges
+                        cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
                         ' Update the data source.
                         Try
                             ' Update writes only rows changed since the last Update, so calling it
@@ -364,7 +364,7 @@ naechsterKalTermin:
             VA_Da.SelectCommand = VA_Com
             VA_Da.SelectCommand.Parameters.Add("@MitArbNr", OleDb.OleDbType.Integer).Value = MitArbNr
             VA_Da.SelectCommand.Parameters.Add("@vonDatum", OleDb.OleDbType.Date).Value = SyncTageAb
-            ' The date only, as in the MySQL twin: imported rows carry SyncTime cut to seconds.
+            ' The date only, as in DeleteLonleyPN_Calendar_MySQL: imported rows carry SyncTime cut to seconds.
             VA_Da.SelectCommand.Parameters.Add("@GoogleSyncTime", OleDb.OleDbType.Date).Value = SyncTime.Date
             VA_Da.Fill(DS_VA)
 
@@ -385,8 +385,8 @@ naechsterKalTermin:
                     DR_VA("GoogleSyncTime") = SyncTime
 
                     DR_VA.EndEdit()
-                    Dim createCMab As New OleDbCommandBuilder(VA_Da)
-                    createCMab.ConflictOption = ConflictOption.OverwriteChanges
+                    Dim cmdBuilder As New OleDbCommandBuilder(VA_Da)
+                    cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
                     ' Update the data source.
                     Try
                         VA_Da.Update(DS_VA.Tables(0))

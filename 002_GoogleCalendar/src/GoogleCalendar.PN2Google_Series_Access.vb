@@ -13,8 +13,8 @@ Partial Public Class GoogleCalendar
         Try
 
             ' Alle exceptions für den Serientermin suchen
-            Dim sglExc As DataSet = GetException_FromPN_Access(KalID)
-            If Not sglExc Is Nothing Then
+            Dim ds As DataSet = GetException_FromPN_Access(KalID)
+            If Not ds Is Nothing Then
 
                 ' Aktuellen Termin von Google-Kalender holen
                 Dim request_NewEvents As EventsResource.InstancesRequest
@@ -31,7 +31,7 @@ Partial Public Class GoogleCalendar
                 Dim Calevents As List(Of Google.Apis.Calendar.v3.Data.Event) = googleinstances.Items
 
                 ' PN-Serie-Exceptions durchgehen und in Kalender übertragen
-                For Each pnExc As DataRow In sglExc.Tables(0).Rows
+                For Each pnExc As DataRow In ds.Tables(0).Rows
                     If pnExc("Deleted") = True Then
                         ' Exceptiontermin ist gelöscht -> nur löschen, wenn er bereits angelegt ist
 
@@ -57,7 +57,7 @@ Partial Public Class GoogleCalendar
                                 ' Event löschen
                                 CalEvent.Status = "cancelled"
                                 CalEvent.Updated = pnExc("LastUpdated")
-                                Dim updateEvent As Google.Apis.Calendar.v3.Data.Event = service.Events.Update(CalEvent, Cal_ID, CalEvent.Id).Execute
+                                service.Events.Update(CalEvent, Cal_ID, CalEvent.Id).Execute
                                 ' Storing the instance ID lets the Google-to-Access direction find
                                 ' this exception again through GoogleInstanceID.
                                 Google2PN_WriteInstanceGoogleID_Access(pnExc("ExID"), CalEvent.Id)
@@ -95,7 +95,7 @@ Partial Public Class GoogleCalendar
                                 CalEvent.Status = "confirmed"
 
                                 CalEvent.Updated = pnExc("LastUpdated")
-                                Dim updateEvent As Google.Apis.Calendar.v3.Data.Event = service.Events.Update(CalEvent, Cal_ID, CalEvent.Id).Execute
+                                service.Events.Update(CalEvent, Cal_ID, CalEvent.Id).Execute
                                 If IsDBNull(pnExc("GoogleInstanceID")) Then
                                     ' Der gefundene Serien-Exceptiontermin hat keine Google-ID
                                 ElseIf pnExc("GoogleInstanceID") = "" Then
@@ -122,7 +122,7 @@ Partial Public Class GoogleCalendar
             ' Datenbank öffnen
             Dim connection As OleDbConnection
 
-            Dim access7provider As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+            Dim conString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
             ' An empty GUID would match every appointment whose ParentRecurringGUID is an empty
             ' string, so nothing is deleted.
@@ -132,7 +132,7 @@ Partial Public Class GoogleCalendar
             connection = New OleDbConnection()
             Using connection
 
-                connection = New OleDbConnection(access7provider)
+                connection = New OleDbConnection(conString)
                 connection.Open()
                 ' Create OleDbCommand object
                 Dim command As OleDbCommand = New OleDbCommand(strSQL, connection)
@@ -166,9 +166,9 @@ Partial Public Class GoogleCalendar
 
             Dim connection As OleDbConnection = Nothing
 
-            Dim access7provider As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+            Dim conString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
 
-            connection = New OleDbConnection(access7provider)
+            connection = New OleDbConnection(conString)
             Dim command As OleDbCommand = New OleDbCommand()
 
             With command
@@ -202,8 +202,8 @@ Partial Public Class GoogleCalendar
 
         Try
             Dim ds As New DataSet
-            Dim access7provider As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
-            connection = New OleDbConnection(access7provider)
+            Dim conString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+            connection = New OleDbConnection(conString)
             connection.Open()
 
             Dim command As OleDbCommand = New OleDbCommand()
@@ -238,7 +238,7 @@ Partial Public Class GoogleCalendar
 
     Private Function GetRecurrenceList_Access(KalID As Integer) As List(Of String)
         Try
-            Dim access7provider As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+            Dim conString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
             Dim connection As New OleDbConnection
             Dim command As New OleDbCommand
             Dim da As New OleDbDataAdapter
@@ -246,11 +246,11 @@ Partial Public Class GoogleCalendar
             Dim RecurrenceList As New List(Of String)
 
             ' All rows append to this one string, so the returned list holds at most one rule.
-            Dim daystring As String = String.Empty
+            Dim RecurrenceLine As String = String.Empty
 
             Using connection
 
-                connection = New OleDbConnection(access7provider)
+                connection = New OleDbConnection(conString)
                 connection.Open()
 
                 With command
@@ -273,19 +273,19 @@ Partial Public Class GoogleCalendar
                 Select Case ro("RecurrenceType")
 
                     Case 0
-                        daystring &= "RRULE:FREQ=DAILY"
+                        RecurrenceLine &= "RRULE:FREQ=DAILY"
 
                     Case 1
-                        daystring &= "RRULE:FREQ=WEEKLY"
+                        RecurrenceLine &= "RRULE:FREQ=WEEKLY"
 
                     Case 2
-                        daystring &= "RRULE:FREQ=MONTHLY"
+                        RecurrenceLine &= "RRULE:FREQ=MONTHLY"
 
                     Case 3
-                        daystring &= "RRULE:FREQ=MONTHLY"
+                        RecurrenceLine &= "RRULE:FREQ=MONTHLY"
 
                     Case 5
-                        daystring &= "RRULE:FREQ=YEARLY"
+                        RecurrenceLine &= "RRULE:FREQ=YEARLY"
 
                     Case 6
 
@@ -309,24 +309,24 @@ Partial Public Class GoogleCalendar
                         If occurrences <> "" Then
                             ' A part gets a leading ";" only when something was already written
                             ' before it.
-                            If daystring <> "" Then daystring &= ";"
-                            daystring &= "COUNT=" & occurrences
+                            If RecurrenceLine <> "" Then RecurrenceLine &= ";"
+                            RecurrenceLine &= "COUNT=" & occurrences
                         End If
                     End If
 
                     If ro("EndOnOccurences") = False Then
-                        If daystring <> "" Then daystring &= ";"
+                        If RecurrenceLine <> "" Then RecurrenceLine &= ";"
                         ' The end date is sent as the end of that local day in UTC, so the last
                         ' occurrence stays in the series.
-                        daystring &= "UNTIL=" & enddate
+                        RecurrenceLine &= "UNTIL=" & enddate
                     End If
                 End If
 
                 ' Interval
                 Dim interval As String = ro("Interval").ToString
                 If interval <> "" Then
-                    If daystring <> "" Then daystring &= ";"
-                    daystring &= "INTERVAL=" & interval
+                    If RecurrenceLine <> "" Then RecurrenceLine &= ";"
+                    RecurrenceLine &= "INTERVAL=" & interval
                 End If
 
                 ' Wochentage
@@ -341,15 +341,15 @@ Partial Public Class GoogleCalendar
                 End If
 
                 If byDay <> "" Then
-                    If daystring <> "" Then daystring &= ";"
-                    daystring &= "BYDAY=" & byDay
+                    If RecurrenceLine <> "" Then RecurrenceLine &= ";"
+                    RecurrenceLine &= "BYDAY=" & byDay
                 End If
 
 
             Next
 
             ' A relative yearly series has no FREQ that Google shows, so it gets no rule at all.
-            If daystring.StartsWith("RRULE") Then RecurrenceList.Add(daystring)
+            If RecurrenceLine.StartsWith("RRULE") Then RecurrenceList.Add(RecurrenceLine)
 
             Return RecurrenceList
 
@@ -387,7 +387,7 @@ Partial Public Class GoogleCalendar
             End If
 
 
-            Dim access7provider As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
+            Dim conString As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & AccessDatenpfad
             Dim connection As New OleDbConnection
             Dim command As New OleDbCommand
             Dim da As New OleDbDataAdapter
@@ -396,7 +396,7 @@ Partial Public Class GoogleCalendar
 
             Using connection
 
-                connection = New OleDbConnection(access7provider)
+                connection = New OleDbConnection(conString)
                 connection.Open()
 
                 With command
@@ -510,15 +510,15 @@ Partial Public Class GoogleCalendar
             End Try
 
             ' ParentID in Termin speichern und accesstermin 
-            Dim oktermine As DAO.Recordset = db.OpenRecordset("Select * FROM KalenderTermine WHERE ID = " & KalID)
+            Dim terminRecordset As DAO.Recordset = db.OpenRecordset("Select * FROM KalenderTermine WHERE ID = " & KalID)
             ' When an appointment with this KalID exists, it is linked to the series by KalGUID
             ' and gets the server's update time.
-            If Not oktermine.EOF Then
-                oktermine.Edit()
-                oktermine.Fields.Item("KzOutlookNotSync").Value = True
-                oktermine.Fields.Item("ParentRecurringGUID").Value = KalGUID
-                oktermine.Fields.Item("LastUpdated").Value = CalEvent.Updated.Value
-                oktermine.Update()
+            If Not terminRecordset.EOF Then
+                terminRecordset.Edit()
+                terminRecordset.Fields.Item("KzOutlookNotSync").Value = True
+                terminRecordset.Fields.Item("ParentRecurringGUID").Value = KalGUID
+                terminRecordset.Fields.Item("LastUpdated").Value = CalEvent.Updated.Value
+                terminRecordset.Update()
             End If
 
         Catch ex As Exception

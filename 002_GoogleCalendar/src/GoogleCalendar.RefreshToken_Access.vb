@@ -126,24 +126,24 @@ Partial Public Class GoogleCalendar
                     Me.GetGredentials().Wait()
                     If Me.OAUth2Credential Is Nothing = False Then
                         ' One timestamp is shared by all steps for this member.
-                        Dim _Added As Date = Now
-                        Dim Updated As Date = Now.AddDays(-1)
+                        Dim curDate As Date = Now
+                        Dim DaysBefore As Date = Now.AddDays(-1)
                         Me.Msg = "Mitarbeiter: " & Me.MitNr & " mit dem Konto: " & Me.Cal_ID & " wird synchronisiert"
                         ' Google events are imported first; the local push and the deletes run
                         ' only afterwards.
-                        Me.GetEvents_Access(Me.MitNr, Me.Cal_ID, _Added, Updated)
+                        Me.GetEvents_Access(Me.MitNr, Me.Cal_ID, curDate, DaysBefore)
                         ' The flag is checked before each later step, so once it is set, the
                         ' remaining steps are skipped for this member.
                         If Me.skipGoogleAccount = False Then
-                            Me.AddEventFromPN_Calendar_Access(Me.MitNr, Me.Cal_ID, _Added)
+                            Me.AddEventFromPN_Calendar_Access(Me.MitNr, Me.Cal_ID, curDate)
                         End If
 
                         If Me.skipGoogleAccount = False Then
-                            Me.DeleteEventFromPN_Calendar_Access(Me.MitNr, Me.Cal_ID, _Added)
+                            Me.DeleteEventFromPN_Calendar_Access(Me.MitNr, Me.Cal_ID, curDate)
                         End If
 
                         If Me.skipGoogleAccount = False Then
-                            Me.DeleteLonleyPN_Calendar_Access(Me.MitNr, Me.Cal_ID, _Added)
+                            Me.DeleteLonleyPN_Calendar_Access(Me.MitNr, Me.Cal_ID, curDate)
                         End If
 
                     End If
@@ -200,8 +200,8 @@ Partial Public Class GoogleCalendar
                     ' Google gives an all-day event an exclusive end date, so one day is
                     ' subtracted to store the last day itself. A one-day event on the 5th has
                     ' End.Date the 6th and is stored with bisDatum the 5th.
-                    Dim dcurrentdateminusOne As Date = DateAdd(DateInterval.Day, -1, CDate(calendarEvent.End.Date))
-                    dao_rs.Fields("bisDatum").Value = dcurrentdateminusOne
+                    Dim dEndDate As Date = DateAdd(DateInterval.Day, -1, CDate(calendarEvent.End.Date))
+                    dao_rs.Fields("bisDatum").Value = dEndDate
                     bisZeit = New DateTime(1899, 12, 30, 22, 0, 0)
                     dao_rs.Fields("bisZeit").Value = bisZeit
                 End If
@@ -238,8 +238,8 @@ Partial Public Class GoogleCalendar
                 If calendarEvent.RecurringEventId Is Nothing = False Then
                     ' The parent's Google ID is mapped to the local GUID of the row already
                     ' imported for that series.
-                    Dim RecurringEventId As String = GetKalGUID_FromGoogleUID_PN_Access(calendarEvent.RecurringEventId)
-                    dao_rs.Fields("ParentRecurringGUID").Value = RecurringEventId
+                    Dim MasterKalGUID As String = GetKalGUID_FromGoogleUID_PN_Access(calendarEvent.RecurringEventId)
+                    dao_rs.Fields("ParentRecurringGUID").Value = MasterKalGUID
                     SetLastUpdated_KalTermin_Serie_Access_DAO(calendarEvent.RecurringEventId, calendarEvent.Updated.Value)
 
                 Else
@@ -250,7 +250,7 @@ Partial Public Class GoogleCalendar
                 newID = CInt(dao_rs.Fields("ID").Value)
 
 
-                dao_rs.Update(1, False)
+                dao_rs.Update(DAO.UpdateTypeEnum.dbUpdateRegular, False)
                 dao_rs.Close()
             End If
             DAO_db.Close()
