@@ -27,10 +27,10 @@ Partial Public Class GoogleCalendar
     Private Function Google2PN_Recurrence_Instances_Access_OLEDB(ByVal CalEvent As Data.Event, ByVal items As System.Collections.Generic.List(Of Data.Event), ByVal ID As Integer, ByVal oConn As System.Data.OleDb.OleDbConnection)
         Try
 
-            For Each i As Data.Event In items
+            For Each entry As Data.Event In items
 
                 'New Codesection Exceptions
-                If i.Status = "cancelled" Then
+                If entry.Status = "cancelled" Then
                     Dim cmd As New System.Data.OleDb.OleDbCommand
                     Dim oAdp As New System.Data.OleDb.OleDbDataAdapter
                     Dim DsTemp As New DataSet
@@ -41,7 +41,7 @@ Partial Public Class GoogleCalendar
                         oConn.Open()
                         cmd.Connection = oConn
                         cmd.CommandText = "Select * From KalendertermineSerieExceptions where KalID = " & ID & " AND GoogleInstanceID = ?"
-                        cmd.Parameters.AddWithValue("@GoogleInstanceID", If(i.Id, ""))
+                        cmd.Parameters.AddWithValue("@GoogleInstanceID", If(entry.Id, ""))
                         oAdp.SelectCommand = cmd
                         oAdp.Fill(DsTemp)
                         oConn.Close()
@@ -71,29 +71,29 @@ Partial Public Class GoogleCalendar
                         cmdAddNew.CommandText = "INSERT INTO KalendertermineSerieExceptions (LastUpdated, StartDate, StartTime, EndDate, EndTime, OldStartDateTime, OldEndDateTime, KalID, Deleted, GoogleInstanceID)  VALUES (@LastUpdated, @StartDate, @StartTime, @EndDate, @EndTime, @OldStartDateTime, @OldEndDateTime, @KalID, @Deleted, @GoogleInstanceID); "
                         ' OLE DB binds parameters by position, not by name, so the order of these
                         ' Add calls must follow the column order in the VALUES list.
-                        cmdAddNew.Parameters.AddWithValue("@LastUpdated", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Updated.Value.Year, i.Updated.Value.Month, i.Updated.Value.Day, i.Updated.Value.Hour, i.Updated.Value.Minute, i.Updated.Value.Second)
-                        If i.Start.DateTime IsNot Nothing Then
-                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day)
+                        cmdAddNew.Parameters.AddWithValue("@LastUpdated", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(entry.Updated.Value.Year, entry.Updated.Value.Month, entry.Updated.Value.Day, entry.Updated.Value.Hour, entry.Updated.Value.Minute, entry.Updated.Value.Second)
+                        If entry.Start.DateTime IsNot Nothing Then
+                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(entry.Start.DateTime.Value.Year, entry.Start.DateTime.Value.Month, entry.Start.DateTime.Value.Day)
                             ' Access keeps a time-only value as a time on 30 Dec 1899, its day
                             ' zero, so only the hour, minute and second of this value carry
                             ' meaning.
-                            cmdAddNew.Parameters.AddWithValue("@StartTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
+                            cmdAddNew.Parameters.AddWithValue("@StartTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, entry.Start.DateTime.Value.Hour, entry.Start.DateTime.Value.Minute, entry.Start.DateTime.Value.Second)
                         Else
-                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = i.Start.Date
+                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = entry.Start.Date
                             ' All-day instances have no clock time, so they are stored locally as
                             ' running from 06:00 to 22:00.
                             Dim StartTimeBase As New DateTime(1899, 12, 30, 6, 0, 0)
                             cmdAddNew.Parameters.AddWithValue("@StartTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = StartTimeBase
                         End If
 
-                        If i.End.DateTime IsNot Nothing Then
-                            cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day)
-                            cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
+                        If entry.End.DateTime IsNot Nothing Then
+                            cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(entry.End.DateTime.Value.Year, entry.End.DateTime.Value.Month, entry.End.DateTime.Value.Day)
+                            cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, entry.End.DateTime.Value.Hour, entry.End.DateTime.Value.Minute, entry.End.DateTime.Value.Second)
                         Else
                             ' Google gives an all-day end date as the day after the last day, so
                             ' one day is taken off. An event on 5 March arrives with End.Date 6
                             ' March and is stored with EndDate 5 March.
-                            Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(i.End.Date))
+                            Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(entry.End.Date))
                             cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = EndDate
                             Dim EndTime As New DateTime(1899, 12, 30, 22, 0, 0)
                             cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = EndTime
@@ -101,11 +101,11 @@ Partial Public Class GoogleCalendar
 
                         ' The old start and end are the instance's original slot: its original start,
                         ' and that plus the series' duration. An all-day instance stores Null.
-                        cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime.DateTime, Object), DBNull.Value)
-                        cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
+                        cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(entry.OriginalStartTime.DateTime, Object), DBNull.Value)
+                        cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(entry.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
                         cmdAddNew.Parameters.AddWithValue("@KalID", ID)
                         cmdAddNew.Parameters.AddWithValue("@Deleted", True)
-                        cmdAddNew.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
+                        cmdAddNew.Parameters.AddWithValue("@GoogleInstanceID", entry.Id)
 
                         ' If one insert fails, it is logged and the loop goes on. Any other
                         ' exception ends the whole loop at the outer Catch, and the remaining
@@ -125,7 +125,7 @@ Partial Public Class GoogleCalendar
                 ' An instance whose Sequence differs from the event's Sequence was edited on its
                 ' own. A cancelled instance can also reach this block, so the cancellation is
                 ' recorded first and this block can then change the same row.
-                If i.Sequence <> CalEvent.Sequence Then
+                If entry.Sequence <> CalEvent.Sequence Then
                     Dim cmd As New System.Data.OleDb.OleDbCommand
                     Dim oAdp As New System.Data.OleDb.OleDbDataAdapter
                     Dim DsTemp As New DataSet
@@ -134,7 +134,7 @@ Partial Public Class GoogleCalendar
                         oConn.Open()
                         cmd.Connection = oConn
                         cmd.CommandText = "Select * From KalendertermineSerieExceptions where KalID = " & ID & " AND GoogleInstanceID = ?"
-                        cmd.Parameters.AddWithValue("@GoogleInstanceID", If(i.Id, ""))
+                        cmd.Parameters.AddWithValue("@GoogleInstanceID", If(entry.Id, ""))
                         oAdp.SelectCommand = cmd
                         oAdp.Fill(DsTemp)
                         oConn.Close()
@@ -151,30 +151,30 @@ Partial Public Class GoogleCalendar
                         Dim cmdAddNew As New System.Data.OleDb.OleDbCommand
                         cmdAddNew.Connection = oConn
                         cmdAddNew.CommandText = "INSERT INTO KalendertermineSerieExceptions (LastUpdated, StartDate, StartTime, EndDate, EndTime, OldStartDateTime, OldEndDateTime, KalID, GoogleInstanceID)  VALUES (@LastUpdated, @StartDate, @StartTime, @EndDate, @EndTime, @OldStartDateTime, @OldEndDateTime, @KalID, @GoogleInstanceID); "
-                        cmdAddNew.Parameters.AddWithValue("@LastUpdated", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Updated.Value.Year, i.Updated.Value.Month, i.Updated.Value.Day, i.Updated.Value.Hour, i.Updated.Value.Minute, i.Updated.Value.Second)
-                        If i.Start.DateTime IsNot Nothing Then
-                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day)
-                            cmdAddNew.Parameters.AddWithValue("@StartTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
+                        cmdAddNew.Parameters.AddWithValue("@LastUpdated", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(entry.Updated.Value.Year, entry.Updated.Value.Month, entry.Updated.Value.Day, entry.Updated.Value.Hour, entry.Updated.Value.Minute, entry.Updated.Value.Second)
+                        If entry.Start.DateTime IsNot Nothing Then
+                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(entry.Start.DateTime.Value.Year, entry.Start.DateTime.Value.Month, entry.Start.DateTime.Value.Day)
+                            cmdAddNew.Parameters.AddWithValue("@StartTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, entry.Start.DateTime.Value.Hour, entry.Start.DateTime.Value.Minute, entry.Start.DateTime.Value.Second)
                         Else
-                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = i.Start.Date
+                            cmdAddNew.Parameters.AddWithValue("@StartDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = entry.Start.Date
                             Dim StartTimeBase As New DateTime(1899, 12, 30, 6, 0, 0)
                             cmdAddNew.Parameters.AddWithValue("@StartTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = StartTimeBase
                         End If
 
-                        If i.End.DateTime IsNot Nothing Then
-                            cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day)
-                            cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
+                        If entry.End.DateTime IsNot Nothing Then
+                            cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(entry.End.DateTime.Value.Year, entry.End.DateTime.Value.Month, entry.End.DateTime.Value.Day)
+                            cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = New DateTime(1899, 12, 30, entry.End.DateTime.Value.Hour, entry.End.DateTime.Value.Minute, entry.End.DateTime.Value.Second)
                         Else
-                            Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(i.End.Date))
+                            Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(entry.End.Date))
                             cmdAddNew.Parameters.AddWithValue("@EndDate", System.Data.OleDb.OleDbType.DBTimeStamp).Value = EndDate
                             Dim EndTime As New DateTime(1899, 12, 30, 22, 0, 0)
                             cmdAddNew.Parameters.AddWithValue("@EndTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = EndTime
                         End If
 
-                        cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime.DateTime, Object), DBNull.Value)
-                        cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(i.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
+                        cmdAddNew.Parameters.AddWithValue("@OldStartDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(entry.OriginalStartTime.DateTime, Object), DBNull.Value)
+                        cmdAddNew.Parameters.AddWithValue("@OldEndDateTime", System.Data.OleDb.OleDbType.DBTimeStamp).Value = If(CType(entry.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime), Object), DBNull.Value)
                         cmdAddNew.Parameters.AddWithValue("@KalID", ID)
-                        cmdAddNew.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
+                        cmdAddNew.Parameters.AddWithValue("@GoogleInstanceID", entry.Id)
 
                         Try
                             oConn.Open()
@@ -190,7 +190,7 @@ Partial Public Class GoogleCalendar
                             ' The newer side wins. When the local edit is newer, its times go to
                             ' Google. Otherwise, including when both times are equal, the Google
                             ' instance overwrites the local row.
-                            If row("LastUpdated") > i.Updated Then
+                            If row("LastUpdated") > entry.Updated Then
                                 Dim oDate As Date
                                 Dim oTime As Date
 
@@ -203,37 +203,37 @@ Partial Public Class GoogleCalendar
 
                                 Dim newEventDateTime = New Data.EventDateTime() With {.DateTime = StartTime}
                                 Dim newEventDateTimeEnd = New Data.EventDateTime() With {.DateTime = EndTime}
-                                i.Start = newEventDateTime
-                                i.End = newEventDateTimeEnd
+                                entry.Start = newEventDateTime
+                                entry.End = newEventDateTimeEnd
 
                                 Dim lastUpdate As Date = row("LastUpdated")
-                                i.Updated = lastUpdate
+                                entry.Updated = lastUpdate
                                 ' Only start, end and Updated are changed on the instance before
                                 ' it is sent. All its other fields go back to Google exactly as
                                 ' they were received.
-                                Dim request As EventsResource.UpdateRequest = service.Events.Update(i, Cal_ID, i.Id)
+                                Dim request As EventsResource.UpdateRequest = service.Events.Update(entry, Cal_ID, entry.Id)
                                 request.Execute()
                             Else
                                 row.BeginEdit()
                                 ' Seconds are kept and milliseconds dropped. A row written from
                                 ' Google at 10:00:00.500 is stored as 10:00:00, so that same
                                 ' Google version never counts as newer locally.
-                                row("LastUpdated") = New DateTime(i.Updated.Value.Year, i.Updated.Value.Month, i.Updated.Value.Day, i.Updated.Value.Hour, i.Updated.Value.Minute, i.Updated.Value.Second)
-                                row("GoogleInstanceID") = i.Id
-                                If i.Start.DateTime IsNot Nothing Then
-                                    row("StartDate") = New DateTime(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day)
-                                    row("StartTime") = New DateTime(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
+                                row("LastUpdated") = New DateTime(entry.Updated.Value.Year, entry.Updated.Value.Month, entry.Updated.Value.Day, entry.Updated.Value.Hour, entry.Updated.Value.Minute, entry.Updated.Value.Second)
+                                row("GoogleInstanceID") = entry.Id
+                                If entry.Start.DateTime IsNot Nothing Then
+                                    row("StartDate") = New DateTime(entry.Start.DateTime.Value.Year, entry.Start.DateTime.Value.Month, entry.Start.DateTime.Value.Day)
+                                    row("StartTime") = New DateTime(1899, 12, 30, entry.Start.DateTime.Value.Hour, entry.Start.DateTime.Value.Minute, entry.Start.DateTime.Value.Second)
                                 Else
-                                    row("StartDate") = i.Start.Date
+                                    row("StartDate") = entry.Start.Date
                                     Dim StartTimeBase As New DateTime(1899, 12, 30, 6, 0, 0)
                                     row("StartTime") = StartTimeBase
                                 End If
 
-                                If i.End.DateTime IsNot Nothing Then
-                                    row("EndDate") = New DateTime(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day)
-                                    row("EndTime") = New DateTime(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
+                                If entry.End.DateTime IsNot Nothing Then
+                                    row("EndDate") = New DateTime(entry.End.DateTime.Value.Year, entry.End.DateTime.Value.Month, entry.End.DateTime.Value.Day)
+                                    row("EndTime") = New DateTime(1899, 12, 30, entry.End.DateTime.Value.Hour, entry.End.DateTime.Value.Minute, entry.End.DateTime.Value.Second)
                                 Else
-                                    Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(i.End.Date))
+                                    Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(entry.End.Date))
                                     row("EndDate") = EndDate
                                     row("EndTime") = New DateTime(1899, 12, 30, 22, 0, 0)
                                 End If

@@ -19,11 +19,11 @@ Partial Public Class GoogleCalendar
     ''' </summary>
     Private Function Google2PN_Recurrence_Instances_MySQL(ByVal CalEvent As [Event], ByVal items As List(Of [Event]), ByVal ID As Int32, ByVal oConn As MySqlConnection)
         Try
-            For Each i As [Event] In items
+            For Each entry As [Event] In items
 
                 ' The Calendar API reports a removed occurrence of a series with the status
                 ' "cancelled".
-                If i.Status = "cancelled" Then
+                If entry.Status = "cancelled" Then
                     Dim cmd As New MySqlCommand
 
                     Dim da As New MySqlDataAdapter
@@ -35,7 +35,7 @@ Partial Public Class GoogleCalendar
                         ' matching row is handled, not just the first.
                         cmd.CommandText = "Select * From KalendertermineSerieExceptions where KalID = @KalID AND GoogleInstanceID = @GoogleInstanceID"
                         cmd.Parameters.AddWithValue("@KalID", ID)
-                        cmd.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
+                        cmd.Parameters.AddWithValue("@GoogleInstanceID", entry.Id)
                         da.SelectCommand = cmd
                         da.Fill(ds)
                         oConn.Close()
@@ -68,43 +68,43 @@ Partial Public Class GoogleCalendar
                         ' The timestamp is rebuilt from its parts to drop fractions of a second,
                         ' e.g. 10:15:30.456 is stored as 10:15:30. This keeps later LastUpdated
                         ' comparisons to whole seconds.
-                        aCmd.Parameters.AddWithValue("@LastUpdated", New Date(i.Updated.Value.Year, i.Updated.Value.Month, i.Updated.Value.Day, i.Updated.Value.Hour, i.Updated.Value.Minute, i.Updated.Value.Second))
+                        aCmd.Parameters.AddWithValue("@LastUpdated", New Date(entry.Updated.Value.Year, entry.Updated.Value.Month, entry.Updated.Value.Day, entry.Updated.Value.Hour, entry.Updated.Value.Minute, entry.Updated.Value.Second))
 
 
                         ' Timed occurrences store the date and the time in separate columns. The
                         ' time sits on the fixed base day in the code, e.g. a start of 14:30:00
                         ' keeps its day in StartDate and 14:30:00 in StartTime.
-                        If Not i.Start.DateTime Is Nothing Then
-                            aCmd.Parameters.AddWithValue("@StartDate", New Date(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day))
-                            Dim StartTime As Date = New Date(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
+                        If Not entry.Start.DateTime Is Nothing Then
+                            aCmd.Parameters.AddWithValue("@StartDate", New Date(entry.Start.DateTime.Value.Year, entry.Start.DateTime.Value.Month, entry.Start.DateTime.Value.Day))
+                            Dim StartTime As Date = New Date(1899, 12, 30, entry.Start.DateTime.Value.Hour, entry.Start.DateTime.Value.Minute, entry.Start.DateTime.Value.Second)
                             aCmd.Parameters.AddWithValue("@StartTime", StartTime)
                         Else
-                            aCmd.Parameters.AddWithValue("@StartDate", i.Start.Date)
+                            aCmd.Parameters.AddWithValue("@StartDate", entry.Start.Date)
                             ' All-day occurrences carry no time of day, so a default 06:00 start
                             ' is stored.
                             Dim StartTime As Date = New Date(1899, 12, 30, 6, 0, 0)
                             aCmd.Parameters.AddWithValue("@StartTime", StartTime)
                         End If
-                        If Not i.End.DateTime Is Nothing Then
-                            aCmd.Parameters.AddWithValue("@EndDate", New Date(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day))
-                            Dim EndTime As Date = New Date(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
+                        If Not entry.End.DateTime Is Nothing Then
+                            aCmd.Parameters.AddWithValue("@EndDate", New Date(entry.End.DateTime.Value.Year, entry.End.DateTime.Value.Month, entry.End.DateTime.Value.Day))
+                            Dim EndTime As Date = New Date(1899, 12, 30, entry.End.DateTime.Value.Hour, entry.End.DateTime.Value.Minute, entry.End.DateTime.Value.Second)
                             aCmd.Parameters.AddWithValue("@EndTime", EndTime)
                         Else
                             ' The end date of an all-day event is exclusive, so one day is taken
                             ' off to store the last day covered, e.g. an end of the 11th is stored
                             ' as the 10th. The default end time is 22:00.
-                            Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(i.End.Date))
+                            Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(entry.End.Date))
                             aCmd.Parameters.AddWithValue("@EndDate", EndDate)
                             Dim EndTime As Date = New Date(1899, 12, 30, 22, 0, 0)
                             aCmd.Parameters.AddWithValue("@EndTime", EndTime)
                         End If
                         ' OriginalStartTime names the slot in the series that this occurrence
                         ' replaces. Without it, the series start is stored instead.
-                        If Not i.OriginalStartTime Is Nothing Then
+                        If Not entry.OriginalStartTime Is Nothing Then
                             ' An all-day instance has no original date-time, so both stay empty. The original
                             ' end is the original start plus the series' duration.
-                            aCmd.Parameters.AddWithValue("@OldStartDateTime", i.OriginalStartTime.DateTime)
-                            aCmd.Parameters.AddWithValue("@OldEndDateTime", i.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
+                            aCmd.Parameters.AddWithValue("@OldStartDateTime", entry.OriginalStartTime.DateTime)
+                            aCmd.Parameters.AddWithValue("@OldEndDateTime", entry.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
                         Else
                             aCmd.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
                             aCmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
@@ -112,7 +112,7 @@ Partial Public Class GoogleCalendar
 
                         aCmd.Parameters.AddWithValue("@KalID", ID)
                         aCmd.Parameters.AddWithValue("@Deleted", True)
-                        aCmd.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
+                        aCmd.Parameters.AddWithValue("@GoogleInstanceID", entry.Id)
                         Try
                             oConn.Open()
                             ' An insert that fails is only logged, and the loop moves on to the
@@ -130,7 +130,7 @@ Partial Public Class GoogleCalendar
                 Else
                     ' Only occurrences whose Sequence differs from the series event count as
                     ' changed on their own. All others get no exception row.
-                    If i.Sequence <> CalEvent.Sequence Then
+                    If entry.Sequence <> CalEvent.Sequence Then
 
                         Dim cmd As New MySqlCommand
 
@@ -141,7 +141,7 @@ Partial Public Class GoogleCalendar
 
                             cmd.CommandText = "Select * From KalendertermineSerieExceptions where KalID = @KalID AND GoogleInstanceID = @GoogleInstanceID"
                             cmd.Parameters.AddWithValue("@KalID", ID)
-                            cmd.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
+                            cmd.Parameters.AddWithValue("@GoogleInstanceID", entry.Id)
                             da.SelectCommand = cmd
                             da.Fill(ds)
                             oConn.Close()
@@ -160,40 +160,40 @@ Partial Public Class GoogleCalendar
                             aCmd.CommandText = "INSERT INTO KalendertermineSerieExceptions " &
         "(KalID, StartTime, EndTime, StartDate, EndDate, LastUpdated, GoogleInstanceID, OldStartDateTime, OldEndDateTime) " &
         " VALUES (@KalID, @StartTime, @EndTime, @StartDate, @EndDate, @LastUpdated, @GoogleInstanceID, @OldStartDateTime, @OldEndDateTime); SELECT LAST_INSERT_ID();"
-                            aCmd.Parameters.AddWithValue("@LastUpdated", New Date(i.Updated.Value.Year, i.Updated.Value.Month, i.Updated.Value.Day, i.Updated.Value.Hour, i.Updated.Value.Minute, i.Updated.Value.Second))
+                            aCmd.Parameters.AddWithValue("@LastUpdated", New Date(entry.Updated.Value.Year, entry.Updated.Value.Month, entry.Updated.Value.Day, entry.Updated.Value.Hour, entry.Updated.Value.Minute, entry.Updated.Value.Second))
 
 
-                            If Not i.Start.DateTime Is Nothing Then
-                                aCmd.Parameters.AddWithValue("@StartDate", New Date(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day))
-                                Dim StartTime As Date = New Date(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
+                            If Not entry.Start.DateTime Is Nothing Then
+                                aCmd.Parameters.AddWithValue("@StartDate", New Date(entry.Start.DateTime.Value.Year, entry.Start.DateTime.Value.Month, entry.Start.DateTime.Value.Day))
+                                Dim StartTime As Date = New Date(1899, 12, 30, entry.Start.DateTime.Value.Hour, entry.Start.DateTime.Value.Minute, entry.Start.DateTime.Value.Second)
                                 aCmd.Parameters.AddWithValue("@StartTime", StartTime)
                             Else
-                                aCmd.Parameters.AddWithValue("@StartDate", i.Start.Date)
+                                aCmd.Parameters.AddWithValue("@StartDate", entry.Start.Date)
                                 Dim StartTime As Date = New Date(1899, 12, 30, 6, 0, 0)
                                 aCmd.Parameters.AddWithValue("@StartTime", StartTime)
                             End If
-                            If Not i.End.DateTime Is Nothing Then
-                                aCmd.Parameters.AddWithValue("@EndDate", New Date(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day))
-                                Dim EndTime As Date = New Date(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
+                            If Not entry.End.DateTime Is Nothing Then
+                                aCmd.Parameters.AddWithValue("@EndDate", New Date(entry.End.DateTime.Value.Year, entry.End.DateTime.Value.Month, entry.End.DateTime.Value.Day))
+                                Dim EndTime As Date = New Date(1899, 12, 30, entry.End.DateTime.Value.Hour, entry.End.DateTime.Value.Minute, entry.End.DateTime.Value.Second)
                                 aCmd.Parameters.AddWithValue("@EndTime", EndTime)
                             Else
-                                Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(i.End.Date))
+                                Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(entry.End.Date))
                                 aCmd.Parameters.AddWithValue("@EndDate", EndDate)
                                 Dim EndTime As Date = New Date(1899, 12, 30, 22, 0, 0)
                                 aCmd.Parameters.AddWithValue("@EndTime", EndTime)
                             End If
-                            If Not i.OriginalStartTime Is Nothing Then
+                            If Not entry.OriginalStartTime Is Nothing Then
                                 ' An all-day instance has no original date-time, so both stay empty. The original
                                 ' end is the original start plus the series' duration.
-                                aCmd.Parameters.AddWithValue("@OldStartDateTime", i.OriginalStartTime.DateTime)
-                                aCmd.Parameters.AddWithValue("@OldEndDateTime", i.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
+                                aCmd.Parameters.AddWithValue("@OldStartDateTime", entry.OriginalStartTime.DateTime)
+                                aCmd.Parameters.AddWithValue("@OldEndDateTime", entry.OriginalStartTime.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime))
                             Else
                                 aCmd.Parameters.AddWithValue("@OldStartDateTime", CalEvent.Start.DateTime)
                                 aCmd.Parameters.AddWithValue("@OldEndDateTime", CalEvent.End.DateTime)
                             End If
 
                             aCmd.Parameters.AddWithValue("@KalID", ID)
-                            aCmd.Parameters.AddWithValue("@GoogleInstanceID", i.Id)
+                            aCmd.Parameters.AddWithValue("@GoogleInstanceID", entry.Id)
                             Try
                                 oConn.Open()
                                 aCmd.ExecuteScalar()
@@ -207,7 +207,7 @@ Partial Public Class GoogleCalendar
 
                                 ' The newer side wins. If the stored row is newer, it is pushed to
                                 ' the calendar. Otherwise the calendar values overwrite the row.
-                                If tmpRow.Item("LastUpdated") > i.Updated Then
+                                If tmpRow.Item("LastUpdated") > entry.Updated Then
 
                                     ' The date comes from the date column and the time of day from
                                     ' the time column, e.g. StartDate of a given day plus
@@ -221,37 +221,37 @@ Partial Public Class GoogleCalendar
                                     Dim newEnd As New EventDateTime()
                                     newEnd.DateTime = newEndDateTime
 
-                                    i.Start = newStart
-                                    i.End = newEnd
-                                    i.Updated = CDate(tmpRow("LastUpdated"))
+                                    entry.Start = newStart
+                                    entry.End = newEnd
+                                    entry.Updated = CDate(tmpRow("LastUpdated"))
                                     ' Updating by the occurrence ID changes only this occurrence,
                                     ' not the whole series.
-                                    service.Events.Update(i, Cal_ID, i.Id).Execute()
+                                    service.Events.Update(entry, Cal_ID, entry.Id).Execute()
                                 Else
 
                                     tmpRow.BeginEdit()
                                     ' The same whole-second rounding as on insert, so the next
                                     ' comparison is against the value that was stored.
-                                    tmpRow("LastUpdated") = New Date(i.Updated.Value.Year, i.Updated.Value.Month, i.Updated.Value.Day, i.Updated.Value.Hour, i.Updated.Value.Minute, i.Updated.Value.Second)
-                                    tmpRow("GoogleInstanceID") = i.Id
-                                    If Not i.Start.DateTime Is Nothing Then
-                                        tmpRow("StartDate") = New Date(i.Start.DateTime.Value.Year, i.Start.DateTime.Value.Month, i.Start.DateTime.Value.Day)
-                                        Dim StartTime As Date = New Date(1899, 12, 30, i.Start.DateTime.Value.Hour, i.Start.DateTime.Value.Minute, i.Start.DateTime.Value.Second)
+                                    tmpRow("LastUpdated") = New Date(entry.Updated.Value.Year, entry.Updated.Value.Month, entry.Updated.Value.Day, entry.Updated.Value.Hour, entry.Updated.Value.Minute, entry.Updated.Value.Second)
+                                    tmpRow("GoogleInstanceID") = entry.Id
+                                    If Not entry.Start.DateTime Is Nothing Then
+                                        tmpRow("StartDate") = New Date(entry.Start.DateTime.Value.Year, entry.Start.DateTime.Value.Month, entry.Start.DateTime.Value.Day)
+                                        Dim StartTime As Date = New Date(1899, 12, 30, entry.Start.DateTime.Value.Hour, entry.Start.DateTime.Value.Minute, entry.Start.DateTime.Value.Second)
                                         tmpRow("StartTime") = StartTime
                                     Else
-                                        tmpRow("StartDate") = i.Start.Date
+                                        tmpRow("StartDate") = entry.Start.Date
                                         Dim StartTime As Date = New Date(1899, 12, 30, 6, 0, 0)
                                         tmpRow("StartTime") = StartTime
                                     End If
-                                    If Not i.End.DateTime Is Nothing Then
-                                        tmpRow("EndDate") = New Date(i.End.DateTime.Value.Year, i.End.DateTime.Value.Month, i.End.DateTime.Value.Day)
-                                        Dim EndTime As Date = New Date(1899, 12, 30, i.End.DateTime.Value.Hour, i.End.DateTime.Value.Minute, i.End.DateTime.Value.Second)
+                                    If Not entry.End.DateTime Is Nothing Then
+                                        tmpRow("EndDate") = New Date(entry.End.DateTime.Value.Year, entry.End.DateTime.Value.Month, entry.End.DateTime.Value.Day)
+                                        Dim EndTime As Date = New Date(1899, 12, 30, entry.End.DateTime.Value.Hour, entry.End.DateTime.Value.Minute, entry.End.DateTime.Value.Second)
                                         tmpRow("EndTime") = EndTime
                                     Else
                                         ' The same rules as on insert: the exclusive all-day end
                                         ' is reduced by one day, and the default times are 06:00
                                         ' and 22:00.
-                                        Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(i.End.Date))
+                                        Dim EndDate As Date = DateAdd(DateInterval.Day, -1, CDate(entry.End.Date))
                                         tmpRow("EndDate") = EndDate
                                         Dim EndTime As Date = New Date(1899, 12, 30, 22, 0, 0)
                                         tmpRow("EndTime") = EndTime
