@@ -52,54 +52,54 @@ Partial Public Class GoogleCalendar
                     Else
                         'insert new exception to DB 
                         DAOdatabase = DAOengine.OpenDatabase(AccessDatenpfad)
-                        Dim recsetz = DAOdatabase.OpenRecordset("KalenderTermineSerieExceptions")
-                        recsetz.AddNew()
+                        Dim newRecset = DAOdatabase.OpenRecordset("KalenderTermineSerieExceptions")
+                        newRecset.AddNew()
                         ' LastUpdated is stored to whole seconds. The fractional part of
                         ' item.Updated is dropped.
-                        recsetz.Fields("LastUpdated").Value = New DateTime(item.Updated.Value.Year, item.Updated.Value.Month, item.Updated.Value.Day, item.Updated.Value.Hour, item.Updated.Value.Minute, item.Updated.Value.Second)
+                        newRecset.Fields("LastUpdated").Value = New DateTime(item.Updated.Value.Year, item.Updated.Value.Month, item.Updated.Value.Day, item.Updated.Value.Hour, item.Updated.Value.Minute, item.Updated.Value.Second)
                         If item.Start.DateTime Is Nothing = False Then
-                            recsetz.Fields("StartDate").Value = New Date(item.Start.DateTime.Value.Year, item.Start.DateTime.Value.Month, item.Start.DateTime.Value.Day)
+                            newRecset.Fields("StartDate").Value = New Date(item.Start.DateTime.Value.Year, item.Start.DateTime.Value.Month, item.Start.DateTime.Value.Day)
 
                             ' Time-only values carry the OLE Automation zero date, 1899-12-30,
                             ' which is how Access stores a bare time of day.
-                            recsetz.Fields("StartTime").Value = New DateTime(1899, 12, 30, item.Start.DateTime.Value.Hour, item.Start.DateTime.Value.Minute, item.Start.DateTime.Value.Second)
+                            newRecset.Fields("StartTime").Value = New DateTime(1899, 12, 30, item.Start.DateTime.Value.Hour, item.Start.DateTime.Value.Minute, item.Start.DateTime.Value.Second)
 
                         Else
                             ' An all-day occurrence has only Start.Date, so it gets a fixed start
                             ' time of 06:00.
-                            recsetz.Fields("StartDate").Value = item.Start.Date
-                            recsetz.Fields("StartTime").Value = New DateTime(1899, 12, 30, 06, 0, 0)
+                            newRecset.Fields("StartDate").Value = item.Start.Date
+                            newRecset.Fields("StartTime").Value = New DateTime(1899, 12, 30, 06, 0, 0)
 
                         End If
 
                         If item.End.DateTime Is Nothing = False Then
-                            recsetz.Fields("EndDate").Value = New Date(item.End.DateTime.Value.Year, item.End.DateTime.Value.Month, item.End.DateTime.Value.Day)
-                            recsetz.Fields("EndTime").Value = New DateTime(1899, 12, 30, item.End.DateTime.Value.Hour, item.End.DateTime.Value.Minute, item.End.DateTime.Value.Second)
+                            newRecset.Fields("EndDate").Value = New Date(item.End.DateTime.Value.Year, item.End.DateTime.Value.Month, item.End.DateTime.Value.Day)
+                            newRecset.Fields("EndTime").Value = New DateTime(1899, 12, 30, item.End.DateTime.Value.Hour, item.End.DateTime.Value.Minute, item.End.DateTime.Value.Second)
 
                         Else
                             ' The calendar API gives all-day events an exclusive end date. An
                             ' event covering one day, whose End.Date is the following day, is
                             ' stored with EndDate on that same day, and EndTime is fixed at 22:00.
-                            recsetz.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(item.End.Date))
-                            recsetz.Fields("EndTime").Value = New DateTime(1899, 12, 30, 22, 0, 0)
+                            newRecset.Fields("EndDate").Value = DateAdd(DateInterval.Day, -1, CDate(item.End.Date))
+                            newRecset.Fields("EndTime").Value = New DateTime(1899, 12, 30, 22, 0, 0)
 
                         End If
 
                         ' OriginalStartTime identifies which slot of the series this occurrence
                         ' replaces. Start.DateTime is used only when it is absent.
                         If item.OriginalStartTime Is Nothing = False Then
-                            recsetz.Fields("OldStartDateTime").Value = item.OriginalStartTime.DateTime
+                            newRecset.Fields("OldStartDateTime").Value = item.OriginalStartTime.DateTime
                         Else
-                            recsetz.Fields("OldStartDateTime").Value = item.Start.DateTime
+                            newRecset.Fields("OldStartDateTime").Value = item.Start.DateTime
                         End If
 
                         ' The end is this occurrence's original start plus the series' duration.
-                        recsetz.Fields("OldEndDateTime").Value = item.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
-                        recsetz.Fields("KalGUID").Value = GUID
-                        recsetz.Fields("Deleted").Value = True
-                        recsetz.Fields("GoogleInstanceID").Value = item.Id
+                        newRecset.Fields("OldEndDateTime").Value = item.OriginalStartTime?.DateTime + (CalEvent.End.DateTime - CalEvent.Start.DateTime)
+                        newRecset.Fields("KalGUID").Value = GUID
+                        newRecset.Fields("Deleted").Value = True
+                        newRecset.Fields("GoogleInstanceID").Value = item.Id
                         Try
-                            recsetz.Update()
+                            newRecset.Update()
                         Catch ex As Exception
                             WriteErrorLog(ex.Message & "_" & ex.StackTrace)
                         End Try
